@@ -1,0 +1,7 @@
+Partial Class ColorPicker
+    Private Sub InitializeComponent()
+        Me.SuspendLayout()
+        Me.ResumeLayout(False)
+
+    End Sub
+End Class
