@@ -1,7 +1,6 @@
 namespace SentSucursal
 {
     using BD;
-    using Funcion;
     using Microsoft.VisualBasic;
     using Microsoft.VisualBasic.CompilerServices;
     using System;
