@@ -1,0 +1,44 @@
+#!/usr/bin/env bash
+# Builds every part and runs the tests: starts a throwaway PostgreSQL and the SQL Server
+# stand-in (stubs/SqlServer) with database/schema.sql, runs the tests under Xvfb with Mono, and
+# stops what it started. Ports: PGPORT (55432) and STANDIN_PORT (14330), both on 127.0.0.1; the
+# tests' App.config points BD at the stand-in's port.
+set -euo pipefail
+cd "$(dirname "$0")"
+PGPORT=${PGPORT:-55432}
+STANDIN_PORT=${STANDIN_PORT:-14330}
+export MONO_IOMAP=all
+
+dotnet build Enterprise.slnx -v q -nologo
+dotnet build stubs/SqlServer -v q -nologo
+
+work=$(mktemp -d)
+pgbin=$(ls -d /usr/lib/postgresql/*/bin | sort -V | tail -1)
+as_pg() { if [ "$(id -u)" = 0 ]; then runuser -u postgres -- "$@"; else "$@"; fi; }
+[ "$(id -u)" = 0 ] && chown postgres "$work"
+stop() {
+    [ -n "${standin:-}" ] && kill "$standin" 2>/dev/null || true
+    as_pg "$pgbin/pg_ctl" -D "$work/db" -m fast stop >/dev/null 2>&1 || true
+    rm -rf "$work"
+}
+trap stop EXIT
+as_pg "$pgbin/initdb" -D "$work/db" -A trust -U postgres >/dev/null
+as_pg "$pgbin/pg_ctl" -D "$work/db" -l "$work/pg.log" -w \
+    -o "-p $PGPORT -k $work -c listen_addresses=127.0.0.1" start >/dev/null
+
+dotnet stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll --port="$STANDIN_PORT" \
+    --postgres="Host=127.0.0.1;Port=$PGPORT;Username=postgres;Database=postgres;Pooling=false" \
+    --schema=database/schema.sql > "$work/standin.log" 2>&1 &
+standin=$!
+for _ in $(seq 100); do
+    grep -q listening "$work/standin.log" && break
+    kill -0 "$standin" 2>/dev/null || { cat "$work/standin.log"; exit 1; }
+    sleep 0.2
+done
+
+status=0
+for project in tests/*/*.??proj; do
+    [ -e "$project" ] || continue
+    xvfb-run -a dotnet test "$project" --nologo || status=1
+done
+exit $status

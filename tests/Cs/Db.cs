@@ -1,0 +1,42 @@
+using System.Data;
+using System.Data.SqlClient;
+using System.Globalization;
+using System.Threading;
+using Xunit;
+
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
+
+namespace Tests
+{
+    /// <summary>Test rows and checks go through the same setting and SqlClient as the parts.</summary>
+    public abstract class Db
+    {
+        protected Db(params string[] tables)
+        {
+            Thread.CurrentThread.CurrentCulture = new CultureInfo("es-PY");
+            foreach (var t in tables) Exec("DELETE FROM " + t);
+        }
+
+        protected static int Exec(string sql, params object[] values)
+        {
+            using (var cnn = new BD.ABD().Abrir())
+            using (var cmd = new SqlCommand(sql, cnn))
+            {
+                for (int i = 0; i < values.Length; i++) cmd.Parameters.AddWithValue("@p" + i, values[i]);
+                return cmd.ExecuteNonQuery();
+            }
+        }
+
+        protected static DataTable Rows(string sql, params object[] values)
+        {
+            using (var cnn = new BD.ABD().Abrir())
+            using (var da = new SqlDataAdapter(sql, cnn))
+            {
+                for (int i = 0; i < values.Length; i++) da.SelectCommand.Parameters.AddWithValue("@p" + i, values[i]);
+                var t = new DataTable();
+                da.Fill(t);
+                return t;
+            }
+        }
+    }
+}
