@@ -41,4 +41,5 @@ for project in tests/*/*.??proj; do
     [ -e "$project" ] || continue
     xvfb-run -a dotnet test "$project" --nologo || status=1
 done
+[ $status = 0 ] || { echo "--- stand-in log (last lines)"; tail -40 "$work/standin.log"; }
 exit $status

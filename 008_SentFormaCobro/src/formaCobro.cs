@@ -70,7 +70,7 @@ namespace SentFormaCobro
             //SI EXISTE LA PRIORIDAD EN LA COLUMNA
 
             if (Convert.ToDouble(prioridad) == 1)
-                if (sentfuncion.ExistePrioridad("TipoFormaCobro", "ForCobro", codempresa, "codempresa", "prioridad") == true)
+                if (sentfuncion.ExistePrioridad("TipoFormaCobro", "CODFORCOBRO", codempresa, "codempresa", "prioridad") == true)
                     sentfuncion.EstablerPrioridad("TipoFormaCobro", usugra, codempresa, "CODUSUARIO", "FECGRA", "codempresa", "prioridad");
 
             //----- Inicio Bloque Try -----

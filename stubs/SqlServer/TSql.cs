@@ -259,8 +259,9 @@ public sealed class Engine
             if (guarded) Command("RELEASE SAVEPOINT statement");
             return (columns, rows, count);
         }
-        catch (PostgresException)
+        catch (PostgresException ex)
         {
+            Console.Error.WriteLine($"{ex.MessageText}\n  in: {sql}");
             if (guarded) Command("ROLLBACK TO SAVEPOINT statement");
             throw;
         }
@@ -335,7 +336,7 @@ public sealed class Engine
             if (k.Kind == TokenKind.Var)
                 piece = k.Text.StartsWith("@@") ? throw new EngineException($"{k.Text} is not served.") : Value(Lookup(k.Text));
             else if (k.Kind == TokenKind.Str) piece = Literal(k.Name);
-            else if (k.Kind == TokenKind.Quoted) piece = k.Name;
+            else if (k.Kind == TokenKind.Quoted) piece = "\"" + k.Name.ToLowerInvariant() + "\"";
             else if (k.Kind == TokenKind.Word)
             {
                 string w = k.Text.ToUpperInvariant();

@@ -3,6 +3,7 @@
 // (sp_executesql), transaction manager requests, attention.
 using System.Net.Sockets;
 using System.Numerics;
+using System.Reflection;
 using System.Text;
 using Npgsql;
 
@@ -48,9 +49,9 @@ public sealed class TdsSession
                 }
             }
         }
-        catch (Exception ex) when (ex is IOException or InvalidDataException or SocketException)
+        catch (Exception ex)
         {
-            if (ex is InvalidDataException) Console.Error.WriteLine(ex.Message);
+            if (ex is not (IOException or SocketException)) Console.Error.WriteLine(ex);
         }
         finally
         {
@@ -220,8 +221,10 @@ public sealed class TdsSession
         while (r.Position < payload.Length)
         {
             var name = r.Chars(r.Byte());
-            r.Byte();
-            values.Add((name, r.Value()));
+            int flags = r.Byte();
+            var value = r.Value();
+            // A parameter whose value is null (not DBNull) comes as "default value": not supplied.
+            values.Add((name, (flags & 0x02) != 0 ? Missing.Value : value));
         }
         if (!proc.Equals("sp_executesql", StringComparison.OrdinalIgnoreCase))
         {
@@ -232,7 +235,17 @@ public sealed class TdsSession
         }
         var parameters = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
         foreach (var (name, value) in values.Skip(2))
+        {
+            if (value is Missing)
+            {
+                Error($"The parameterized query '({values[1].value})' expects the parameter '{name}', which was not supplied.");
+                B(0x79); U32(0);
+                Done(0xFE, 0x02, 0, null);
+                Flush();
+                return;
+            }
             parameters[name.StartsWith('@') ? name : "@" + name] = value;
+        }
         Execute((string)values[0].value, parameters, true);
     }
 
@@ -268,7 +281,7 @@ public sealed class TdsSession
             {
                 case 5:
                     r.Byte();
-                    engine.Begin(r.Chars(r.Byte()));
+                    engine.Begin(r.Chars(r.Byte() / 2));
                     EnvChange(8, BitConverter.GetBytes(++transactionId), Array.Empty<byte>());
                     break;
                 case 7:
@@ -276,11 +289,11 @@ public sealed class TdsSession
                     EnvChange(9, Array.Empty<byte>(), BitConverter.GetBytes(transactionId));
                     break;
                 case 8:
-                    if (engine.Rollback(r.Chars(r.Byte())))
+                    if (engine.Rollback(r.Chars(r.Byte() / 2)))
                         EnvChange(10, Array.Empty<byte>(), BitConverter.GetBytes(transactionId));
                     break;
                 case 9:
-                    engine.Save(r.Chars(r.Byte()));
+                    engine.Save(r.Chars(r.Byte() / 2));
                     break;
                 default:
                     throw new EngineException($"Transaction request {request} is not served.");
