@@ -2,7 +2,8 @@
 # Builds every part and runs the tests: starts a throwaway PostgreSQL and the SQL Server
 # stand-in (stubs/SqlServer) with database/schema.sql, runs the tests under Xvfb with Mono, and
 # stops what it started. Ports: PGPORT (55432) and STANDIN_PORT (14330), both on 127.0.0.1; the
-# tests' App.config points BD at the stand-in's port.
+# tests' App.config points BD at the stand-in's port. With arguments, it runs that command
+# instead of the tests (e.g. an example) while the services are up.
 set -euo pipefail
 cd "$(dirname "$0")"
 PGPORT=${PGPORT:-55432}
@@ -37,9 +38,13 @@ for _ in $(seq 100); do
 done
 
 status=0
+if [ $# -gt 0 ]; then
+    "$@" || status=1
+else
 for project in tests/*/*.??proj; do
     [ -e "$project" ] || continue
     xvfb-run -a dotnet test "$project" --nologo || status=1
 done
+fi
 [ $status = 0 ] || { echo "--- stand-in log (last lines)"; tail -40 "$work/standin.log"; }
 exit $status

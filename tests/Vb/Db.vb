@@ -1,0 +1,56 @@
+Imports System.Globalization
+Imports System.Threading
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>Test rows and checks go through the same setting and SqlClient as the parts.</summary>
+Public MustInherit Class Db
+
+    Protected Sub New(ParamArray tablas() As String)
+        Thread.CurrentThread.CurrentCulture = New CultureInfo("es-PY")
+        For Each t In tablas
+            Exec("DELETE FROM " & t)
+        Next
+    End Sub
+
+    Protected Shared Function Exec(sql As String, ParamArray valores() As Object) As Integer
+        Using cnn = New BD.ABD().Abrir(), cmd As New SqlCommand(sql, cnn)
+            For i = 0 To valores.Length - 1
+                cmd.Parameters.AddWithValue("@p" & i, valores(i))
+            Next
+            Return cmd.ExecuteNonQuery()
+        End Using
+    End Function
+
+    Protected Shared Function Rows(sql As String, ParamArray valores() As Object) As DataTable
+        Using cnn = New BD.ABD().Abrir(), da As New SqlDataAdapter(sql, cnn)
+            For i = 0 To valores.Length - 1
+                da.SelectCommand.Parameters.AddWithValue("@p" & i, valores(i))
+            Next
+            Dim t As New DataTable
+            da.Fill(t)
+            Return t
+        End Using
+    End Function
+
+    ''' <summary>Runs action while another thread closes the first MsgBox it raises.</summary>
+    Protected Shared Function WithMsgBox(Of T)(action As Func(Of T)) As T
+        Dim done As Boolean = False
+        Dim closer As New Thread(Sub()
+                                     While Not done
+                                         For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
+                                             If f.GetType().Name = "MessageBoxForm" Then f.Invoke(Sub() f.Close())
+                                         Next
+                                         Thread.Sleep(50)
+                                     End While
+                                 End Sub)
+        closer.IsBackground = True
+        closer.Start()
+        Try
+            Return action()
+        Finally
+            done = True
+        End Try
+    End Function
+
+End Class
