@@ -116,13 +116,13 @@ namespace LanteBex
                 // Carries forward each currency that had a nonzero closing balance in the previous
                 // close of this cash box but was not entered in this close. It goes in with that
                 // balance as its opening balance and a closing balance of 0. The NOT IN subquery
-                // treats the new close as the previous close number plus one.
+                // looks at the rows already written for the new close.
                 sql = "SELECT CS.CODMONEDA, CS.COTIZACION1, CS.COTIZACION2, CS.SALDOCIERRE " +
                     " AS SALDOINICIAL FROM CAJACIERRE C, CAJASALDO CS WHERE(C.NUMCIERRE = CS.NUMCIERRE)" +
                     "AND C.CODEMPRESA = " + codEmpresa + " AND C.NUMCIERRE = ((SELECT MAX(CCI.NUMCIERRE) FROM " +
                     "CAJACIERRE CCI WHERE CCI.NUMCAJA = " + numCaja + " AND CCI.CODEMPRESA = " + codEmpresa +
                     "AND CCI.NUMCIERRE < " + numCierre + " )) AND CS.CODMONEDA NOT IN" +
-                    "(SELECT CODMONEDA FROM CAJASALDO WHERE NUMCIERRE = C.NUMCIERRE + 1) AND CS.SALDOCIERRE <> 0 ";
+                    "(SELECT CODMONEDA FROM CAJASALDO WHERE NUMCIERRE = " + numCierre + ") AND CS.SALDOCIERRE <> 0 ";
                 cmd.CommandText = sql;
                 // The reader uses the same connection and transaction as the batch below. It has
                 // to be closed, which happens in the finally block, before the batch can run on

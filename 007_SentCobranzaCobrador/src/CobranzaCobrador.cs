@@ -100,7 +100,7 @@ namespace SentCobranzaCobrador
                 " AND CB.CODFORCOBRO = CFC.CODFORCOBRO \r\n" +
                 " AND CB.CODCOBRADOR = C.CODCOBRADOR \r\n" +
                 " AND CB.MONEDARECIBO = M.CODMONEDA \r\n" +
-                " AND CB.CODEMPRESA = " + codEmpresa + " AND CB.CODCOBRADOR NOT IN (" + AgregarParametrosLista(cmd, "cond", condiciones) + ") \r\n" +
+                " AND CB.CODEMPRESA = " + codEmpresa + (AgregarParametrosLista(cmd, "cond", condiciones) is var lista && lista != "" ? " AND CB.CODCOBRADOR NOT IN (" + lista + ")" : "") + " \r\n" +
                 " AND CB.FECHAPROCESO <= CAST(@fecha AS DATETIME) \r\n" +
                 " AND CB.FECHAPROCESO >= CAST(@fecha60 AS DATETIME) \r\n" +
                 " AND CFC.CODINGRESO IS NULL \r\n" +
