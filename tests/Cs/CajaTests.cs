@@ -51,6 +51,13 @@ namespace Tests
         }
 
         [Fact]
+        public void K1_a_bad_amount_rolls_the_close_back_and_returns_false()
+        {
+            Assert.False(WithMsgBox(() => new CierreCaja().RealizarCierre(1, 7, 3, 1, "15/12/2026", Saldos((1, "mil")))));
+            Assert.Empty(Rows("SELECT NUMCIERRE FROM CAJACIERRE").Rows);
+        }
+
+        [Fact]
         public void K2_dates_are_checked_against_the_desks_closes()
         {
             var c = new CierreCaja();

@@ -1,4 +1,7 @@
+using System;
 using System.Data;
+using System.Linq;
+using System.Windows.Forms;
 using System.Data.SqlClient;
 using System.Globalization;
 using System.Threading;
@@ -25,6 +28,24 @@ namespace Tests
                 for (int i = 0; i < values.Length; i++) cmd.Parameters.AddWithValue("@p" + i, values[i]);
                 return cmd.ExecuteNonQuery();
             }
+        }
+
+        /// <summary>Runs action while another thread closes the first MsgBox it raises.</summary>
+        protected static T WithMsgBox<T>(Func<T> action)
+        {
+            bool done = false;
+            var closer = new Thread(() =>
+            {
+                while (!done)
+                {
+                    foreach (var f in Application.OpenForms.Cast<Form>().Where(f => f.GetType().Name == "MessageBoxForm").ToList())
+                        f.Invoke((Action)f.Close);
+                    Thread.Sleep(50);
+                }
+            }) { IsBackground = true };
+            closer.Start();
+            try { return action(); }
+            finally { done = true; }
         }
 
         protected static DataTable Rows(string sql, params object[] values)
