@@ -567,25 +567,26 @@ Public Class ChequeCaja
             sql = ""
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@NUMCAJA", If(numcaja, ""))
+            cmd.Parameters.AddWithValue("@NUMCAJADESTINO", If(numcajadestino, ""))
             For i = 0 To detalle.Rows.Count - 1
                 If detalle.Rows(i)("CONFIRMAR") = True Then
                     If detalle.Rows(i)("TIPO") = "CR" Then
                         sql = sql + "UPDATE CHEQUERECIBIDO  " & _
-                                    "SET NUMCAJA = @NUMCAJA, CONFIRMADO = 1  WHERE NUMCHEQUE = @NUMCHEQUE" & i & " " & _
+                                    "SET NUMCAJA = @NUMCAJADESTINO, CONFIRMADO = 0  WHERE NUMCHEQUE = @NUMCHEQUE" & i & " " & _
                                      " AND CODBANCO = @CODBANCO" & i & " AND CODEMPRESA = " & codEmpresa & " "
                     Else
                         sql = sql + "UPDATE CAJACHEQUESRECIBIDOS  " & _
-                                    "SET NUMCAJA = @NUMCAJA, CONFIRMADO = 1  WHERE NUMCHEQUE = @NUMCHEQUE" & i & " " & _
+                                    "SET NUMCAJA = @NUMCAJADESTINO, CONFIRMADO = 0  WHERE NUMCHEQUE = @NUMCHEQUE" & i & " " & _
                                      " AND CODBANCO = @CODBANCO" & i & " AND CODEMPRESA = " & codEmpresa & " "
                     End If
                 Else
                     If detalle.Rows(i)("TIPO") = "CR" Then
                         sql = sql + "UPDATE CHEQUERECIBIDO  " & _
-                                    "SET NUMCAJA = @NUMCAJA, CONFIRMADO = 0  WHERE NUMCHEQUE = @NUMCHEQUE" & i & " " & _
+                                    "SET NUMCAJA = @NUMCAJA, CONFIRMADO = 1  WHERE NUMCHEQUE = @NUMCHEQUE" & i & " " & _
                                      " AND CODBANCO = @CODBANCO" & i & " AND CODEMPRESA = " & codEmpresa & " "
                     Else
                         sql = sql + "UPDATE CAJACHEQUESRECIBIDOS  " & _
-                                    "SET NUMCAJA = @NUMCAJA, CONFIRMADO = 0  WHERE NUMCHEQUE = @NUMCHEQUE" & i & " " & _
+                                    "SET NUMCAJA = @NUMCAJA, CONFIRMADO = 1  WHERE NUMCHEQUE = @NUMCHEQUE" & i & " " & _
                                      " AND CODBANCO = @CODBANCO" & i & " AND CODEMPRESA = " & codEmpresa & " "
                     End If
 
@@ -633,8 +634,8 @@ Public Class ChequeCaja
         cnn = ser.Abrir
 
         da = New SqlDataAdapter
-        da = New SqlDataAdapter("SELECT CODCONFIRMACION " & _
-                                "FROM CONFIRMARCHEQUE " & _
+        da = New SqlDataAdapter("SELECT CODTRANSFERENCIA " & _
+                                "FROM TRANSFERENCIACHEQUE " & _
                                 "WHERE CODEMPRESA = " & cod_empresa & "", cnn)
         ds = New DataSet
         da.Fill(ds)
@@ -677,7 +678,7 @@ Public Class ChequeCaja
 
     Public Function DsRecorrerDetalleTransferenciaNUEVO(ByVal codigo_confirmacion As String) As DataTable
         ser.Abrir(sqlc)
-        dtDetalle.Rows.Clear()
+        Dim dtDetalle As New DataTable("DETALLE")
         sql = ""
         sql = "SELECT 'CR' AS TIPO,RTRIM(CR.NUMCHEQUE) AS NUMCHEQUE, RTRIM(B.DESBANCO) AS DESBANCO, " & _
         "CONVERT(VARCHAR(10),CR.FECHAVCTO,103) AS FECHAVCTO , CR.IMPORTE AS IMPORTE , RTRIM(CR.LIBRADOR) AS LIBRADOR, " & _
