@@ -43,8 +43,12 @@ if [ $# -gt 0 ]; then
 else
 for project in tests/*/*.??proj; do
     [ -e "$project" ] || continue
-    xvfb-run -a dotnet test "$project" --nologo || status=1
+    xvfb-run -a dotnet test "$project" --nologo 2>&1 | tee -a "$work/tests.log" || status=1
+    [ "${PIPESTATUS[0]}" = 0 ] || status=1
 done
+passed=$(grep -o 'Passed: *[0-9]*' "$work/tests.log" | awk '{s+=$2} END {print s+0}')
+failed=$(grep -o 'Failed: *[0-9]*' "$work/tests.log" | awk '{s+=$2} END {print s+0}')
+echo "tests: $passed passed, $failed failed"
 fi
 [ $status = 0 ] || { echo "--- stand-in log (last lines)"; tail -40 "$work/standin.log"; }
 exit $status
