@@ -43,7 +43,7 @@ if [ $# -gt 0 ]; then
 else
 for project in tests/*/*.??proj; do
     [ -e "$project" ] || continue
-    xvfb-run -a dotnet test "$project" --nologo 2>&1 | tee -a "$work/tests.log" || status=1
+    timeout 900 xvfb-run -a dotnet test "$project" --nologo 2>&1 | tee -a "$work/tests.log" || status=1
     [ "${PIPESTATUS[0]}" = 0 ] || status=1
 done
 passed=$(grep -o 'Passed: *[0-9]*' "$work/tests.log" | awk '{s+=$2} END {print s+0}')

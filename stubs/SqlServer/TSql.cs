@@ -25,8 +25,9 @@ public sealed class Column
 
 public sealed class Engine
 {
-    // What PostgreSQL needs to read T-SQL as SQL Server would: functions it lacks, text + text,
-    // and the implicit conversions of text to numbers and dates.
+    // What PostgreSQL needs to read T-SQL as SQL Server would: functions it lacks, ISNULL (whose
+    // result takes the first argument's type), text + text, and the implicit conversions of text
+    // to numbers and dates.
     const string Setup = """
         CREATE OR REPLACE FUNCTION getdate() RETURNS timestamp(3) AS 'SELECT localtimestamp(3)' LANGUAGE sql;
         CREATE OR REPLACE FUNCTION year(timestamp) RETURNS int AS 'SELECT extract(year FROM $1)::int' LANGUAGE sql IMMUTABLE;
@@ -38,6 +39,10 @@ public sealed class Engine
         CREATE OR REPLACE FUNCTION ltrim(numeric) RETURNS text AS 'SELECT $1::text' LANGUAGE sql IMMUTABLE;
         CREATE OR REPLACE FUNCTION round(float8, int) RETURNS float8 AS 'SELECT round($1::numeric, $2)::float8' LANGUAGE sql IMMUTABLE;
         CREATE OR REPLACE FUNCTION round(numeric, int, int) RETURNS numeric AS 'SELECT CASE WHEN $3 = 0 THEN round($1, $2) ELSE trunc($1, $2) END' LANGUAGE sql IMMUTABLE;
+        CREATE OR REPLACE FUNCTION tsql_isnull(anycompatible, anycompatible) RETURNS anycompatible AS 'SELECT coalesce($1, $2)' LANGUAGE sql IMMUTABLE;
+        CREATE OR REPLACE FUNCTION tsql_isnull(text, text) RETURNS text AS 'SELECT coalesce($1, $2)' LANGUAGE sql IMMUTABLE;
+        CREATE OR REPLACE FUNCTION tsql_isnull(text, numeric) RETURNS text AS 'SELECT coalesce($1, $2::text)' LANGUAGE sql IMMUTABLE;
+        CREATE OR REPLACE FUNCTION tsql_isnull(text, int) RETURNS text AS 'SELECT coalesce($1, $2::text)' LANGUAGE sql IMMUTABLE;
         CREATE OR REPLACE FUNCTION tsql_concat(text, text) RETURNS text AS 'SELECT $1 || $2' LANGUAGE sql IMMUTABLE STRICT;
         DO $$ BEGIN
           CREATE OPERATOR + (LEFTARG = text, RIGHTARG = text, FUNCTION = tsql_concat);
@@ -342,7 +347,7 @@ public sealed class Engine
                 string w = k.Text.ToUpperInvariant();
                 bool call = i + 1 < t.Count && t[i + 1].Text == "(";
                 bool qualified = i > 0 && t[i - 1].Text == "." || i + 1 < t.Count && t[i + 1].Text == ".";
-                if (w == "ISNULL" && call) piece = "COALESCE";
+                if (w == "ISNULL" && call) piece = "tsql_isnull";
                 else if (w == "CONVERT" && call) { i = Convert(t, i, sb); continue; }
                 else if (w == "COUNT" && call)
                 {
