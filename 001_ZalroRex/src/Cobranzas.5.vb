@@ -87,7 +87,7 @@ Partial Public Class Cobranzas
 
             If DetFactura.Rows.Count > 0 Then
                 For i2 = 0 To DetFactura.Rows.Count - 1
-                    CodAplicado = DetFactura.Rows(i2)("Codaplica")
+                    CodAplicado = DetFactura.Rows(i2)("CodAplicada")
                     ImporteL = DetFactura.Rows(i2)("Importe")
                     ' CStr formats with the current culture. The two Replace calls turn "1.234,56"
                     ' into "1234.56" for the SQL literal, which only holds where comma is the
@@ -96,7 +96,7 @@ Partial Public Class Cobranzas
                     importes = importes.Replace(".", "")
                     importes = importes.Replace(",", ".")
                     ' Only rows that belong to the application taken from row 0 give their amount
-                    ' back. Rows with any other Codaplica are skipped.
+                    ' back. Rows with any other CodAplicada are skipped.
                     If CodAplicado = codaplicada Then
                         ' CodPagare 0 means an invoice instalment. Otherwise the amount goes back
                         ' both to the promissory note instalment and to the note's overall

@@ -26,7 +26,7 @@ public sealed class Column
 public sealed class Engine
 {
     // What PostgreSQL needs to read T-SQL as SQL Server would: functions it lacks, ISNULL (whose
-    // result takes the first argument's type), text + text, and the implicit conversions of text
+    // result takes the first argument's type; '' as a date is 1900-01-01), text + text, and the implicit conversions of text
     // to numbers and dates.
     const string Setup = """
         CREATE OR REPLACE FUNCTION getdate() RETURNS timestamp(3) AS 'SELECT localtimestamp(3)' LANGUAGE sql;
@@ -43,6 +43,7 @@ public sealed class Engine
         CREATE OR REPLACE FUNCTION tsql_isnull(text, text) RETURNS text AS 'SELECT coalesce($1, $2)' LANGUAGE sql IMMUTABLE;
         CREATE OR REPLACE FUNCTION tsql_isnull(text, numeric) RETURNS text AS 'SELECT coalesce($1, $2::text)' LANGUAGE sql IMMUTABLE;
         CREATE OR REPLACE FUNCTION tsql_isnull(text, int) RETURNS text AS 'SELECT coalesce($1, $2::text)' LANGUAGE sql IMMUTABLE;
+        CREATE OR REPLACE FUNCTION tsql_isnull(timestamp, text) RETURNS timestamp AS 'SELECT coalesce($1, CASE WHEN $2 = '''' THEN ''1900-01-01'' ELSE $2::timestamp END)' LANGUAGE sql IMMUTABLE;
         CREATE OR REPLACE FUNCTION tsql_concat(text, text) RETURNS text AS 'SELECT $1 || $2' LANGUAGE sql IMMUTABLE STRICT;
         DO $$ BEGIN
           CREATE OPERATOR + (LEFTARG = text, RIGHTARG = text, FUNCTION = tsql_concat);

@@ -53,7 +53,7 @@ namespace Tests
         [Fact]
         public void K1_a_bad_amount_rolls_the_close_back_and_returns_false()
         {
-            Assert.False(WithMsgBox(() => new CierreCaja().RealizarCierre(1, 7, 3, 1, "15/12/2026", Saldos((1, "mil")))));
+            Assert.False(new CierreCaja().RealizarCierre(1, 7, 3, 1, "15/12/2026", Saldos((1, "mil"))));
             Assert.Empty(Rows("SELECT NUMCIERRE FROM CAJACIERRE").Rows);
         }
 

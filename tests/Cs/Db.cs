@@ -14,6 +14,20 @@ namespace Tests
     /// <summary>Test rows and checks go through the same setting and SqlClient as the parts.</summary>
     public abstract class Db
     {
+        /// <summary>The parts show a MsgBox on their error paths; a thread closes each one, as a user would.</summary>
+        static Db()
+        {
+            new Thread(() =>
+            {
+                while (true)
+                {
+                    foreach (var f in Application.OpenForms.Cast<Form>().Where(f => f.GetType().Name == "MessageBoxForm").ToList())
+                        f.Invoke((Action)f.Close);
+                    Thread.Sleep(50);
+                }
+            }) { IsBackground = true }.Start();
+        }
+
         protected Db(params string[] tables)
         {
             Thread.CurrentThread.CurrentCulture = new CultureInfo("es-PY");
@@ -28,24 +42,6 @@ namespace Tests
                 for (int i = 0; i < values.Length; i++) cmd.Parameters.AddWithValue("@p" + i, values[i]);
                 return cmd.ExecuteNonQuery();
             }
-        }
-
-        /// <summary>Runs action while another thread closes the first MsgBox it raises.</summary>
-        protected static T WithMsgBox<T>(Func<T> action)
-        {
-            bool done = false;
-            var closer = new Thread(() =>
-            {
-                while (!done)
-                {
-                    foreach (var f in Application.OpenForms.Cast<Form>().Where(f => f.GetType().Name == "MessageBoxForm").ToList())
-                        f.Invoke((Action)f.Close);
-                    Thread.Sleep(50);
-                }
-            }) { IsBackground = true };
-            closer.Start();
-            try { return action(); }
-            finally { done = true; }
         }
 
         protected static DataTable Rows(string sql, params object[] values)

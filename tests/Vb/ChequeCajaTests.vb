@@ -47,7 +47,7 @@ Public Class ChequeCajaTests
         Dim c As New ChequeCaja
         Dim cabecera = Rows("SELECT CODCONFIRMACION, NUMCONFIRMACION, NUMCAJA FROM CONFIRMARCHEQUE WHERE CODCONFIRMACION = 10").Rows(0)
         Assert.Equal({10D, 2D, 1D}, cabecera.ItemArray)
-        Assert.Equal(2D, Rows("SELECT ULTIMO FROM DETPC").Rows(0)(0))
+        Assert.Equal(2D, CDec(Rows("SELECT ULTIMO FROM DETPC").Rows(0)(0)))
         Assert.Equal({1D, 1D}, Cheque("CHEQUERECIBIDO", "A1"))
         Assert.Equal({1D, 1D}, Cheque("CAJACHEQUESRECIBIDOS", "B2"))
         Assert.Equal("Confirmar Cheques", Rows("SELECT PROCESO FROM AUDITORIA").Rows(0)(0))
@@ -65,7 +65,7 @@ Public Class ChequeCajaTests
         Assert.True(Confirmar(Detalle(confirmarB2:=False)))
         Assert.Equal({0D, 0D}, Cheque("CAJACHEQUESRECIBIDOS", "B2"))
         Assert.Equal(1, Rows("SELECT NUMCHEQUE FROM CONFIRMARCHEQUEDETALLE").Rows.Count)
-        Assert.False(WithMsgBox(Function() Confirmar(Detalle(importeA1:="cien mil"))))
+        Assert.False(Confirmar(Detalle(importeA1:="cien mil")))
         Assert.Equal(1, Rows("SELECT CODCONFIRMACION FROM CONFIRMARCHEQUE").Rows.Count)
     End Sub
 
@@ -109,7 +109,7 @@ Public Class ChequeCajaTests
         Assert.Equal("COB", a1.Rows(0)("OBS"))
         Assert.Equal("30/12/2026", a1.Rows(0)("FECHAVCTO"))
         Assert.Equal("VEN", New ChequeCaja().DsRecorrerDetalleTransferenciaNUEVO("B2").Rows(0)("OBS"))
-        Dim detalle = WithMsgBox(Function() c.DsRecorrerDetalleConfirmacion(1))
+        Dim detalle = c.DsRecorrerDetalleConfirmacion(1)
         Assert.Equal(2, detalle.Rows.Count)
         Assert.DoesNotContain("COTIZACION1", detalle.Columns.Cast(Of DataColumn).Select(Function(col) col.ColumnName))
     End Sub

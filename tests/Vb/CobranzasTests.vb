@@ -77,7 +77,7 @@ Public Class CobranzasTests
     Public Sub C1_an_error_rolls_back_and_returns_zero()
         Dim formas = CobranzasTests.Formas()
         formas.Rows(1)("importe") = "noventa mil"
-        Assert.Equal(0L, WithMsgBox(Function() Insertar(formas)))
+        Assert.Equal(0L, Insertar(formas))
         Assert.Equal({100000D, 50000D}, Saldos())
         Assert.Equal(0, Rows("SELECT CODCOBRANZA FROM COBRANZAS").Rows.Count)
     End Sub
@@ -108,6 +108,144 @@ Public Class CobranzasTests
         Assert.Equal(2, facturas.Rows.Count)
         Dim cheques = c.DsCargarCheque(1, 1, 2, 1).Tables(0)
         Assert.Equal("CH-1", cheques.Rows(0)("NUMCHEQUE"))
+    End Sub
+
+    Private Shared Function Aplicar() As DataTable
+        Return Tabla("importe,CodMoneda,CodTipoCobro,cotizacion1,cotizacion2,cotizacion1hoy,cotizacion2hoy,cotizacion1recibohoy,cotizacion2recibohoy," &
+                     "CantidadDecimales,SaldoFC,DecimalMonedaPrincipal", {"150.000", 1, 1, "1", "1", "1", "1", "1", "1", 0, 150000, 0})
+    End Function
+
+    ''' <summary>An advance receipt of 150.000 without instalments, as Insertar leaves it.</summary>
+    Private Shared Function Anticipo() As Long
+        Return New Cobranzas().Insertar(3, 1, 1, 2, "001-2", "1", "16/12/2026", 0, 1, "1", "1", 4, 7,
+            Tabla("importe,CodMoneda,CodTipoCobro,cotizacion1,cotizacion2,importeMonedaPrincipal,DecimalMonedaPrincipal", {"150.000", 1, 1, "1", "1", 150000, 0}),
+            Vacia(), Vacia(), Vacia(), Vacia(), Vacia(), 0, 0, "16/12/2026")
+    End Function
+
+    <Fact>
+    Public Sub C2_Insertar_Recibo_records_a_numbered_receipt_and_moves_the_range()
+        Exec("DELETE FROM NUMERORECIBO")
+        Exec("INSERT INTO NUMERORECIBO (CODCOBRADOR, CODEMPRESA, CODCOMPROBANTE, RANGO1, RANGO2, ULTIMO) VALUES (7, 1, 2, 1, 500, 14)")
+        Dim codigo = New Cobranzas().Insertar_Recibo(3, 1, 1, 2, "15", "15", "0", "16/12/2026", 0, 1, "1", "1", 4, 7,
+            Tabla("importe,CodMoneda,CodTipoCobro,cotizacion1,cotizacion2,DecimalMonedaPrincipal", {"150.000", 1, 1, "1", "1", 0}),
+            Vacia(), Cuotas(), Cheques(), Vacia(), Vacia(), Vacia(), 0, 0, "16/12/2026", "150000", 0, 0)
+        Assert.Equal(1L, codigo)
+        Assert.Equal(15D, CDec(Rows("SELECT ULTIMO FROM NUMERORECIBO").Rows(0)(0)))
+        Assert.Equal({0D, 0D}, Saldos())
+        Assert.Equal(150000D, CDec(Rows("SELECT SALDORECIBO FROM COBRANZAS WHERE CODCOBRANZA = 1").Rows(0)(0)))
+        Assert.Equal(1, Rows("SELECT CODCOBRANZA FROM CAJAFACTURASCREDITO").Rows.Count)
+        Assert.Equal(1, Rows("SELECT CODCOBRANZA FROM CHEQUERECIBIDO").Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub C3_C6_Modificar_applies_an_advance_and_EliminarAplicacionRecibo_undoes_it()
+        Dim codigo = Anticipo()
+        Dim c As New Cobranzas
+        Assert.True(c.Modificar(codigo, 3, 1, 1, 2, "001-2", "1", "16/12/2026", 0, 1, "1", "1", 4, 7, Aplicar(), Cuotas(), Vacia(), Vacia(), Vacia(), Vacia(), 0, 0))
+        Assert.Equal({0D, 0D}, Saldos())
+        Assert.Equal(0D, CDec(Rows("SELECT SALDOCOBRO FROM COBRANZAS").Rows(0)(0)))
+        Dim aplicada = Rows("SELECT CODAPLICACION, IMPMONCOBRO FROM APLICACIONRECIBO ORDER BY CODVENTA, CODNUMCUOTA")
+        Assert.Equal({100000D, 50000D}, aplicada.Rows.Cast(Of DataRow).Select(Function(r) CDec(r(1))).ToArray())
+        Dim aplicados As New DataTable
+        aplicados.Load(c.ReciboAplicado_Facturas(codigo, 1))
+        Assert.Equal(2, aplicados.Rows.Count)
+        Dim devolver = Tabla("CodAplicada,Importe,CodPagare,Codventa,Cuota", {aplicada.Rows(0)(0), "100000", 0, 10, 1}, {aplicada.Rows(0)(0), "50000", 0, 10, 2})
+        Assert.True(New Cobranzas().EliminarAplicacionRecibo("1", devolver, 1))
+        Assert.Equal({100000D, 50000D}, Saldos())
+        Assert.Equal(0, Rows("SELECT CODAPLICACION FROM APLICACIONRECIBO").Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub C4_Modificar_Recibo_applies_a_numbered_receipt()
+        Dim codigo = Anticipo()
+        Assert.True(New Cobranzas().Modificar_Recibo(codigo, 3, 1, 1, 2, "001-2", "1", "16/12/2026", 0, 1, "1", "1", 4, 7, Aplicar(), Cuotas(),
+                                                    Vacia(), Vacia(), Vacia(), Vacia(), 0, 0))
+        Assert.Equal({0D, 0D}, Saldos())
+        Assert.Equal(2, Rows("SELECT CODAPLICACION FROM APLICACIONRECIBO").Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub C7_C8_a_receipt_is_voided_and_linked_with_its_audit_row()
+        Dim codigo = Insertar()
+        Dim c As New Cobranzas
+        Dim recibo = c.dtCobranzasAnular(codigo).Rows(0)
+        Assert.True(c.AnularComprobante(1, 2, recibo("NUMCOMPROBANTE"), "16/12/2026", 4, 7, 1, 1, "1", "1", 3, 1, 1, "150000", codigo))
+        Dim anulado = Rows("SELECT CODCOBROSANULADOS, NUMCOMPROBANTE, IMPORTERECIBO FROM COBROSANULADOS").Rows(0)
+        Assert.Equal({CDec(codigo), "001-1", 150000D}, anulado.ItemArray)
+        Dim segundo = Anticipo()
+        Assert.True(c.EnlaceRecibo(segundo, codigo, 1, 2, 1, "001-2", 1, "16/12/2026", 3))
+        Assert.Equal(1D, CDec(Rows("SELECT VUELTOCHE FROM COBRANZAS WHERE CODCOBRANZA = @p0", codigo).Rows(0)(0)))
+        Assert.Equal(CDec(codigo), CDec(Rows("SELECT CODCOBRANZA_REF FROM COBRANZAS WHERE CODCOBRANZA = @p0", segundo).Rows(0)(0)))
+        Dim auditoria = Rows("SELECT PROCESO, SUCURSAL, MONEDA FROM AUDITORIA").Rows(0)
+        Assert.Equal({"Enlace de Recibo", "Central", "Guaraníes"}, auditoria.ItemArray)
+    End Sub
+
+    <Fact>
+    Public Sub C9_anular_voids_the_sale_returns_stock_and_drops_its_instalments()
+        Exec("INSERT INTO PRODUCTOSUCURSAL (CODSUCURSAL, CODPRODUCTO, CANTIDAD) VALUES (1, 8, 3)")
+        Assert.True(New Cobranzas().anular(10, 1, Tabla("Codproducto,cantidad", {8, "2,5"}), Tabla("x", {1})))
+        Assert.Equal(5.5D, CDec(Rows("SELECT CANTIDAD FROM PRODUCTOSUCURSAL").Rows(0)(0)))
+        Assert.Equal(1D, CDec(Rows("SELECT ESTADO FROM VENTAS").Rows(0)(0)))
+        Assert.Empty(Saldos())
+    End Sub
+
+    <Fact>
+    Public Sub C11_C12_a_promissory_note_payment_and_the_other_methods_are_read_back()
+        Exec("INSERT INTO PAGARE (CODPAGARE, CODEMPRESA, NUMPAGARE, CODCLIENTE, CODMONEDA, COTIZACION1, COTIZACION2, IMPORTE, SALDOPAGARE, FECHAEMISION) " &
+             "VALUES (20, 1, 'P-20', 4, 1, 1, 1, 80000, 80000, '01/12/2026')")
+        Exec("INSERT INTO PAGARECUOTAS (CODPAGARE, NUMEROCUOTA, IMPORTE, SALDO, FECVENCIMIENTO) VALUES (20, 1, 80000, 80000, '20/12/2026')")
+        Exec("INSERT INTO TIPOTARJETA (CODTARJETA, NUMTIPOTARJE, DESTARJETA) VALUES (6, 'V', 'Visa')")
+        Dim nota = Tabla("CODMONEDA,COTIZACIONDEBITO,Importe,SALDOMONEDAPRINCIPAL,CUOTA,CotizacionDia,CantidadDecimales,Codventa,CodPagare",
+                         {1, 1, 80000, 80000, 1, 1, 0, 0, 20})
+        Dim formas = Tabla("importe,CodMoneda,CodTipoCobro,cotizacion1,cotizacion2,importeMonedaPrincipal,DecimalMonedaPrincipal", {"80.000", 1, 1, "1", "1", 80000, 0})
+        Dim tarjetas = Tabla("codmoneda,codTipoFP,codTarjeta,importe,numeroTarjeta,cotizacion1,cotizacion2", {1, 1, 6, "10.000", "4111", "1", "1"})
+        Dim notas = Tabla("codmoneda,codTipoFP,codTipCom,importe,NroCredito,cotizacion1,cotizacion2", {1, 1, 1, "5.000", "NC-1", "1", "1"})
+        Dim definidos = Tabla("codmoneda,codTipoFP,importe,DesDefinido,cotizacion1,cotizacion2", {1, 1, "1.000", "Canje", "1", "1"})
+        Dim c As New Cobranzas
+        Dim codigo = c.Insertar(3, 1, 1, 2, "001-3", "1", "16/12/2026", 0, 1, "1", "1", 4, 7, formas, nota, Vacia(), tarjetas, notas, definidos, 0, 0, "16/12/2026")
+        Assert.Equal(0D, CDec(Rows("SELECT SALDOPAGARE FROM PAGARE").Rows(0)(0)))
+        Dim pagare As New DataTable
+        pagare.Load(c.Cobranzas_PagareAfectado(codigo, 1))
+        Assert.Equal(1, pagare.Rows.Count)
+        Assert.Equal("4111", c.DsCargarTarjeta(codigo, 1, 1, 1).Tables(0).Rows(0)("NUMTARJETA"))
+        Assert.Equal("NC-1", c.DsCargarNCredito(codigo, 1, 1, 1).Tables(0).Rows(0)("NUMNOTACREDITO"))
+        Assert.Equal("Canje", c.DsCargarDefinido(codigo, 1, 1, 1).Tables(0).Rows(0)("DESDEFINIDO"))
+        Dim aplicados As New DataTable
+        aplicados.Load(c.ReciboAplicado_Pagare(codigo, 1))
+        Assert.Equal(0, aplicados.Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub C13_a_receipts_retentions()
+        Exec("INSERT INTO COBRORETENCION (CODCOMPRARETEN, CODEMPRESA, NUMCOMPRARETEN, FECHA, IMPORTE, RUCCI, RESPONSABLE, CONCEPTO, BASE, MONTO) " &
+             "VALUES (30, 1, 'R-30', '16/12/2026', 9000, '80012345-6', 'Gómez', 'IVA', 90000, 9000)")
+        Exec("INSERT INTO COBROTIPORETEN (CODCOMPRARETEN, CODEMPRESA, CODTIPORETEN, PORCENTAJE, IMPORTE) VALUES (30, 1, 1, 10, 9000)")
+        Exec("DELETE FROM COBRORETEN")
+        Exec("DELETE FROM TIPORETENCION")
+        Exec("INSERT INTO COBRORETEN (CODCOMPRARETEN, CODCOBRANZA, CODMONEDA, CODFORCOBRO) VALUES (30, 1, 1, 5)")
+        Exec("INSERT INTO TIPORETENCION (CODTIPORETEN, NUMTIPORETEN, DESTIPORETEN) VALUES (1, 'IVA', 'Retención de IVA')")
+        Dim c As New Cobranzas
+        Dim recibo = c.DsRecorrerCodigoReten(1, 1).Tables(0).Rows(0)
+        Assert.Equal("R-30", recibo("NUMCOMPRARETEN"))
+        Assert.Equal(5D, CDec(recibo("CODFORCOBRO")))
+        Dim retencion = c.DsRecorrerRetencion(30, 1).Tables(0).Rows(0)
+        Assert.Equal("Retención de IVA", retencion("DESTIPORETEN"))
+        Assert.Equal(9000D, CDec(retencion("IMPORTE")))
+    End Sub
+
+    <Fact>
+    Public Sub C14_what_a_customer_owes()
+        Dim c As New Cobranzas
+        Assert.Equal(1, c.Ventas_Debitos(10, 1).Tables(0).Rows.Count)
+        Assert.Equal(2, c.Ventas_Debitos_Cuotas("FC.CODVENTA = 10", 1).Tables(0).Rows.Count)
+        Exec("INSERT INTO PAGARE (CODPAGARE, CODEMPRESA, NUMPAGARE, CODCLIENTE, CODMONEDA, COTIZACION1, COTIZACION2, IMPORTE, SALDOPAGARE, FECHAEMISION) " &
+             "VALUES (20, 1, 'P-20', 4, 1, 1, 1, 80000, 80000, '01/12/2026')")
+        Exec("INSERT INTO PAGARECUOTAS (CODPAGARE, NUMEROCUOTA, IMPORTE, SALDO, FECVENCIMIENTO) VALUES (20, 1, 80000, 80000, '20/12/2026')")
+        Assert.Equal(1, c.Pagares(20, 1).Tables(0).Rows.Count)
+        Assert.Equal(1, c.PAGARE_CUOTAS(20, 1, 1).Tables(0).Rows.Count)
+        Dim debitos As New DataTable
+        debitos.Load(c.Debitos_Cliente(4, 1, 1))
+        Assert.True(debitos.Rows.Count >= 2)
     End Sub
 
 End Class

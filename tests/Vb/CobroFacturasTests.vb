@@ -69,7 +69,7 @@ Public Class CobroFacturasTests
 
     <Fact>
     Public Sub F1_a_bad_amount_rolls_back_everything_and_returns_False()
-        Assert.False(WithMsgBox(Function() Cobrar("cincuenta")))
+        Assert.False(Cobrar("cincuenta"))
         Assert.Equal(0, Rows("SELECT CODINGRESO FROM CAJAINGRESOS").Rows.Count)
         Assert.Equal(0, Rows("SELECT CODVENTA FROM CAJAFACTURASCOBRADAS").Rows.Count)
     End Sub

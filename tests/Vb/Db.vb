@@ -6,6 +6,20 @@ Imports System.Threading
 ''' <summary>Test rows and checks go through the same setting and SqlClient as the parts.</summary>
 Public MustInherit Class Db
 
+    ''' <summary>The parts show a MsgBox on their error paths; a thread closes each one, as a user would.</summary>
+    Shared Sub New()
+        Dim closer As New Thread(Sub()
+                                     While True
+                                         For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
+                                             If f.GetType().Name = "MessageBoxForm" Then f.Invoke(Sub() f.Close())
+                                         Next
+                                         Thread.Sleep(50)
+                                     End While
+                                 End Sub)
+        closer.IsBackground = True
+        closer.Start()
+    End Sub
+
     Protected Sub New(ParamArray tablas() As String)
         Thread.CurrentThread.CurrentCulture = New CultureInfo("es-PY")
         For Each t In tablas
@@ -31,26 +45,6 @@ Public MustInherit Class Db
             da.Fill(t)
             Return t
         End Using
-    End Function
-
-    ''' <summary>Runs action while another thread closes the first MsgBox it raises.</summary>
-    Protected Shared Function WithMsgBox(Of T)(action As Func(Of T)) As T
-        Dim done As Boolean = False
-        Dim closer As New Thread(Sub()
-                                     While Not done
-                                         For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
-                                             If f.GetType().Name = "MessageBoxForm" Then f.Invoke(Sub() f.Close())
-                                         Next
-                                         Thread.Sleep(50)
-                                     End While
-                                 End Sub)
-        closer.IsBackground = True
-        closer.Start()
-        Try
-            Return action()
-        Finally
-            done = True
-        End Try
     End Function
 
 End Class
