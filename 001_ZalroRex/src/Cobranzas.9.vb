@@ -132,7 +132,7 @@ Partial Public Class Cobranzas
                             End If
                         End If
                         'ARREGLO PARA QUE NO SE REPITA LA FILA SI EL COBRO TIENE 2 MONEDAS
-                        If Filafactura = DetFactura.Rows.Count Then
+                        If y > 0 And AcumuladorFactura = 0 And Filafactura = DetFactura.Rows.Count - 1 Then
                             Exit For
                         End If
                         ' Filafactura keeps the row reached, so the next payment form resumes from

@@ -165,6 +165,18 @@ Public Class CobranzasTests
     End Sub
 
     <Fact>
+    Public Sub C4_a_second_payment_form_does_not_pay_the_last_instalment_again()
+        Dim codigo = Anticipo()
+        Exec("INSERT INTO COBRANZAS (CODCOBRANZA, MON_CODMONEDA, CODFORCOBRO, CODEMPRESA, IMPORTECOBRO, SALDOCOBRO) VALUES (1, 1, 2, 1, 90000, 90000)")
+        Dim formas = Aplicar()
+        formas.Rows.Add("90.000", 1, 2, "1", "1", "1", "1", "1", "1", 0, 90000, 0)
+        Assert.True(New Cobranzas().Modificar_Recibo(codigo, 3, 1, 1, 2, "001-2", "1", "16/12/2026", 0, 1, "1", "1", 4, 7, formas, Cuotas(),
+                                                    Vacia(), Vacia(), Vacia(), Vacia(), 0, 0))
+        Dim saldos = Rows("SELECT SALDOCOBRO FROM COBRANZAS ORDER BY CODFORCOBRO").Rows.Cast(Of DataRow).Select(Function(r) CDec(r(0))).ToArray()
+        Assert.Equal({0D, 90000D}, saldos)
+    End Sub
+
+    <Fact>
     Public Sub C7_C8_a_receipt_is_voided_and_linked_with_its_audit_row()
         Dim codigo = Insertar()
         Dim c As New Cobranzas
