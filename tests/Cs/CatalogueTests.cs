@@ -141,6 +141,22 @@ namespace Tests
         }
     }
 
+    public class ErrorPathTests : Db
+    {
+        public ErrorPathTests() : base("SUCURSAL", "LIBRADOR", "TIPOFORMACOBRO") { }
+
+        [Fact]
+        public void Eliminar_and_Modificar_return_false_when_the_database_refuses_them()
+        {
+            Assert.False(new Sucursal().Eliminar("uno"));
+            Assert.False(new Librador().Eliminar("uno"));
+            Assert.False(new formaCobro().Eliminar("uno"));
+            new Sucursal().Insertar("01", "Central", "Palma", "1", "", 3, "1");
+            Assert.False(new Sucursal().Modificar(1, "01", "Central", "Palma", "zona uno", "", 3, 1));
+            Assert.Equal("1", Rows("SELECT CODZONA FROM SUCURSAL").Rows[0][0].ToString());
+        }
+    }
+
     public class DetNumeroReciboTests : Db
     {
         public DetNumeroReciboTests() : base("NUMERORECIBO", "TIPOCOMPROBANTE", "COBRADOR") { }

@@ -22,17 +22,6 @@ Public Class CobranzasTests
              "(10, 1, 1, 100000, 100000, '15/12/2026'), (10, 1, 2, 50000, 50000, '15/01/2027')")
     End Sub
 
-    Friend Shared Function Tabla(columnas As String, ParamArray filas()() As Object) As DataTable
-        Dim t As New DataTable
-        For Each c In columnas.Split(","c)
-            t.Columns.Add(c)
-        Next
-        For Each f In filas
-            t.Rows.Add(f)
-        Next
-        Return t
-    End Function
-
     Private Shared Function Formas() As DataTable
         Return Tabla("importe,CodMoneda,CodTipoCobro,cotizacion1,cotizacion2,importeMonedaPrincipal,DecimalMonedaPrincipal",
                      {"60.000", 1, 1, "1", "1", 60000, 0}, {"90.000", 1, 2, "1", "1", 90000, 0})

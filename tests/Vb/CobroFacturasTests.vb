@@ -20,17 +20,6 @@ Public Class CobroFacturasTests
         Exec("INSERT INTO TIPOTARJETA (CODTARJETA, NUMTIPOTARJE, DESTARJETA) VALUES (6, 'V', 'Visa')")
     End Sub
 
-    Private Shared Function Tabla(columnas As String, ParamArray filas()() As Object) As DataTable
-        Dim t As New DataTable
-        For Each c In columnas.Split(","c)
-            t.Columns.Add(c)
-        Next
-        For Each f In filas
-            t.Rows.Add(f)
-        Next
-        Return t
-    End Function
-
     Private Shared Function Cobrar(Optional importeCheque As String = "50.000,00") As Boolean
         Dim formas = Tabla("Linea,CodForCobro,CodMoneda,Cotizacion1,Cotizacion2,ImporteFormaCobro",
                            {1, 1, 1, "1", "1", "100.000,00"}, {2, 2, 1, "1", "1", importeCheque}, {3, 3, 1, "1", "1", "50.000,00"})

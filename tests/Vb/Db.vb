@@ -36,6 +36,18 @@ Public MustInherit Class Db
         End Using
     End Function
 
+    ''' <summary>A table of text columns with the given rows, as the parts' callers build them.</summary>
+    Protected Shared Function Tabla(columnas As String, ParamArray filas()() As Object) As DataTable
+        Dim t As New DataTable
+        For Each c In columnas.Split(","c)
+            t.Columns.Add(c)
+        Next
+        For Each f In filas
+            t.Rows.Add(f)
+        Next
+        Return t
+    End Function
+
     Protected Shared Function Rows(sql As String, ParamArray valores() As Object) As DataTable
         Using cnn = New BD.ABD().Abrir(), da As New SqlDataAdapter(sql, cnn)
             For i = 0 To valores.Length - 1
