@@ -49,7 +49,14 @@ Module Ejemplo
         numeroRecibo.Insertar(empresa, 1, "7", 4, 1, 500, 0, 1)
         Console.WriteLine("== Rango de recibos del cobrador 7: " & numeroRecibo.ExisteDetRec(7, empresa, 4))
 
-        Mostrar("Cierres: cotizaciones", Leer(New LanteBex.CierreCaja().RecorrerCotizacion(empresa)))
+        Dim saldos As New DataTable
+        For Each c In {"CodMoneda", "Cotizacion1", "Cotizacion2", "Importe"}
+            saldos.Columns.Add(c)
+        Next
+        saldos.Rows.Add(1, "1", "1", "1.500.000")
+        Dim cierre As New LanteBex.CierreCaja
+        cierre.RealizarCierre(1, 1, 1, empresa, Today.ToString("dd/MM/yyyy"), saldos)
+        Console.WriteLine("== Caja 1 cerrada hoy: " & cierre.VerificarCierreFecha(1, empresa, Today.ToString("dd/MM/yyyy"), "="))
         Mostrar("Cobro de facturas: ingresos de la caja 1", New SentCobroFacturas.CobroFacturas().DsRecorrerCodigo(1, empresa).Tables(0))
         Mostrar("Cobranzas por cobrador", Leer(New SentCobranzaCobrador.CobranzaCobrador().RecorrerCobranzas(empresa, "0", Today.ToShortDateString, Today.AddDays(-60).ToShortDateString)))
         Mostrar("Cheques: confirmaciones", New SentChequeCaja.ChequeCaja().DsRecorrerCodigoConfirmacion(empresa).Tables(0))

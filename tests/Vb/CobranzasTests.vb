@@ -246,7 +246,8 @@ Public Class CobranzasTests
         Assert.Equal(1, c.PAGARE_CUOTAS(20, 1, 1).Tables(0).Rows.Count)
         Dim debitos As New DataTable
         debitos.Load(c.Debitos_Cliente(4, 1, 1))
-        Assert.True(debitos.Rows.Count >= 2)
+        Assert.Equal({"D", "D", "P"}, debitos.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("DEBITO"))).OrderBy(Function(d) d).ToArray())
+        Assert.Equal(New Date(2027, 1, 15), debitos.Rows.Cast(Of DataRow).Max(Function(r) CDate(r("FECHA"))))
     End Sub
 
 End Class
