@@ -362,7 +362,7 @@ public sealed class Engine
                     var n = t[i + 1].Text == "(" ? Translate(t.GetRange(i + 2, Close(t, i + 1) - i - 2)) : t[i + 1].Text;
                     int skip = t[i + 1].Text == "(" ? Close(t, i + 1) : i + 1;
                     int end = ScopeEnd(t, i);
-                    limits[end] = limits.TryGetValue(end, out var other) ? other : n;
+                    limits.TryAdd(end, n);
                     i = skip;
                     continue;
                 }

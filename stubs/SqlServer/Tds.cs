@@ -228,9 +228,7 @@ public sealed class TdsSession
         }
         if (!proc.Equals("sp_executesql", StringComparison.OrdinalIgnoreCase))
         {
-            Error($"Could not find stored procedure '{proc}'.");
-            Done(0xFD, 0x02, 0, null);
-            Flush();
+            Fail($"Could not find stored procedure '{proc}'.", true);
             return;
         }
         var parameters = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
@@ -238,10 +236,7 @@ public sealed class TdsSession
         {
             if (value is Missing)
             {
-                Error($"The parameterized query '({values[1].value})' expects the parameter '{name}', which was not supplied.");
-                B(0x79); U32(0);
-                Done(0xFE, 0x02, 0, null);
-                Flush();
+                Fail($"The parameterized query '({values[1].value})' expects the parameter '{name}', which was not supplied.", true);
                 return;
             }
             parameters[name.StartsWith('@') ? name : "@" + name] = value;
@@ -261,13 +256,20 @@ public sealed class TdsSession
                 Done(0xFE, 0, 0xE0, null);
             }
             else Done(0xFD, 0, 0, null);
+            Flush();
         }
         catch (Exception ex) when (ex is PostgresException or EngineException or InvalidCastException or FormatException or OverflowException)
         {
-            Error(ex is PostgresException pe ? pe.MessageText : ex.Message);
-            if (rpc) { B(0x79); U32(0); }
-            Done(rpc ? (byte)0xFE : (byte)0xFD, 0x02, 0, null);
+            Fail(ex is PostgresException pe ? pe.MessageText : ex.Message, rpc);
         }
+    }
+
+    /// <summary>Ends the request with an ERROR token, so SqlClient raises a SqlException.</summary>
+    void Fail(string message, bool rpc)
+    {
+        Error(message);
+        if (rpc) { B(0x79); U32(0); }
+        Done(rpc ? (byte)0xFE : (byte)0xFD, 0x02, 0, null);
         Flush();
     }
 
@@ -299,13 +301,12 @@ public sealed class TdsSession
                     throw new EngineException($"Transaction request {request} is not served.");
             }
             Done(0xFD, 0, 0, null);
+            Flush();
         }
         catch (Exception ex) when (ex is PostgresException or EngineException)
         {
-            Error(ex is PostgresException pe ? pe.MessageText : ex.Message);
-            Done(0xFD, 0x02, 0, null);
+            Fail(ex is PostgresException pe ? pe.MessageText : ex.Message, false);
         }
-        Flush();
     }
 
     // ---- results ----
