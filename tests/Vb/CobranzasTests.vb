@@ -111,6 +111,18 @@ Public Class CobranzasTests
             Vacia(), Vacia(), Vacia(), Vacia(), Vacia(), 0, 0, "16/12/2026")
     End Function
 
+    Private Shared Function ModificarRecibo(codigo As Long, formas As DataTable) As Boolean
+        Return New Cobranzas().Modificar_Recibo(codigo, 3, 1, 1, 2, "001-2", "1", "16/12/2026", 0, 1, "1", "1", 4, 7, formas, Cuotas(),
+                                                Vacia(), Vacia(), Vacia(), Vacia(), 0, 0)
+    End Function
+
+    ''' <summary>Promissory note 20 of customer 4: one instalment of 80.000.</summary>
+    Private Shared Sub InsertarPagare()
+        Exec("INSERT INTO PAGARE (CODPAGARE, CODEMPRESA, NUMPAGARE, CODCLIENTE, CODMONEDA, COTIZACION1, COTIZACION2, IMPORTE, SALDOPAGARE, FECHAEMISION) " &
+             "VALUES (20, 1, 'P-20', 4, 1, 1, 1, 80000, 80000, '01/12/2026')")
+        Exec("INSERT INTO PAGARECUOTAS (CODPAGARE, NUMEROCUOTA, IMPORTE, SALDO, FECVENCIMIENTO) VALUES (20, 1, 80000, 80000, '20/12/2026')")
+    End Sub
+
     <Fact>
     Public Sub C2_Insertar_Recibo_records_a_numbered_receipt_and_moves_the_range()
         Exec("DELETE FROM NUMERORECIBO")
@@ -147,8 +159,7 @@ Public Class CobranzasTests
     <Fact>
     Public Sub C4_Modificar_Recibo_applies_a_numbered_receipt()
         Dim codigo = Anticipo()
-        Assert.True(New Cobranzas().Modificar_Recibo(codigo, 3, 1, 1, 2, "001-2", "1", "16/12/2026", 0, 1, "1", "1", 4, 7, Aplicar(), Cuotas(),
-                                                    Vacia(), Vacia(), Vacia(), Vacia(), 0, 0))
+        Assert.True(ModificarRecibo(codigo, Aplicar()))
         Assert.Equal({0D, 0D}, Saldos())
         Assert.Equal(2, Rows("SELECT CODAPLICACION FROM APLICACIONRECIBO").Rows.Count)
     End Sub
@@ -159,8 +170,7 @@ Public Class CobranzasTests
         Exec("INSERT INTO COBRANZAS (CODCOBRANZA, MON_CODMONEDA, CODFORCOBRO, CODEMPRESA, IMPORTECOBRO, SALDOCOBRO) VALUES (1, 1, 2, 1, 90000, 90000)")
         Dim formas = Aplicar()
         formas.Rows.Add("90.000", 1, 2, "1", "1", "1", "1", "1", "1", 0, 90000, 0)
-        Assert.True(New Cobranzas().Modificar_Recibo(codigo, 3, 1, 1, 2, "001-2", "1", "16/12/2026", 0, 1, "1", "1", 4, 7, formas, Cuotas(),
-                                                    Vacia(), Vacia(), Vacia(), Vacia(), 0, 0))
+        Assert.True(ModificarRecibo(codigo, formas))
         Dim saldos = Rows("SELECT SALDOCOBRO FROM COBRANZAS ORDER BY CODFORCOBRO").Rows.Cast(Of DataRow).Select(Function(r) CDec(r(0))).ToArray()
         Assert.Equal({0D, 90000D}, saldos)
     End Sub
@@ -192,9 +202,7 @@ Public Class CobranzasTests
 
     <Fact>
     Public Sub C11_C12_a_promissory_note_payment_and_the_other_methods_are_read_back()
-        Exec("INSERT INTO PAGARE (CODPAGARE, CODEMPRESA, NUMPAGARE, CODCLIENTE, CODMONEDA, COTIZACION1, COTIZACION2, IMPORTE, SALDOPAGARE, FECHAEMISION) " &
-             "VALUES (20, 1, 'P-20', 4, 1, 1, 1, 80000, 80000, '01/12/2026')")
-        Exec("INSERT INTO PAGARECUOTAS (CODPAGARE, NUMEROCUOTA, IMPORTE, SALDO, FECVENCIMIENTO) VALUES (20, 1, 80000, 80000, '20/12/2026')")
+        InsertarPagare()
         Exec("INSERT INTO TIPOTARJETA (CODTARJETA, NUMTIPOTARJE, DESTARJETA) VALUES (6, 'V', 'Visa')")
         Dim nota = Tabla("CODMONEDA,COTIZACIONDEBITO,Importe,SALDOMONEDAPRINCIPAL,CUOTA,CotizacionDia,CantidadDecimales,Codventa,CodPagare",
                          {1, 1, 80000, 80000, 1, 1, 0, 0, 20})
@@ -239,9 +247,7 @@ Public Class CobranzasTests
         Dim c As New Cobranzas
         Assert.Equal(1, c.Ventas_Debitos(10, 1).Tables(0).Rows.Count)
         Assert.Equal(2, c.Ventas_Debitos_Cuotas("FC.CODVENTA = 10", 1).Tables(0).Rows.Count)
-        Exec("INSERT INTO PAGARE (CODPAGARE, CODEMPRESA, NUMPAGARE, CODCLIENTE, CODMONEDA, COTIZACION1, COTIZACION2, IMPORTE, SALDOPAGARE, FECHAEMISION) " &
-             "VALUES (20, 1, 'P-20', 4, 1, 1, 1, 80000, 80000, '01/12/2026')")
-        Exec("INSERT INTO PAGARECUOTAS (CODPAGARE, NUMEROCUOTA, IMPORTE, SALDO, FECVENCIMIENTO) VALUES (20, 1, 80000, 80000, '20/12/2026')")
+        InsertarPagare()
         Assert.Equal(1, c.Pagares(20, 1).Tables(0).Rows.Count)
         Assert.Equal(1, c.PAGARE_CUOTAS(20, 1, 1).Tables(0).Rows.Count)
         Dim debitos As New DataTable
