@@ -164,14 +164,15 @@ namespace SentTipoEgreso
 
 			try {
 				sql = "";
-				// Rows are matched by the type number, not by its generated key, so every row
-				// sharing that number is updated.
-				sql = "UPDATE TIPOEGRESO SET   DESTIPOEGRESO = @DesTipoEgreso, CODPLANCUENTA = @CodPlanCuenta, PRIORIDAD = @Prioridad, FECGRA = GETDATE ()  WHERE NumTIPOEGRESO = @NumTipoEgreso ";
+				// Rows are matched by the type number within the given company, not by its
+				// generated key.
+				sql = "UPDATE TIPOEGRESO SET   DESTIPOEGRESO = @DesTipoEgreso, CODPLANCUENTA = @CodPlanCuenta, PRIORIDAD = @Prioridad, FECGRA = GETDATE ()  WHERE NumTIPOEGRESO = @NumTipoEgreso AND CODEMPRESA = @CodEmpresa ";
 				cmdAux.CommandText = sql;
 				cmdAux.Parameters.AddWithValue("@DesTipoEgreso", (object)DesTipoEgreso ?? DBNull.Value);
 				cmdAux.Parameters.AddWithValue("@CodPlanCuenta", codPlanCuenta == "NULL" ? (object)DBNull.Value : codPlanCuenta);
 				cmdAux.Parameters.AddWithValue("@Prioridad", (object)prioridad ?? DBNull.Value);
 				cmdAux.Parameters.AddWithValue("@NumTipoEgreso", (object)NumTipoEgreso ?? DBNull.Value);
+				cmdAux.Parameters.AddWithValue("@CodEmpresa", CodigoEmpresa);
 				cmdAux.ExecuteNonQuery();
 				myTrans.Commit();
 				Modificar = true;

@@ -48,9 +48,8 @@ namespace SentLibrador
             if (codLibrador == 0) codLibrador = 1;
 
             String  Tel;
-            // An empty or null phone is stored as the four-letter text "NULL", not as a database
-            // null. The lookup's ISNULL therefore only blanks rows whose phone column really holds
-            // a null.
+            // An empty or null phone becomes the marker "NULL", which the parameter below turns
+            // into a database null, so the lookup's ISNULL reads it back as an empty phone.
             if (string.IsNullOrEmpty(Telefono)) Tel = "NULL";
             else Tel = Telefono;
 
@@ -71,7 +70,7 @@ namespace SentLibrador
                 cmd.Parameters.AddWithValue("@numLibrador", numLibrador ?? "");
                 cmd.Parameters.AddWithValue("@desLibrador", desLibrador ?? "");
                 cmd.Parameters.AddWithValue("@fecgra", strFecha);
-                cmd.Parameters.AddWithValue("@telefono", Tel);
+                cmd.Parameters.AddWithValue("@telefono", Tel == "NULL" ? (object)DBNull.Value : Tel);
                 cmd.ExecuteNonQuery();
             }
             finally
@@ -129,7 +128,7 @@ namespace SentLibrador
             strFecha = Convert.ToString(b);
 
             String Telf;
-            // Uses the same "NULL" text rule as Insertar, so an edited drawer with no phone
+            // Uses the same "NULL" marker rule as Insertar, so an edited drawer with no phone
             // matches a newly added one.
             if (string.IsNullOrEmpty(telefono)) Telf = "NULL";
             else Telf = telefono;
@@ -142,7 +141,7 @@ namespace SentLibrador
                 cmd.Parameters.AddWithValue("@codUsuario", Convert.ToString(codUsuario));
                 cmd.Parameters.AddWithValue("@desLibrador", desLibrador ?? "");
                 cmd.Parameters.AddWithValue("@fecgra", strFecha);
-                cmd.Parameters.AddWithValue("@telefono", Telf);
+                cmd.Parameters.AddWithValue("@telefono", Telf == "NULL" ? (object)DBNull.Value : Telf);
                 cmd.Parameters.AddWithValue("@codLibrador", Convert.ToString(codLibrador));
                 cmd.ExecuteNonQuery();
             }

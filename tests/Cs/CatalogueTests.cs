@@ -41,12 +41,16 @@ namespace Tests
         }
 
         [Fact]
-        public void T2_T3_Modificar_by_number_and_Eliminar()
+        public void T2_T3_Modificar_by_number_within_the_company_and_Eliminar()
         {
             var t = new TipoEgreso();
             t.Insertar("E1", "Luz", "0", "0", 3, 1);
+            t.Insertar("E1", "Luz (empresa 2)", "0", "0", 3, 2);
             Assert.True(t.Modificar("E1", "Luz y fuerza", "0", "1", 1, 3));
             Assert.Equal("Luz y fuerza", Read(1)["DESTIPOEGRESO"]);
+            var other = t.DsRecorrerDescripcion(2, 2).Tables[0].Rows[0];
+            Assert.Equal("Luz (empresa 2)", other["DESTIPOEGRESO"]);
+            Assert.Equal("0", other["PRIORIDAD"]);
             Assert.True(t.Eliminar(1));
             Assert.Empty(t.DsRecorrerCodigo(1).Tables[0].Rows);
         }
@@ -132,10 +136,11 @@ namespace Tests
             Assert.Equal(1, l.Insertar(0, 3, "1", "01", "Juan Pérez", "0981 123"));
             Assert.Equal(2, l.Insertar(0, 3, "1", "02", "Ana Díaz", ""));
             Assert.Equal(2, l.DsRecorrerCodigo(1).Tables[0].Rows.Count);
-            Assert.Equal("NULL", l.DsRecorrerDescripcion(2, 1).Tables[0].Rows[0]["TELEFONO"]);
-            Assert.True(l.Modificar(1, 3, "01", "Juan P. Pérez", "0981 999"));
+            Assert.Equal("", l.DsRecorrerDescripcion(2, 1).Tables[0].Rows[0]["TELEFONO"]);
+            Assert.True(l.Modificar(1, 3, "01", "Juan P. Pérez", ""));
             var row = l.DsRecorrerDescripcion(1, 1).Tables[0].Rows[0];
             Assert.Equal("Juan P. Pérez", row["DESLIBRADOR"]);
+            Assert.Equal("", row["TELEFONO"]);
             Assert.True(l.Eliminar("2"));
             Assert.Single(l.DsRecorrerCodigo(1).Tables[0].Rows);
         }

@@ -5,7 +5,10 @@ namespace Tests
 {
     public class CiudadTests : Db
     {
-        public CiudadTests() : base("CIUDAD", "DEPARTAMENTO") { }
+        public CiudadTests() : base("CIUDAD", "DEPARTAMENTO")
+        {
+            Exec("INSERT INTO DEPARTAMENTO (CODDEPARTAMENTO, CODEMPRESA, CODPAIS, NUMDEPARTAMENTO, DESDEPARTAMENTO) VALUES (7, 1, 1, '07', 'Central')");
+        }
 
         [Fact]
         public void Z1_Insertar_numbers_from_one_and_stores_the_date_text()
@@ -16,6 +19,57 @@ namespace Tests
             var t = Rows("SELECT DESCIUDAD, FECGRA FROM CIUDAD WHERE CODCIUDAD = 1");
             Assert.Equal("Asunción", t.Rows[0]["DESCIUDAD"]);
             Assert.Equal(System.DateTime.Today, ((System.DateTime)t.Rows[0]["FECGRA"]).Date);
+        }
+
+        [Fact]
+        public void Z2_Eliminar_deletes_only_that_city()
+        {
+            var c = new Ciudad();
+            c.Insertar(0, 3, "1", "01", "Asunción", "7");
+            c.Insertar(0, 3, "1", "02", "Luque", "7");
+            Assert.True(c.Eliminar("1"));
+            var left = Rows("SELECT CODCIUDAD FROM CIUDAD");
+            Assert.Single(left.Rows);
+            Assert.Equal(2m, left.Rows[0][0]);
+        }
+
+        [Fact]
+        public void Z3_Modificar_changes_name_and_department()
+        {
+            var c = new Ciudad();
+            c.Insertar(0, 3, "1", "01", "Asunción", "7");
+            Assert.True(c.Modificar(1, 4, "01", "Asunción Capital", "8"));
+            var row = Rows("SELECT DESCIUDAD, CODDEPARTAMENTO, CODUSUARIO FROM CIUDAD").Rows[0];
+            Assert.Equal("Asunción Capital", row["DESCIUDAD"]);
+            Assert.Equal(8m, row["CODDEPARTAMENTO"]);
+            Assert.Equal(4m, row["CODUSUARIO"]);
+        }
+
+        [Fact]
+        public void Z4_step_through_a_company_cities_with_their_department()
+        {
+            var c = new Ciudad();
+            c.Insertar(0, 3, "1", "01", "Asunción", "7");
+            c.Insertar(0, 3, "2", "02", "Encarnación", "9");
+            var codes = c.DsRecorrerCodigo(1).Tables[0];
+            Assert.Single(codes.Rows);
+            Assert.Equal(1m, codes.Rows[0]["CODCIUDAD"]);
+            var row = c.DsRecorrerDescripcion(1, 1).Tables[0].Rows[0];
+            Assert.Equal("07", row["NUMDEPARTAMENTO"]);
+            Assert.Equal("Asunción", row["DESCIUDAD"]);
+        }
+
+        [Fact]
+        public void Z5_CargarCiudad_lists_only_that_department_cities()
+        {
+            var c = new Ciudad();
+            Exec("INSERT INTO DEPARTAMENTO (CODDEPARTAMENTO, CODEMPRESA, CODPAIS, NUMDEPARTAMENTO, DESDEPARTAMENTO) VALUES (8, 1, 1, '08', 'Cordillera')");
+            c.Insertar(0, 3, "1", "01", "Luque", "7");
+            c.Insertar(0, 3, "1", "02", "Caacupé", "8");
+            var cities = c.CargarCiudad("1", "1", "7").Tables[0];
+            Assert.Single(cities.Rows);
+            Assert.Equal("Luque", cities.Rows[0]["DESCIUDAD"]);
+            Assert.Empty(c.CargarCiudad("1", "2", "7").Tables[0].Rows);
         }
     }
 }
