@@ -370,7 +370,7 @@ Public Class ChequeCaja
                                              ByVal numcomprobante As String, _
                                              ByVal fechaconfirmacion As String) As Boolean
 
-        Dim Numero As String
+        Dim Numero As String = numcomprobante
         Dim cont As Integer = 0
 
         Dim ser As New BD.ABD
@@ -496,7 +496,7 @@ Public Class ChequeCaja
                                          Optional ByVal NroChequeEliminado As String = "", _
                                          Optional ByVal NroChequeAgregado As String = "") As Boolean
 
-        Dim Numero As String
+        Dim Numero As String = numcomprobante
         Dim cont As Integer = 0
 
         Dim ser As New BD.ABD
@@ -600,7 +600,7 @@ Public Class ChequeCaja
             cmd.ExecuteNonQuery()
             cmd.Parameters.Clear()
 
-            auditoria.InsertarMovimiento("Modificar Confirmarcion Cheques", "", "Confirmacion = " & Numero & " ", Numero, "", "", "", fechaconfirmacion, Now.ToShortDateString, "", "", cont, 0, 1, 0, codUsuario, codEmpresa, cmd)
+            auditoria.InsertarMovimiento("Modificar Transferencia Cheques", "", "Transferencia = " & Numero & " ", Numero, "", "", "", fechaconfirmacion, Now.ToShortDateString, "", "", cont, 0, 1, 0, codUsuario, codEmpresa, cmd)
 
             myTrans.Commit()
 

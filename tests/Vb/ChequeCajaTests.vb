@@ -36,6 +36,12 @@ Public Class ChequeCajaTests
         Return New ChequeCaja().TransferirChequesCaja("16/12/2026", Detalle(), "16/12/2026", 3, 1, "1", "1", "PC-CAJA", "4", "", "16/12/2026", "2")
     End Function
 
+    ''' <summary>PROCESO|COMPROBANTE|NUMERO of the audit rows that match the condition, by PROCESO.</summary>
+    Private Shared Function Auditados(condicion As String) As String()
+        Return Rows("SELECT PROCESO, COMPROBANTE, NUMERO FROM AUDITORIA WHERE " & condicion & " ORDER BY PROCESO").Rows.Cast(Of DataRow) _
+            .Select(Function(r) String.Join("|", r.ItemArray)).ToArray()
+    End Function
+
     Private Shared Function Cheque(tabla As String, numero As String) As Object()
         Return Rows("SELECT NUMCAJA, CONFIRMADO FROM " & tabla & " WHERE NUMCHEQUE = @p0", numero).Rows(0).ItemArray
     End Function
@@ -73,10 +79,10 @@ Public Class ChequeCajaTests
     Public Sub Q3_Q5_modifying_and_deleting_a_confirmation_puts_cheques_back()
         Confirmar()
         Dim c As New ChequeCaja
-        Assert.True(c.ModificarConfirmacionChequesCaja("1", Detalle(confirmarB2:=False), "16/12/2026", 3, 1, "1", "1", "PC-CAJA", "4", "", "16/12/2026"))
+        Assert.True(c.ModificarConfirmacionChequesCaja("1", Detalle(confirmarB2:=False), "16/12/2026", 3, 1, "1", "1", "PC-CAJA", "4", "1", "16/12/2026"))
         Assert.Equal({1D, 0D}, Cheque("CAJACHEQUESRECIBIDOS", "B2"))
         Assert.Equal(1, c.DsRecorrerDetalleConfirmacion(1).Rows.Count)
-        Assert.Equal(2, Rows("SELECT PROCESO FROM AUDITORIA").Rows.Count)
+        Assert.Equal({"Modificar Confirmarcion Cheques|Confirmacion = 1 |1"}, Auditados("MODIFICACION = 1"))
         Assert.True(c.EliminarConfirmacion("1", Detalle(), "0", "1", "1", "3", "16/12/2026"))
         Assert.Equal({0D, 0D}, Cheque("CHEQUERECIBIDO", "A1"))
         Assert.Equal(0, c.DsRecorrerCodigoConfirmacion(1).Tables(0).Rows.Count)
@@ -119,11 +125,12 @@ Public Class ChequeCajaTests
         Confirmar()
         Transferir()
         Dim c As New ChequeCaja
-        Assert.True(c.ModificarTransferenciaChequesCaja("1", Detalle(confirmarB2:=False), "16/12/2026", 3, 1, "1", "1", "PC-CAJA", "4", "", "16/12/2026", "2", "B2"))
+        Assert.True(c.ModificarTransferenciaChequesCaja("1", Detalle(confirmarB2:=False), "16/12/2026", 3, 1, "1", "1", "PC-CAJA", "4", "2", "16/12/2026", "2", "B2"))
         Assert.Equal({2D, 0D}, Cheque("CHEQUERECIBIDO", "A1"))
         Assert.Equal({1D, 1D}, Cheque("CAJACHEQUESRECIBIDOS", "B2"))
         Assert.Equal(1, c.DsRecorrerDetalleTransferencia(1).Rows.Count)
-        Assert.Equal("Eliminar Cheques", Rows("SELECT PROCESO FROM AUDITORIA WHERE DETALLE = 'B2'").Rows(0)(0))
+        Assert.Equal({"Eliminar Cheques|Transferencia = 2 |2", "Modificar Transferencia Cheques|Transferencia = 2 |2"},
+                     Auditados("MODIFICACION = 1 OR DETALLE = 'B2'"))
         Assert.True(c.EliminarTransferencia("1", Detalle(), "1", "1", "1", "3", "16/12/2026", "2"))
         Assert.Equal({1D, 1D}, Cheque("CHEQUERECIBIDO", "A1"))
         Assert.Equal(0, Rows("SELECT CODTRANSFERENCIA FROM TRANSFERENCIACHEQUE").Rows.Count)
