@@ -87,8 +87,12 @@ Partial Public Class Cobranzas
             Filacobro = 0
 
             ' First pass: each payment form spends its remaining main-currency balance (SaldoFC)
-            ' over the instalments in row order. Each application is taken off that form's
-            ' SALDOCOBRO.
+            ' over what is still owed on the instalments, in row order. Each application is taken
+            ' off that form's SALDOCOBRO and off what the instalment still owes (Pendiente).
+            Dim Pendiente(DetFactura.Rows.Count - 1) As Decimal
+            For f = 0 To DetFactura.Rows.Count - 1
+                Pendiente(f) = DetFactura.Rows(f)("Importe")
+            Next
             If detFormaCobro.Rows.Count > 0 Then
 
                 For y = 0 To detFormaCobro.Rows.Count - 1
@@ -124,15 +128,15 @@ Partial Public Class Cobranzas
                         Saldo = detFormaCobro.Rows(y)("SaldoFC")
                         funcion3 = detFormaCobro.Rows(y)("DecimalMonedaPrincipal")
                         ' The previous form ran out of balance at row Filafactura. Stepping back
-                        ' one row lets this form continue from the last instalment the previous
-                        ' form paid.
+                        ' one row lets this form continue with what is still owed on the last
+                        ' instalment the previous form paid.
                         If AcumuladorFactura <> 0 Then
                             If Filafactura > 0 Then
                                 Filafactura = Filafactura - 1
                             End If
                         End If
                         'ARREGLO PARA QUE NO SE REPITA LA FILA SI EL COBRO TIENE 2 MONEDAS
-                        If y > 0 And AcumuladorFactura = 0 And Filafactura = DetFactura.Rows.Count - 1 Then
+                        If y > 0 And AcumuladorFactura = 0 And Filafactura = DetFactura.Rows.Count - 1 And Pendiente(Filafactura) = 0 Then
                             Exit For
                         End If
                         ' Filafactura keeps the row reached, so the next payment form resumes from
@@ -143,16 +147,16 @@ Partial Public Class Cobranzas
                                 AcumuladorFactura = 0
                                 Dim codVenta As Long = DetFactura.Rows(f)("CODMONEDA")
                                 Cotizacion_aux = DetFactura.Rows(f)("COTIZACIONDEBITO")
-                                ImporteCuota_aux = DetFactura.Rows(f)("Importe")
+                                ImporteCuota_aux = Pendiente(f)
                                 ImporteCuota = DetFactura.Rows(f)("SALDOMONEDAPRINCIPAL")
                                 Dim Cuota As Long = DetFactura.Rows(f)("CUOTA")
                                 Cotizacion = DetFactura.Rows(f)("CotizacionDia")
                                 Dim CantidadDecimales_aux As Integer = DetFactura.Rows(f)("CantidadDecimales")
                                 If ImporteCuota_aux > 0 Then
                                     ImportefacturaMC = ImporteCuota_aux
-                                    ' Converts the instalment to the main currency, e.g. 100 ×
-                                    ' 7000 = 700000. It is capped by what is left of this form's
-                                    ' balance.
+                                    ' Converts what the instalment still owes to the main
+                                    ' currency, e.g. 100 × 7000 = 700000. It is capped by what is
+                                    ' left of this form's balance.
                                     ImportefacturaMC = Math.Round(ImportefacturaMC * Cotizacion_aux, CantidadDecimales_aux)
                                     If ImportefacturaMC > Saldo Then
                                         ImportefacturaMC = Saldo
@@ -167,14 +171,15 @@ Partial Public Class Cobranzas
                                     Dim AUXA = Math.Round(ImportefacturaMC / Cotizacion1, canDecimales)
                                     ImporteCuota = Math.Round(ImportefacturaMC / Cotizacion_aux, CantidadDecimales_aux)
                                     ImportefacturaMC = Math.Round(ImportefacturaMC / Cotizacion_aux, CantidadDecimales_aux)
-                                    ' Converting the amount there and back can round above the
-                                    ' instalment's own Importe, so it is clamped to that Importe.
+                                    ' Converting the amount there and back can round above what
+                                    ' the instalment still owes, so it is clamped to that.
                                     If FilacobroFC = 1 Then
                                         If ImporteCuota_aux < ImporteCuota Then
                                             ImporteCuota = ImporteCuota_aux
                                             ImportefacturaMC = ImporteCuota_aux
                                         End If
                                     End If
+                                    Pendiente(f) = Pendiente(f) - ImporteCuota
                                     Dim impMC_AUX2 As String = ImportefacturaMC
                                     Dim ImporteCuota_AUX3 As String = ImporteCuota
                                     Dim AUXA_AUX As String = AUXA

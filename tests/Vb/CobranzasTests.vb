@@ -111,17 +111,43 @@ Public Class CobranzasTests
             Vacia(), Vacia(), Vacia(), Vacia(), Vacia(), 0, 0, "16/12/2026")
     End Function
 
-    Private Shared Function ModificarRecibo(codigo As Long, formas As DataTable) As Boolean
-        Return New Cobranzas().Modificar_Recibo(codigo, 3, 1, 1, 2, "001-2", "1", "16/12/2026", 0, 1, "1", "1", 4, 7, formas, Cuotas(),
+    Private Shared Function ModificarRecibo(codigo As Long, formas As DataTable, Optional cuotas As DataTable = Nothing) As Boolean
+        Return New Cobranzas().Modificar_Recibo(codigo, 3, 1, 1, 2, "001-2", "1", "16/12/2026", 0, 1, "1", "1", 4, 7, formas, If(cuotas, CobranzasTests.Cuotas()),
                                                 Vacia(), Vacia(), Vacia(), Vacia(), 0, 0)
     End Function
 
-    ''' <summary>Promissory note 20 of customer 4: one instalment of 80.000.</summary>
+    ''' <summary>Promissory note 245 of customer 4: one instalment of 80.000.</summary>
     Private Shared Sub InsertarPagare()
         Exec("INSERT INTO PAGARE (CODPAGARE, CODEMPRESA, NUMPAGARE, CODCLIENTE, CODMONEDA, COTIZACION1, COTIZACION2, IMPORTE, SALDOPAGARE, FECHAEMISION) " &
-             "VALUES (20, 1, 'P-20', 4, 1, 1, 1, 80000, 80000, '01/12/2026')")
-        Exec("INSERT INTO PAGARECUOTAS (CODPAGARE, NUMEROCUOTA, IMPORTE, SALDO, FECVENCIMIENTO) VALUES (20, 1, 80000, 80000, '20/12/2026')")
+             "VALUES (245, 1, 'P-245', 4, 1, 1, 1, 80000, 80000, '01/12/2026')")
+        Exec("INSERT INTO PAGARECUOTAS (CODPAGARE, NUMEROCUOTA, IMPORTE, SALDO, FECVENCIMIENTO) VALUES (245, 1, 80000, 80000, '20/12/2026')")
     End Sub
+
+    ''' <summary>The instalment of note 245, as the callers list what is to be paid.</summary>
+    Private Shared Function CuotaPagare() As DataTable
+        Return Tabla("CODMONEDA,COTIZACIONDEBITO,Importe,SALDOMONEDAPRINCIPAL,CUOTA,CotizacionDia,CantidadDecimales,Codventa,CodPagare",
+                     {1, 1, 80000, 80000, 1, 1, 0, 0, 245})
+    End Function
+
+    ''' <summary>
+    ''' Receipt 1 paid in cash and by cheque, applied with Modificar_Recibo to instalments of invoice 10 and, where a note
+    ''' code is given, to that note's instalment for the last amount; the SALDOCOBRO of the cash and cheque lines after it.
+    ''' </summary>
+    Private Shared Function SaldosCobro(efectivo As Decimal, cheque As Decimal, pagare As Long, ParamArray importes() As Decimal) As Decimal()
+        Exec("INSERT INTO COBRANZAS (CODCOBRANZA, MON_CODMONEDA, CODFORCOBRO, CODEMPRESA, IMPORTECOBRO, SALDOCOBRO) VALUES (1, 1, 1, 1, @p0, @p0), (1, 1, 2, 1, @p1, @p1)",
+             efectivo, cheque)
+        Dim formas = Aplicar()
+        formas.Rows(0)("SaldoFC") = efectivo
+        formas.Rows.Add(CStr(cheque), 1, 2, "1", "1", "1", "1", "1", "1", 0, cheque, 0)
+        Dim detalle = Cuotas()
+        detalle.Clear()
+        For i = 0 To importes.Length - 1
+            Dim nota = pagare <> 0 And i = importes.Length - 1
+            detalle.Rows.Add(1, 1, importes(i), importes(i), If(nota, 1, i + 1), 1, 0, If(nota, 0, 10), If(nota, pagare, 0), importes(i))
+        Next
+        Assert.True(ModificarRecibo(1, formas, detalle))
+        Return Rows("SELECT SALDOCOBRO FROM COBRANZAS ORDER BY CODFORCOBRO").Rows.Cast(Of DataRow).Select(Function(r) CDec(r(0))).ToArray()
+    End Function
 
     <Fact>
     Public Sub C2_Insertar_Recibo_records_a_numbered_receipt_and_moves_the_range()
@@ -165,14 +191,28 @@ Public Class CobranzasTests
     End Sub
 
     <Fact>
-    Public Sub C4_a_second_payment_form_does_not_pay_the_last_instalment_again()
+    Public Sub C3_Modificar_applies_an_advance_to_a_note_with_a_code_of_100_or_more()
         Dim codigo = Anticipo()
-        Exec("INSERT INTO COBRANZAS (CODCOBRANZA, MON_CODMONEDA, CODFORCOBRO, CODEMPRESA, IMPORTECOBRO, SALDOCOBRO) VALUES (1, 1, 2, 1, 90000, 90000)")
-        Dim formas = Aplicar()
-        formas.Rows.Add("90.000", 1, 2, "1", "1", "1", "1", "1", "1", 0, 90000, 0)
-        Assert.True(ModificarRecibo(codigo, formas))
-        Dim saldos = Rows("SELECT SALDOCOBRO FROM COBRANZAS ORDER BY CODFORCOBRO").Rows.Cast(Of DataRow).Select(Function(r) CDec(r(0))).ToArray()
-        Assert.Equal({0D, 90000D}, saldos)
+        InsertarPagare()
+        Assert.True(New Cobranzas().Modificar(codigo, 3, 1, 1, 2, "001-2", "1", "16/12/2026", 0, 1, "1", "1", 4, 7, Aplicar(), CuotaPagare(), Vacia(), Vacia(), Vacia(), Vacia(), 0, 0))
+        Assert.Equal(245D, CDec(Rows("SELECT TIPOAFECTADO FROM APLICACIONRECIBO").Rows(0)(0)))
+        Assert.Equal(0D, CDec(Rows("SELECT SALDO FROM PAGARECUOTAS").Rows(0)(0)))
+        Assert.Equal(70000D, CDec(Rows("SELECT SALDOCOBRO FROM COBRANZAS").Rows(0)(0)))
+    End Sub
+
+    <Fact>
+    Public Sub C4_a_second_payment_form_pays_what_the_first_left_of_the_last_instalment()
+        Assert.Equal({0D, 0D}, SaldosCobro(350000, 250000, 245, 300000, 300000))
+    End Sub
+
+    <Fact>
+    Public Sub C4_a_resuming_payment_form_is_charged_only_what_the_instalment_still_owes()
+        Assert.Equal({0D, 50000D}, SaldosCobro(350000, 400000, 0, 300000, 300000, 100000))
+    End Sub
+
+    <Fact>
+    Public Sub C4_a_second_payment_form_does_not_pay_the_last_instalment_again()
+        Assert.Equal({10000D, 90000D}, SaldosCobro(160000, 90000, 0, 100000, 50000))
     End Sub
 
     <Fact>
@@ -204,8 +244,7 @@ Public Class CobranzasTests
     Public Sub C11_C12_a_promissory_note_payment_and_the_other_methods_are_read_back()
         InsertarPagare()
         Exec("INSERT INTO TIPOTARJETA (CODTARJETA, NUMTIPOTARJE, DESTARJETA) VALUES (6, 'V', 'Visa')")
-        Dim nota = Tabla("CODMONEDA,COTIZACIONDEBITO,Importe,SALDOMONEDAPRINCIPAL,CUOTA,CotizacionDia,CantidadDecimales,Codventa,CodPagare",
-                         {1, 1, 80000, 80000, 1, 1, 0, 0, 20})
+        Dim nota = CuotaPagare()
         Dim formas = Tabla("importe,CodMoneda,CodTipoCobro,cotizacion1,cotizacion2,importeMonedaPrincipal,DecimalMonedaPrincipal", {"80.000", 1, 1, "1", "1", 80000, 0})
         Dim tarjetas = Tabla("codmoneda,codTipoFP,codTarjeta,importe,numeroTarjeta,cotizacion1,cotizacion2", {1, 1, 6, "10.000", "4111", "1", "1"})
         Dim notas = Tabla("codmoneda,codTipoFP,codTipCom,importe,NroCredito,cotizacion1,cotizacion2", {1, 1, 1, "5.000", "NC-1", "1", "1"})
@@ -248,8 +287,8 @@ Public Class CobranzasTests
         Assert.Equal(1, c.Ventas_Debitos(10, 1).Tables(0).Rows.Count)
         Assert.Equal(2, c.Ventas_Debitos_Cuotas("FC.CODVENTA = 10", 1).Tables(0).Rows.Count)
         InsertarPagare()
-        Assert.Equal(1, c.Pagares(20, 1).Tables(0).Rows.Count)
-        Assert.Equal(1, c.PAGARE_CUOTAS(20, 1, 1).Tables(0).Rows.Count)
+        Assert.Equal(1, c.Pagares(245, 1).Tables(0).Rows.Count)
+        Assert.Equal(1, c.PAGARE_CUOTAS(245, 1, 1).Tables(0).Rows.Count)
         Dim debitos As New DataTable
         debitos.Load(c.Debitos_Cliente(4, 1, 1))
         Assert.Equal({"D", "D", "P"}, debitos.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("DEBITO"))).OrderBy(Function(d) d).ToArray())
