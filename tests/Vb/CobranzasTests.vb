@@ -111,6 +111,10 @@ Public Class CobranzasTests
             Vacia(), Vacia(), Vacia(), Vacia(), Vacia(), 0, 0, "16/12/2026")
     End Function
 
+    Private Shared Function Modificar(codigo As Long, cuotas As DataTable) As Boolean
+        Return New Cobranzas().Modificar(codigo, 3, 1, 1, 2, "001-2", "1", "16/12/2026", 0, 1, "1", "1", 4, 7, Aplicar(), cuotas, Vacia(), Vacia(), Vacia(), Vacia(), 0, 0)
+    End Function
+
     Private Shared Function ModificarRecibo(codigo As Long, formas As DataTable, Optional cuotas As DataTable = Nothing) As Boolean
         Return New Cobranzas().Modificar_Recibo(codigo, 3, 1, 1, 2, "001-2", "1", "16/12/2026", 0, 1, "1", "1", 4, 7, formas, If(cuotas, CobranzasTests.Cuotas()),
                                                 Vacia(), Vacia(), Vacia(), Vacia(), 0, 0)
@@ -168,7 +172,7 @@ Public Class CobranzasTests
     Public Sub C3_C6_Modificar_applies_an_advance_and_EliminarAplicacionRecibo_undoes_it()
         Dim codigo = Anticipo()
         Dim c As New Cobranzas
-        Assert.True(c.Modificar(codigo, 3, 1, 1, 2, "001-2", "1", "16/12/2026", 0, 1, "1", "1", 4, 7, Aplicar(), Cuotas(), Vacia(), Vacia(), Vacia(), Vacia(), 0, 0))
+        Assert.True(Modificar(codigo, Cuotas()))
         Assert.Equal({0D, 0D}, Saldos())
         Assert.Equal(0D, CDec(Rows("SELECT SALDOCOBRO FROM COBRANZAS").Rows(0)(0)))
         Dim aplicada = Rows("SELECT CODAPLICACION, IMPMONCOBRO FROM APLICACIONRECIBO ORDER BY CODVENTA, CODNUMCUOTA")
@@ -194,7 +198,7 @@ Public Class CobranzasTests
     Public Sub C3_Modificar_applies_an_advance_to_a_note_with_a_code_of_100_or_more()
         Dim codigo = Anticipo()
         InsertarPagare()
-        Assert.True(New Cobranzas().Modificar(codigo, 3, 1, 1, 2, "001-2", "1", "16/12/2026", 0, 1, "1", "1", 4, 7, Aplicar(), CuotaPagare(), Vacia(), Vacia(), Vacia(), Vacia(), 0, 0))
+        Assert.True(Modificar(codigo, CuotaPagare()))
         Assert.Equal(245D, CDec(Rows("SELECT TIPOAFECTADO FROM APLICACIONRECIBO").Rows(0)(0)))
         Assert.Equal(0D, CDec(Rows("SELECT SALDO FROM PAGARECUOTAS").Rows(0)(0)))
         Assert.Equal(70000D, CDec(Rows("SELECT SALDOCOBRO FROM COBRANZAS").Rows(0)(0)))
