@@ -69,6 +69,8 @@ public sealed class Engine
 
     readonly NpgsqlConnection cnn;
     string transaction;
+    /// <summary>Set when the server ended the transaction itself; the client is told so.</summary>
+    public bool Aborted;
     readonly List<string> savepoints = new();
 
     public Engine(NpgsqlConnection cnn)
@@ -230,6 +232,9 @@ public sealed class Engine
         if (guarded) Command("SAVEPOINT statement");
         try
         {
+            foreach (var table in locks.Distinct())
+                if (guarded) Command($"LOCK TABLE {table} IN SHARE ROW EXCLUSIVE MODE");
+            locks.Clear();
             using var cmd = new NpgsqlCommand(sql, cnn);
             using var reader = cmd.ExecuteReader();
             var columns = new List<Column>();
@@ -268,7 +273,10 @@ public sealed class Engine
         catch (PostgresException ex)
         {
             Console.Error.WriteLine($"{ex.MessageText}\n  in: {sql}");
-            if (guarded) Command("ROLLBACK TO SAVEPOINT statement");
+            locks.Clear();
+            // A deadlock victim's whole transaction is rolled back, as SQL Server does.
+            if (guarded && ex.SqlState == PostgresErrorCodes.DeadlockDetected) { Command("ROLLBACK"); transaction = null; Aborted = true; }
+            else if (guarded) Command("ROLLBACK TO SAVEPOINT statement");
             throw;
         }
     }
@@ -357,6 +365,15 @@ public sealed class Engine
                     t.InsertRange(close + 1, new[] { Token.Word("AS"), Token.Word("INT") });
                     piece = "CAST(COUNT";
                 }
+                else if (w == "WITH" && i + 2 < t.Count && t[i + 1].Text == "(" && Hints.Contains(t[i + 2].Text))
+                {
+                    // A table hint: UPDLOCK, HOLDLOCK, TABLOCKX or XLOCK lock the table until the
+                    // transaction ends, as SQL Server's range locks keep others from writing it.
+                    for (int h = i + 2; h < Close(t, i + 1); h++)
+                        if (t[h].Text.ToUpperInvariant() is "UPDLOCK" or "HOLDLOCK" or "TABLOCKX" or "XLOCK") locks.Add(t[i - 1].Text);
+                    i = Close(t, i + 1);
+                    continue;
+                }
                 else if (w == "TOP" && i + 1 < t.Count)
                 {
                     var n = t[i + 1].Text == "(" ? Translate(t.GetRange(i + 2, Close(t, i + 1) - i - 2)) : t[i + 1].Text;
@@ -376,6 +393,9 @@ public sealed class Engine
         foreach (var l in limits) sb.Append(" LIMIT ").Append(l.Value);
         return sb.ToString();
     }
+
+    static readonly HashSet<string> Hints = new(StringComparer.OrdinalIgnoreCase) { "UPDLOCK", "HOLDLOCK", "TABLOCKX", "XLOCK", "NOLOCK", "ROWLOCK" };
+    readonly List<string> locks = new();
 
     static bool NeedsSpace(char last, string next) =>
         next.Length > 0 && (char.IsLetterOrDigit(last) || last == '_') && (char.IsLetterOrDigit(next[0]) || next[0] == '_');

@@ -260,6 +260,8 @@ public sealed class TdsSession
         }
         catch (Exception ex) when (ex is PostgresException or EngineException or InvalidCastException or FormatException or OverflowException)
         {
+            if (engine.Aborted) EnvChange(10, Array.Empty<byte>(), BitConverter.GetBytes(transactionId));
+            engine.Aborted = false;
             Fail(ex is PostgresException pe ? pe.MessageText : ex.Message, rpc);
         }
     }
