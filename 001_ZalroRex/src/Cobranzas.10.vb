@@ -77,7 +77,7 @@ Partial Public Class Cobranzas
             MsgBox(ex.ToString)
             Try
                 tran.Rollback("AnularComprobante")
-            Catch ex2 As SqlException
+            Catch ex2 As Exception
                 If tran.Connection IsNot Nothing Then
                     Return False
                 End If
@@ -134,7 +134,7 @@ Partial Public Class Cobranzas
             MsgBox(ex.ToString)
             Try
                 tran.Rollback("EnlaceRecibo")
-            Catch ex2 As SqlException
+            Catch ex2 As Exception
                 If tran.Connection IsNot Nothing Then
                     Return False
                 End If

@@ -25,13 +25,15 @@ Partial Public Class Cobranzas
         cmd1 = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "GeneraCobro")
         cmd.Connection = cnn
         cmd.Transaction = cmd1
-        ' A Maximo result of -1 would make this zero; the check below turns that into 1, so
-        ' receipt numbers start at 1.
-        MaxCodigo = sentfuncion.Maximo("CODCOBRANZA", "COBRANZAS") + 1
-        If MaxCodigo = 0 Then
-            MaxCodigo = 1
-        End If
         Try
+            ' The next receipt number is read inside the transaction, and the lock it takes on
+            ' COBRANZAS is held until the transaction ends, so two receipts saved at the same time
+            ' get two numbers. Receipt numbers start at 1.
+            cmd.CommandText = "SELECT ISNULL(MAX(CODCOBRANZA), 0) + 1 FROM COBRANZAS WITH (UPDLOCK, HOLDLOCK)"
+            MaxCodigo = cmd.ExecuteScalar
+            If MaxCodigo = 0 Then
+                MaxCodigo = 1
+            End If
             Dim ImporteMonFact, SaldoMonFactAfect, SaldoMonFact, ImporteMonFactMonedaPrincipal, cotizacionSaldo, CotizacionFactDia As Decimal
             Dim CodMonFact As Long
             Dim ImporteMon2Mr As Decimal
@@ -93,9 +95,9 @@ Partial Public Class Cobranzas
                                 "CODCLIENTE, CODCOBRADOR, MONEDARECIBO, CODUSUARIO, CODEMPRESA, CODSUCURSAL, CODMONEDA, FECGRA, VUELTOMR, FECHAPROCESO)" & vbCrLf & _
                                 "VALUES(" & MaxCodigo & ", @CodMoneda, @CodTipoCobro, " & vbCrLf & _
                                 " " & CodComprobante & ", @NumComprobante, @TipoCobro, @Importe, @Importe, @FechaCobro, " & vbCrLf & _
-                                " " & TotalDescuento & ", @Cotizacion1, @Cotizacion2, @Cotizacion1MR , @Cotizacion2MR , " & vbCrLf & _
+                                " @TotalDescuento, @Cotizacion1, @Cotizacion2, @Cotizacion1MR , @Cotizacion2MR , " & vbCrLf & _
                                 " " & CodCliente & ", " & CodCobrador & ", " & CodMonedaCobro & ", " & CodUsuario & ", " & CodEmpresa & ", " & CodSucursal & ", " & vbCrLf & _
-                                " @CodMoneda, GETDATE(), " & Vuelto & ", @FechaProceso)"
+                                " @CodMoneda, GETDATE(), @Vuelto, @FechaProceso)"
 
                         cmd.CommandText = sql
                         cmd.Parameters.Clear()
@@ -114,6 +116,8 @@ Partial Public Class Cobranzas
                         cmd.Parameters.AddWithValue("@Cotizacion1MR", Cotizacion1MR & "")
                         cmd.Parameters.AddWithValue("@Cotizacion2MR", Cotizacion2MR & "")
                         cmd.Parameters.AddWithValue("@FechaProceso", FechaProceso & "")
+                        cmd.Parameters.AddWithValue("@TotalDescuento", TotalDescuento)
+                        cmd.Parameters.AddWithValue("@Vuelto", Vuelto)
                         cmd.ExecuteNonQuery()
                     Else
                         'actualiza la forma de cobro que ya existe
@@ -156,10 +160,10 @@ Partial Public Class Cobranzas
                                 CantidadDecimales = DetFactura.Rows(AFECTFACTPROV).Item("CantidadDecimales")
                                 If ImporteMon2Mr > 0 Then
                                     ImporteMonFact = ImporteMon2Mr
-                                    ' Converts the installment's open amount to the main currency.
-                                    ' For example, 100 at a rate of 7000 with 0 decimals gives
-                                    ' 700000.
-                                    ImporteMonFact = Math.Round(ImporteMonFact * cotizacionSaldo, CantidadDecimales)
+                                    ' Converts the installment's open amount to the main currency,
+                                    ' rounded to the main currency's decimals. For example, 100 at
+                                    ' a rate of 7000 with 0 decimals gives 700000.
+                                    ImporteMonFact = Math.Round(ImporteMonFact * cotizacionSaldo, CantDecimales)
                                     ' When the installment is worth more than what is left, only
                                     ' the remainder is applied and this payment row is used up.
                                     If ImporteMonFact > ImporteMonFactMonedaPrincipal Then
@@ -215,8 +219,9 @@ Partial Public Class Cobranzas
                                         sql = ""
                                         ' The next id is MAX + 1, read on this transaction's
                                         ' command. Rows inserted earlier in the same loop are
-                                        ' therefore counted.
-                                        sql = "SELECT MAX(CODAFECTADA)AS MAXAFECTADA FROM FACTURAAFECTADA"
+                                        ' therefore counted, and the lock held to the end of the
+                                        ' transaction keeps another receipt from taking the same id.
+                                        sql = "SELECT MAX(CODAFECTADA)AS MAXAFECTADA FROM FACTURAAFECTADA WITH (UPDLOCK, HOLDLOCK)"
                                         cmd.CommandText = sql
                                         dr = cmd.ExecuteReader
                                         Try
@@ -262,7 +267,7 @@ Partial Public Class Cobranzas
                                     Else
                                         '////////////////////////////kuanto no uso el sp_afectar porky el vuelto se presenta en diferente moneda///////////////////////////////////
                                         sql = ""
-                                        sql = "SELECT MAX(CODAFECTADA2)AS MAXAFECTADA FROM FACTURAAFECTADA2"
+                                        sql = "SELECT MAX(CODAFECTADA2)AS MAXAFECTADA FROM FACTURAAFECTADA2 WITH (UPDLOCK, HOLDLOCK)"
                                         cmd.CommandText = sql
                                         dr = cmd.ExecuteReader
                                         Try
@@ -361,8 +366,10 @@ Partial Public Class Cobranzas
                         cmd.Parameters.AddWithValue("@importe", importe & "")
                         cmd.Parameters.AddWithValue("@numcheque", DetCheque.Rows(I).Item("numerocheque") & "")
                         cmd.Parameters.AddWithValue("@vencimiento", DetCheque.Rows(I).Item("Vencimiento") & "")
-                        ' Only the comma is replaced here. Any dots in cotizacion1 are kept as
-                        ' they were given.
+                        ' The rates come as the payment rows' do: dots group thousands and
+                        ' the comma is the decimal mark.
+                        cotizacion1 = cotizacion1.Replace(".", "")
+                        cotizacion2 = cotizacion2.Replace(".", "")
                         cmd.Parameters.AddWithValue("@cotizacion1", Funcion.Cadenas.Reemplazar(cotizacion1, ",", "."))
                         cmd.Parameters.AddWithValue("@cotizacion2", Funcion.Cadenas.Reemplazar(cotizacion2, ",", "."))
                         cmd.Parameters.AddWithValue("@librador", DetCheque.Rows(I).Item("librador") & "")
@@ -380,6 +387,8 @@ Partial Public Class Cobranzas
                         importe = importe.Replace(",", ".")
                         Dim cotizacion1 As String = DetTarjeta.Rows(I).Item("cotizacion1")
                         Dim cotizacion2 As String = DetTarjeta.Rows(I).Item("cotizacion2")
+                        cotizacion1 = cotizacion1.Replace(".", "")
+                        cotizacion2 = cotizacion2.Replace(".", "")
                         sql = ""
                         sql = "INSERT INTO TARJETA(CODCOBRANZA, ESTADO, " & vbCrLf & _
                         "CODMONEDA, CODFORCOBRO,CODTARJETA, NUMTARJETA, CODMONEDATAR, " & vbCrLf & _
@@ -416,6 +425,8 @@ Partial Public Class Cobranzas
                         importe = importe.Replace(",", ".")
                         Dim cotizacion1 As String = DetNCredito.Rows(I).Item("cotizacion1")
                         Dim cotizacion2 As String = DetNCredito.Rows(I).Item("cotizacion2")
+                        cotizacion1 = cotizacion1.Replace(".", "")
+                        cotizacion2 = cotizacion2.Replace(".", "")
                         sql = ""
                         sql = "INSERT INTO NOTACREDITO(CODCOBRANZA, ESTADO, " & vbCrLf & _
                         "CODMONEDA, CODFORCOBRO,CODCOMPROBANTE, NUMNOTACREDITO, CODMONEDANC, " & vbCrLf & _
@@ -454,7 +465,7 @@ Partial Public Class Cobranzas
                         sql = ""
                         ' The id is read inside the loop, so each DEFINIDOS row sees the row
                         ' inserted just before it.
-                        sql = "SELECT MAX(CODDEFINIDO)AS MAXDEFINIDO FROM DEFINIDOS"
+                        sql = "SELECT MAX(CODDEFINIDO)AS MAXDEFINIDO FROM DEFINIDOS WITH (UPDLOCK, HOLDLOCK)"
                         cmd.CommandText = sql
                         dr = cmd.ExecuteReader
                         Try
@@ -498,11 +509,11 @@ Partial Public Class Cobranzas
 
         Catch ex As Exception
             Try
-                ' If the rollback itself raises a SqlException while the transaction still has a
-                ' connection, only that error is shown and the function returns 0. Otherwise the
-                ' original error is shown below.
+                ' If the rollback itself fails while the transaction still has a connection, only
+                ' that error is shown and the function returns 0. Otherwise, as when the server has
+                ' already ended the transaction, the original error is shown below.
                 cmd1.Rollback("GeneraCobro")
-            Catch ex2 As SqlException
+            Catch ex2 As Exception
                 If cmd1.Connection IsNot Nothing Then
                     MsgBox("Error" & vbCrLf & ex2.Message)
                     Insertar = 0

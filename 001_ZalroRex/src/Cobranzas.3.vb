@@ -128,7 +128,7 @@ Partial Public Class Cobranzas
         Catch ex As Exception
             Try
                 myTrans.Rollback("CobranzasEliminar")
-            Catch exc2 As SqlException
+            Catch exc2 As Exception
                 ' When the rollback itself fails, only its error is shown and the original error
                 ' is not.
                 If myTrans.Connection IsNot Nothing Then

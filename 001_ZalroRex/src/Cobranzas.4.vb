@@ -44,10 +44,13 @@ Partial Public Class Cobranzas
         comando.Parameters.AddWithValue("@Cotizacion1Rec", "")
         comando.Parameters.AddWithValue("@Cotizacion2Rec", "")
 
-        'Bloque para la numeracion 
-        CodAplicacion = sentfuncion.Maximo("CODAPLICACION", "APLICACIONRECIBO") + 1
-        If CodAplicacion = 0 Then CodAplicacion = 1
         Try
+            'Bloque para la numeracion 
+            ' Read on this transaction, under a lock held until it ends, so two applications saved
+            ' at the same time get two codes.
+            comando.CommandText = "SELECT ISNULL(MAX(CODAPLICACION), 0) + 1 FROM APLICACIONRECIBO WITH (UPDLOCK, HOLDLOCK)"
+            CodAplicacion = comando.ExecuteScalar
+            If CodAplicacion = 0 Then CodAplicacion = 1
 
 #Region "Recibos"
 #End Region

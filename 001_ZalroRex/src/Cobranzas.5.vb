@@ -231,8 +231,11 @@ Partial Public Class Cobranzas
         da.SelectCommand.Parameters.AddWithValue("@TIPOCOBRO1", If(TIPOCOBRO1, ""))
         da.SelectCommand.Parameters.AddWithValue("@TIPOCOBRO2", If(TIPOCOBRO2, ""))
         ds = New DataSet
-        da.Fill(ds)
-        oConexion.Cerrar(cnn)
+        Try
+            da.Fill(ds)
+        Finally
+            oConexion.Cerrar(cnn)
+        End Try
         Return ds
     End Function
 #End Region
@@ -282,16 +285,19 @@ Partial Public Class Cobranzas
         da = New SqlDataAdapter
         da = New SqlDataAdapter(sql, cnn)
         ds = New DataSet
-        da.Fill(ds)
-        cnn.Close()
-        oConexion.Cerrar(cnn)
+        Try
+            da.Fill(ds)
+        Finally
+            cnn.Close()
+            oConexion.Cerrar(cnn)
+        End Try
         Return ds
 
     End Function
 #End Region
     ''' <summary>
     ''' Returns an open reader. The connection stays open in the field cnn because the reader still
-    ''' needs it, so the caller must close the reader when done.
+    ''' needs it, so the caller must close the reader when done, which closes the connection too.
     ''' </summary>
     Public Function Cobranzas_FormaCobro(ByVal CodCobranza As Int64, ByVal CodEmpresa As Int64) As SqlDataReader
         cnn = New SqlConnection
@@ -351,7 +357,7 @@ Partial Public Class Cobranzas
               "FROM COBRANZAS CO " & vbCrLf & _
               "WHERE CO.CODCOBRANZA = " & CodCobranza & " AND CO.CODEMPRESA = @EMPRE "
         cmd = New SqlCommand(sql, cnn)
-        dr = cmd.ExecuteReader
+        dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Return dr
     End Function
 End Class

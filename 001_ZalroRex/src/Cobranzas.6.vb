@@ -43,8 +43,8 @@ Partial Public Class Cobranzas
         cmd = New SqlCommand(sql, cnn)
 
         ' The reader goes back with its connection still open. The caller must read it and close
-        ' it. Until then the connection in Me.cnn stays busy.
-        dr = cmd.ExecuteReader
+        ' it, which closes the connection. Until then the connection in Me.cnn stays busy.
+        dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Cobranzas_FacturaAfectada = dr
 
     End Function
@@ -93,7 +93,7 @@ Partial Public Class Cobranzas
 
         cmd = New SqlCommand(sql, cnn)
 
-        dr = cmd.ExecuteReader
+        dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
         ReciboAplicado_Facturas = dr
 
     End Function
@@ -140,7 +140,7 @@ Partial Public Class Cobranzas
 
         cmd = New SqlCommand(sql, cnn)
 
-        dr = cmd.ExecuteReader
+        dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
         ReciboAplicado_Pagare = dr
 
     End Function
@@ -183,7 +183,7 @@ Partial Public Class Cobranzas
 
         ' As with the other readers, the caller owns the open connection until the reader is
         ' closed.
-        dr = cmd.ExecuteReader
+        dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Cobranzas_PagareAfectado = dr
 
     End Function
@@ -216,9 +216,12 @@ Partial Public Class Cobranzas
         da = New SqlDataAdapter(sql, cnn)
 
         ds = New DataSet
-        da.Fill(ds)
-        cnn.Close()
-        ser.Cerrar(cnn)
+        Try
+            da.Fill(ds)
+        Finally
+            cnn.Close()
+            ser.Cerrar(cnn)
+        End Try
         Return ds
     End Function
 
@@ -243,9 +246,12 @@ Partial Public Class Cobranzas
                                 "AND CTR.CODTIPORETEN = TR.CODTIPORETEN ", cnn)
 
         ds = New DataSet
-        da.Fill(ds)
-        cnn.Close()
-        ser.Cerrar(cnn)
+        Try
+            da.Fill(ds)
+        Finally
+            cnn.Close()
+            ser.Cerrar(cnn)
+        End Try
         Return ds
     End Function
 
@@ -279,9 +285,12 @@ Partial Public Class Cobranzas
 
 
         ds = New DataSet
-        da.Fill(ds)
-        cnn.Close()
-        ser.Cerrar(cnn)
+        Try
+            da.Fill(ds)
+        Finally
+            cnn.Close()
+            ser.Cerrar(cnn)
+        End Try
         Return ds
     End Function
 
@@ -307,9 +316,12 @@ Partial Public Class Cobranzas
                                 "AND NC.CODCOMPROBANTE = TC.CODCOMPROBANTE ", cnn)
 
         ds = New DataSet
-        da.Fill(ds)
-        cnn.Close()
-        ser.Cerrar(cnn)
+        Try
+            da.Fill(ds)
+        Finally
+            cnn.Close()
+            ser.Cerrar(cnn)
+        End Try
         Return ds
     End Function
 
@@ -335,9 +347,12 @@ Partial Public Class Cobranzas
                                 "AND TA.CODTARJETA = TT.CODTARJETA ", cnn)
 
         ds = New DataSet
-        da.Fill(ds)
-        cnn.Close()
-        ser.Cerrar(cnn)
+        Try
+            da.Fill(ds)
+        Finally
+            cnn.Close()
+            ser.Cerrar(cnn)
+        End Try
         Return ds
     End Function
 
@@ -361,9 +376,12 @@ Partial Public Class Cobranzas
                                 "WHERE D.CODCOBRANZA = " & codcobranza & " ", cnn)
 
         ds = New DataSet
-        da.Fill(ds)
-        cnn.Close()
-        ser.Cerrar(cnn)
+        Try
+            da.Fill(ds)
+        Finally
+            cnn.Close()
+            ser.Cerrar(cnn)
+        End Try
         Return ds
     End Function
 

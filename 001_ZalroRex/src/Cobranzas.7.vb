@@ -36,9 +36,12 @@ Partial Public Class Cobranzas
 
         da = New SqlDataAdapter(Me.sql, cnn)
         ds = New DataSet
-        da.Fill(ds)
-        cnn.Close()
-        ser.Cerrar(cnn)
+        Try
+            da.Fill(ds)
+        Finally
+            cnn.Close()
+            ser.Cerrar(cnn)
+        End Try
         Return ds
     End Function
 
@@ -63,9 +66,12 @@ Partial Public Class Cobranzas
 
         da = New SqlDataAdapter(Me.sql, cnn)
         ds = New DataSet
-        da.Fill(ds)
-        cnn.Close()
-        ser.Cerrar(cnn)
+        Try
+            da.Fill(ds)
+        Finally
+            cnn.Close()
+            ser.Cerrar(cnn)
+        End Try
         Return ds
     End Function
 
@@ -93,9 +99,12 @@ Partial Public Class Cobranzas
 
         da = New SqlDataAdapter(Me.sql, cnn)
         ds = New DataSet
-        da.Fill(ds)
-        cnn.Close()
-        ser.Cerrar(cnn)
+        Try
+            da.Fill(ds)
+        Finally
+            cnn.Close()
+            ser.Cerrar(cnn)
+        End Try
         Return ds
     End Function
 
@@ -120,9 +129,12 @@ Partial Public Class Cobranzas
 
         da = New SqlDataAdapter(Me.sql, cnn)
         ds = New DataSet
-        da.Fill(ds)
-        cnn.Close()
-        ser.Cerrar(cnn)
+        Try
+            da.Fill(ds)
+        Finally
+            cnn.Close()
+            ser.Cerrar(cnn)
+        End Try
         Return ds
     End Function
 
@@ -172,7 +184,7 @@ Partial Public Class Cobranzas
         "ORDER BY FECHA"
 
         cmd = New SqlCommand(Me.sql, cnn)
-        dr = cmd.ExecuteReader()
+        dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
 
         Return dr
     End Function

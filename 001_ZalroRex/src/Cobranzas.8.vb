@@ -25,15 +25,15 @@ Partial Public Class Cobranzas
         sTran = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "GeneraCobro")
         cmm.Connection = cnn
         cmm.Transaction = sTran
-        If Val(ultimonumero) = NumComprobante Then
-            sql = "UPDATE NUMERORECIBO SET ULTIMO = " & NumComprobante & " " & vbCrLf & _
-            "WHERE CODCOMPROBANTE = " & CodComprobante & " " & vbCrLf & _
-            "AND CODCOBRADOR = " & CodCobrador & " AND CODEMPRESA = " & CodEmpresa & ""
-            cmm.CommandText = sql
-            cmm.ExecuteNonQuery()
-        End If
         Dim CodCobranza As Long = 0
         Try
+            If Val(ultimonumero) = NumComprobante Then
+                sql = "UPDATE NUMERORECIBO SET ULTIMO = " & NumComprobante & " " & vbCrLf & _
+                "WHERE CODCOMPROBANTE = " & CodComprobante & " " & vbCrLf & _
+                "AND CODCOBRADOR = " & CodCobrador & " AND CODEMPRESA = " & CodEmpresa & ""
+                cmm.CommandText = sql
+                cmm.ExecuteNonQuery()
+            End If
             Dim SaldoCuota As Decimal
             Dim codMonedaCuota As Long
             Dim CodmonedaCob As Integer
@@ -103,7 +103,7 @@ Partial Public Class Cobranzas
                         "SET @CODIGO = " & CodCobranza & " " & vbCrLf & _
                         "IF @CODIGO = 0 " & vbCrLf & _
                         "   BEGIN " & vbCrLf & _
-                        "       SET @CODIGO = (SELECT ISNULL(MAX(CODCOBRANZA), 0) + 1 FROM COBRANZAS) " & vbCrLf & _
+                        "       SET @CODIGO = (SELECT ISNULL(MAX(CODCOBRANZA), 0) + 1 FROM COBRANZAS WITH (UPDLOCK, HOLDLOCK)) " & vbCrLf & _
                         "   END " & vbCrLf & _
                         "INSERT INTO COBRANZAS(CODCOBRANZA, MON_CODMONEDA, CODFORCOBRO, CODCOMPROBANTE, NUMCOMPROBANTE, TIPCOBRO, " & vbCrLf & _
                         "IMPORTECOBRO, SALDOCOBRO,FECHACOBRO, TOTALDESCUENTO, COTIZACION1, COTIZACION2, COTIZACION1MR, COTIZACION2MR, " & vbCrLf & _
@@ -111,9 +111,9 @@ Partial Public Class Cobranzas
                         "VALUES(@CODIGO, " & detFormaCobro.Rows(x)("CODMONEDA") & "," & detFormaCobro.Rows(x)("CODTIPOCOBRO") & ", " & vbCrLf & _
                         " " & CodComprobante & ", " & NumComprobante & ", @TIPCOBRO, " & _
                         "@IMPORTECOBRO, @IMPORTECOBRO, @FECHACOBRO, " & vbCrLf & _
-                        " " & TotalDescuento & ", @COTIZACION1, @COTIZACION2, @COTIZACION1MR , @COTIZACION2MR , " & vbCrLf & _
+                        " @TOTALDESCUENTO, @COTIZACION1, @COTIZACION2, @COTIZACION1MR , @COTIZACION2MR , " & vbCrLf & _
                         " " & CodCliente & ", " & CodCobrador & ", " & CodMonedaCobro & ", " & CodUsuario & ", " & CodEmpresa & ", " & CodSucursal & ", " & vbCrLf & _
-                        " " & detFormaCobro.Rows(x)("CODMONEDA") & ", GETDATE(), " & Vuelto & ", @FECHAPROCESO, @IMPORTERECIBO, @SALDORECIBO," & vueltoche & "," & CodCobranzaRef & ") " & vbCrLf & _
+                        " " & detFormaCobro.Rows(x)("CODMONEDA") & ", GETDATE(), @VUELTO, @FECHAPROCESO, @IMPORTERECIBO, @SALDORECIBO," & vueltoche & "," & CodCobranzaRef & ") " & vbCrLf & _
                         " SELECT @CODIGO AS CODIGO "
                         cmm.CommandText = sql
                         cmm.Parameters.Clear()
@@ -127,6 +127,8 @@ Partial Public Class Cobranzas
                         cmm.Parameters.AddWithValue("@FECHAPROCESO", Convert.ToString(FechaProceso))
                         cmm.Parameters.AddWithValue("@IMPORTERECIBO", Convert.ToString(ImporteRecibo))
                         cmm.Parameters.AddWithValue("@SALDORECIBO", Convert.ToString(SaldoRecibo))
+                        cmm.Parameters.AddWithValue("@TOTALDESCUENTO", TotalDescuento)
+                        cmm.Parameters.AddWithValue("@VUELTO", Vuelto)
 
                         dr = cmm.ExecuteReader
                         If dr.HasRows Then
@@ -231,7 +233,7 @@ Partial Public Class Cobranzas
 
                                 If DetFactura.Rows(contF)("CodPagare") = 0 Then
                                     sql = ""
-                                    sql = "SELECT MAX(CODAFECTADA)AS MAXAFECTADA FROM FACTURAAFECTADA"
+                                    sql = "SELECT MAX(CODAFECTADA)AS MAXAFECTADA FROM FACTURAAFECTADA WITH (UPDLOCK, HOLDLOCK)"
                                     cmm.CommandText = sql
                                     dr = cmm.ExecuteReader()
                                     Try
@@ -258,7 +260,7 @@ Partial Public Class Cobranzas
                                     DetFactura.Rows(contF)("Importe") = DetFactura.Rows(contF)("Importe") - CobroFactura
                                 Else
                                     sql = ""
-                                    sql = "SELECT MAX(CODAFECTADA2)AS MAXAFECTADA FROM FACTURAAFECTADA2"
+                                    sql = "SELECT MAX(CODAFECTADA2)AS MAXAFECTADA FROM FACTURAAFECTADA2 WITH (UPDLOCK, HOLDLOCK)"
                                     cmm.CommandText = sql
                                     dr = cmm.ExecuteReader()
                                     Try
@@ -314,6 +316,8 @@ Partial Public Class Cobranzas
                     Dim Auxcotizacion2 As String
                     Auxcotizacion1 = DetCheque.Rows(contC)("cotizacion1")
                     Auxcotizacion2 = DetCheque.Rows(contC)("cotizacion2")
+                    Auxcotizacion1 = Auxcotizacion1.Replace(".", "")
+                    Auxcotizacion2 = Auxcotizacion2.Replace(".", "")
                     If IsDBNull(DetCheque.Rows(contC)("CodLibrador")) Then
                         librador = "NULL"
                     Else
@@ -366,6 +370,8 @@ Partial Public Class Cobranzas
                     Dim Auxcotizacion2 As String
                     Auxcotizacion1 = DetTarjeta.Rows(contC)("cotizacion1")
                     Auxcotizacion2 = DetTarjeta.Rows(contC)("cotizacion2")
+                    Auxcotizacion1 = Auxcotizacion1.Replace(".", "")
+                    Auxcotizacion2 = Auxcotizacion2.Replace(".", "")
                     sql = ""
                     sql = "INSERT INTO TARJETA(CODCOBRANZA, ESTADO, " & vbCrLf & _
                     "CODMONEDA, CODFORCOBRO,CODTARJETA, NUMTARJETA, CODMONEDATAR, " & vbCrLf & _
@@ -400,6 +406,8 @@ Partial Public Class Cobranzas
                     Dim Auxcotizacion2 As String
                     Auxcotizacion1 = DetNCredito.Rows(contC)("cotizacion1")
                     Auxcotizacion2 = DetNCredito.Rows(contC)("cotizacion2")
+                    Auxcotizacion1 = Auxcotizacion1.Replace(".", "")
+                    Auxcotizacion2 = Auxcotizacion2.Replace(".", "")
                     sql = ""
                     sql = "INSERT INTO NOTACREDITO(CODCOBRANZA, ESTADO, " & vbCrLf & _
                     "CODMONEDA, CODFORCOBRO,CODCOMPROBANTE, NUMNOTACREDITO, CODMONEDANC, " & vbCrLf & _
@@ -437,7 +445,7 @@ Partial Public Class Cobranzas
                     Dim CodDefinido As Long
 
                     sql = ""
-                    sql = "SELECT MAX(CODDEFINIDO)AS MAXDEFINIDO FROM DEFINIDOS"
+                    sql = "SELECT MAX(CODDEFINIDO)AS MAXDEFINIDO FROM DEFINIDOS WITH (UPDLOCK, HOLDLOCK)"
                     cmm.CommandText = sql
                     dr = cmm.ExecuteReader()
                     Try
@@ -471,11 +479,9 @@ Partial Public Class Cobranzas
             Insertar_Recibo = CodCobranza
 
         Catch ex As Exception
-            MsgBox(ex.Message)
-
             Try
                 sTran.Rollback("GeneraCobro")
-            Catch excpRoll As SqlException
+            Catch excpRoll As Exception
                 If (sTran.Connection IsNot Nothing) Then
                     MsgBox("Error" + ControlChars.CrLf + excpRoll.Message)
                     Insertar_Recibo = 0

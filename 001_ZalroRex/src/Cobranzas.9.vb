@@ -39,12 +39,9 @@ Partial Public Class Cobranzas
         cmd.Connection = cnn
         cmd.Transaction = transaccion
         cmd.Parameters.AddWithValue("@FechaCobro", If(FechaCobro, ""))
-        ' One CODAPLICACION is used for every APLICACIONRECIBO row this call inserts. If the
-        ' result is 0, it is forced to 1.
-        Dim CodAfectada As Long = sentfuncion.Maximo("CODAPLICACION", "APLICACIONRECIBO") + 1
-        If CodAfectada = 0 Then
-            CodAfectada = 1
-        End If
+        ' One CODAPLICACION is used for every APLICACIONRECIBO row this call inserts. It is read
+        ' inside the Try, on this transaction, under a lock held until the transaction ends.
+        Dim CodAfectada As Long
         Dim CodAfectada2 As Long
         Dim Saldo As Decimal
         Dim ImporteCuota As Decimal
@@ -81,6 +78,8 @@ Partial Public Class Cobranzas
         Dim ImporteCuota_aux, Cotizacion_aux As Decimal
 
         Try
+            cmd.CommandText = "SELECT ISNULL(MAX(CODAPLICACION), 0) + 1 FROM APLICACIONRECIBO WITH (UPDLOCK, HOLDLOCK)"
+            CodAfectada = cmd.ExecuteScalar
             Filafactura = 0
             AcumuladorFactura = 0
             AcumuladorCobro = 0
@@ -383,7 +382,7 @@ Partial Public Class Cobranzas
                 ' The name matches the one given to BeginTransaction, so this undoes the whole
                 ' transaction.
                 transaccion.Rollback("GeneraCobro")
-            Catch ex2 As SqlException
+            Catch ex2 As Exception
                 ' If the rollback itself fails while the connection is still set, only the
                 ' rollback error is shown. The original error is not shown.
                 If Not transaccion.Connection Is Nothing Then
@@ -451,7 +450,7 @@ Partial Public Class Cobranzas
                 ' Unlike Modificar_Recibo, failures here show no message; the caller only gets
                 ' False.
                 transaccion.Rollback("Comprobanteventas")
-            Catch ex2 As SqlException
+            Catch ex2 As Exception
                 If Not transaccion.Connection Is Nothing Then
                     Return False
                 End If

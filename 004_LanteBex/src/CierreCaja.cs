@@ -200,6 +200,10 @@ namespace LanteBex
                 }
                 result = false;
             }
+            finally
+            {
+                ser.Cerrar(ref cnn);
+            }
             return result;
         }///fin realizar cierre
 
@@ -255,8 +259,8 @@ namespace LanteBex
         }///fin verificar cierre
 
         /// <summary>
-        /// Returns the reader still open on its connection. The caller has to read it and close it.
-        /// After an error the method returns null.
+        /// Returns the reader still open on its connection. The caller has to read it and close it,
+        /// which closes the connection too. After an error the method returns null.
         /// </summary>
         public SqlDataReader RecorrerCotizacion(int codigo_empresa)
         {
@@ -277,11 +281,12 @@ namespace LanteBex
                 cnn = ser.Abrir();
                 cmd.Connection = cnn;
                 cmd.CommandText = sql;
-                dr = cmd.ExecuteReader();
+                dr = cmd.ExecuteReader(CommandBehavior.CloseConnection);
                 result = dr;
             }
             catch (Exception ex)
             {
+                ser.Cerrar(ref cnn);
                 Interaction.MsgBox(ex.ToString(), MsgBoxStyle.OkOnly, null);
             }
             return result;

@@ -26,22 +26,20 @@ Public Class Departamento
 
         cnn = New SqlConnection
         cnn = ser.Abrir
-        ' The caller's codDepartamento is always replaced here; the stored and returned code comes
-        ' from max.MaximoMas1, read on the same connection just before the insert.
-        codDepartamento = max.MaximoMas1("CODDEPARTAMENTO", "DEPARTAMENTO", cnn)
-        ' A result of 0 still yields code 1.
-        If codDepartamento = 0 Then
-            codDepartamento = 1
-        End If
-
-        ' strFecha comes from an implicit Date-to-String conversion, so its format follows the
-        ' thread's current culture, and FECGRA gets whatever SQL Server reads from that literal.
-        b = Date.Parse(Now(), formato)
-        strFecha = b
-
-        ' There is no Catch, so insert errors reach the caller after Finally closes the
-        ' connection.
         Try
+            ' The caller's codDepartamento is always replaced here; the stored and returned code comes
+            ' from max.MaximoMas1, read on the same connection just before the insert.
+            codDepartamento = max.MaximoMas1("CODDEPARTAMENTO", "DEPARTAMENTO", cnn)
+            ' A result of 0 still yields code 1.
+            If codDepartamento = 0 Then
+                codDepartamento = 1
+            End If
+
+            ' strFecha is the day-first text that the server reads, whatever the thread's culture.
+            strFecha = max.fechahora()
+
+            ' There is no Catch, so insert errors reach the caller after Finally closes the
+            ' connection.
             sql = ""
             sql = "INSERT INTO DEPARTAMENTO(CODDEPARTAMENTO, " & _
                                             "CODUSUARIO, " & _
@@ -99,19 +97,20 @@ Public Class Departamento
         cnn = New SqlConnection
         cnn = ser.Abrir()
 
-        b = Date.Parse(Now(), formato)
-        strFecha = b
+        strFecha = max.fechahora()
 
         ' Any error returns False, and zero updated rows still returns True.
         Try
             sql = ""
             sql = "UPDATE DEPARTAMENTO SET " & _
                   "CODUSUARIO = '" & codUsuario & "', " & _
+                  "NUMDEPARTAMENTO = @NUMDEPARTAMENTO, " & _
                   "DESDEPARTAMENTO = @DESDEPARTAMENTO, " & _
                   "FECGRA = '" & strFecha & "', " & _
                   "CODPAIS = @CODPAIS" & _
                 " WHERE CODDEPARTAMENTO='" & codDepartamento & "'"
             cmd = New SqlCommand(sql, cnn)
+            cmd.Parameters.AddWithValue("@NUMDEPARTAMENTO", numDepartamento & "")
             cmd.Parameters.AddWithValue("@DESDEPARTAMENTO", desDepartamento & "")
             cmd.Parameters.AddWithValue("@CODPAIS", codPais & "")
             cmd.ExecuteNonQuery()
@@ -130,8 +129,11 @@ Public Class Departamento
         da = New SqlDataAdapter
         da = New SqlDataAdapter("SELECT CODDEPARTAMENTO FROM DEPARTAMENTO WHERE CODEMPRESA = " & cod_empresa & "" & "", cnn)
         ds = New DataSet
-        da.Fill(ds)
-        ser.Cerrar(cnn)
+        Try
+            da.Fill(ds)
+        Finally
+            ser.Cerrar(cnn)
+        End Try
         Return ds
     End Function
 
@@ -151,8 +153,11 @@ Public Class Departamento
               " AND D.CODPAIS = P.CODPAIS "
         da = New SqlDataAdapter(sql, cnn)
         ds = New DataSet
-        da.Fill(ds)
-        ser.Cerrar(cnn)
+        Try
+            da.Fill(ds)
+        Finally
+            ser.Cerrar(cnn)
+        End Try
         Return ds
     End Function
 
@@ -170,8 +175,11 @@ Public Class Departamento
         da.SelectCommand.Parameters.AddWithValue("@CODEMPRESA", codigo_empresa & "")
         da.SelectCommand.Parameters.AddWithValue("@CODPAIS", codpais & "")
         ds = New DataSet
-        da.Fill(ds)
-        ser.Cerrar(cnn)
+        Try
+            da.Fill(ds)
+        Finally
+            ser.Cerrar(cnn)
+        End Try
         Return ds
     End Function
 

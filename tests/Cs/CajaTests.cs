@@ -75,7 +75,8 @@ namespace Tests
             Exec("INSERT INTO MONEDA (CODMONEDA, CODEMPRESA, NUMMONEDA, DESMONEDA) VALUES (2, 1, 'US$', 'Dólar')");
             Exec("INSERT INTO COTIZACION (CODMONEDA, FACTORCOBRO, FACTORVENTA, FECHAMOVIMIENTO) VALUES (2, 7300, 7400, '14/12/2026')");
             Exec("INSERT INTO COTIZACION (CODMONEDA, FACTORCOBRO, FACTORVENTA, FECHAMOVIMIENTO) VALUES (2, 7310, 7410, '15/12/2026')");
-            using (var dr = new CierreCaja().RecorrerCotizacion(1))
+            var c = new CierreCaja();
+            using (var dr = c.RecorrerCotizacion(1))
             {
                 Assert.True(dr.Read());
                 Assert.Equal("Dólar", dr["DESMONEDA"]);
@@ -83,6 +84,7 @@ namespace Tests
                 Assert.Equal("15/12/2026", dr["FECHA"]);
                 Assert.False(dr.Read());
             }
+            Assert.Equal(ConnectionState.Closed, Conexion(c).State);
         }
 
         [Fact]

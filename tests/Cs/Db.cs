@@ -44,6 +44,13 @@ namespace Tests
             }
         }
 
+        /// <summary>The connection that a part's last call left in its cnn field.</summary>
+        protected static SqlConnection Conexion(object parte) =>
+            (SqlConnection)parte.GetType().GetField("cnn", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).GetValue(parte);
+
+        /// <summary>Runs the part as a machine whose culture writes dates month first would.</summary>
+        protected static void EnUS() => Thread.CurrentThread.CurrentCulture = new CultureInfo("en-US");
+
         protected static DataTable Rows(string sql, params object[] values)
         {
             using (var cnn = new BD.ABD().Abrir())

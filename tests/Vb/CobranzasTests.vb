@@ -34,7 +34,7 @@ Public Class CobranzasTests
 
     Private Shared Function Cheques() As DataTable
         Return Tabla("codmoneda,codTipoFP,codbanco,importe,numerocheque,Vencimiento,cotizacion1,cotizacion2,librador,CodLibrador",
-                     {1, 2, 5, "90.000", "CH-1", "30/12/2026", "1", "1", "Ana Díaz", 0})
+                     {1, 2, 5, "90.000", "CH-1", "30/12/2026", "7.000", "1", "Ana Díaz", 0})
     End Function
 
     Private Shared Function Vacia() As DataTable
@@ -45,9 +45,27 @@ Public Class CobranzasTests
         Return Rows("SELECT SALDOCUOTA FROM FACTURACOBRAR ORDER BY CODNUMEROCUOTA").Rows.Cast(Of DataRow).Select(Function(r) CDec(r(0))).ToArray()
     End Function
 
-    Private Shared Function Insertar(Optional formas As DataTable = Nothing) As Long
-        Return New Cobranzas().Insertar(3, 1, 1, 2, "001-1", "1", "16/12/2026", 0, 1, "1", "1", 4, 7, If(formas, CobranzasTests.Formas()), Cuotas(),
-                                         Cheques(), Vacia(), Vacia(), Vacia(), 0, 0, "16/12/2026")
+    Private Shared Function Insertar(Optional formas As DataTable = Nothing, Optional cuotas As DataTable = Nothing, Optional descuento As Decimal = 0,
+                                     Optional vuelto As Decimal = 0) As Long
+        Return New Cobranzas().Insertar(3, 1, 1, 2, "001-1", "1", "16/12/2026", descuento, 1, "1", "1", 4, 7, If(formas, CobranzasTests.Formas()),
+                                         If(cuotas, CobranzasTests.Cuotas()), Cheques(), Vacia(), Vacia(), Vacia(), 0, vuelto, "16/12/2026")
+    End Function
+
+    ''' <summary>
+    ''' Runs the part while another user's transaction holds the row that sql writes; that user commits a moment later.
+    ''' </summary>
+    Private Shared Function MientrasOtro(sql As String, parte As Func(Of Long)) As Long
+        Using cnn = New BD.ABD().Abrir(), tx = cnn.BeginTransaction()
+            Call New SqlCommand(sql, cnn, tx).ExecuteNonQuery()
+            Dim otro As New Threading.Thread(Sub()
+                                                 Threading.Thread.Sleep(700)
+                                                 tx.Commit()
+                                             End Sub)
+            otro.Start()
+            Dim resultado = parte()
+            otro.Join()
+            Return resultado
+        End Using
     End Function
 
     <Fact>
@@ -57,9 +75,37 @@ Public Class CobranzasTests
         Dim lineas = Rows("SELECT CODFORCOBRO, IMPORTECOBRO FROM COBRANZAS WHERE CODCOBRANZA = 1 ORDER BY CODFORCOBRO")
         Assert.Equal({60000D, 90000D}, lineas.Rows.Cast(Of DataRow).Select(Function(r) CDec(r(1))).ToArray())
         Assert.Equal(3, Rows("SELECT CODAFECTADA FROM FACTURAAFECTADA WHERE CODCOBRANZA = 1").Rows.Count)
-        Dim cheque = Rows("SELECT CODESTADO, IMPORTE, FECHAVCTO FROM CHEQUERECIBIDO WHERE CODCOBRANZA = 1").Rows(0)
-        Assert.Equal({3D, 90000D, New Date(2026, 12, 30)}, cheque.ItemArray)
+        Dim cheque = Rows("SELECT CODESTADO, IMPORTE, FECHAVCTO, COTIZACION1 FROM CHEQUERECIBIDO WHERE CODCOBRANZA = 1").Rows(0)
+        Assert.Equal({3D, 90000D, New Date(2026, 12, 30), 7000D}, cheque.ItemArray)
         Assert.Equal(2L, Insertar(Tabla("importe,CodMoneda,CodTipoCobro,cotizacion1,cotizacion2,importeMonedaPrincipal,DecimalMonedaPrincipal")))
+    End Sub
+
+    <Fact>
+    Public Sub C1_a_discount_and_change_with_cents_are_saved()
+        Assert.Equal(1L, Insertar(descuento:=1500.5D, vuelto:=0.25D))
+        Dim recibo = Rows("SELECT TOTALDESCUENTO, VUELTOMR FROM COBRANZAS WHERE CODCOBRANZA = 1").Rows(0)
+        Assert.Equal({1500.5D, 0.25D}, recibo.ItemArray.Select(Function(v) CDec(v)).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub C1_an_instalment_is_converted_to_the_main_currency_with_the_main_currencys_decimals()
+        ' 10 + 10 in a currency of no decimals at 1,05: the first takes 10,50 of the 20,00 paid, so 9,50 pays 9 of the second.
+        Dim formas = Tabla("importe,CodMoneda,CodTipoCobro,cotizacion1,cotizacion2,importeMonedaPrincipal,DecimalMonedaPrincipal", {"20", 1, 1, "1", "1", 20D, 2})
+        Dim detalle = Cuotas()
+        detalle.Clear()
+        detalle.Rows.Add(1, 1.05D, 10, 10, 1, 1, 0, 10, 0, 10)
+        detalle.Rows.Add(1, 1.05D, 10, 10, 2, 1, 0, 10, 0, 10)
+        Assert.Equal(1L, Insertar(formas, detalle))
+        Assert.Equal({99990D, 49991D}, Saldos())
+    End Sub
+
+    <Fact>
+    Public Sub C1_receipts_saved_at_the_same_time_get_their_own_numbers()
+        MientrasOtro("INSERT INTO FACTURAAFECTADA (CODAFECTADA, CODCOBRANZA) VALUES (1, 99)", Function() Insertar())
+        Dim afectadas = Rows("SELECT CODAFECTADA FROM FACTURAAFECTADA").Rows.Cast(Of DataRow).Select(Function(r) CDec(r(0))).ToArray()
+        Assert.Equal({1D, 2D, 3D, 4D}, afectadas.OrderBy(Function(a) a).ToArray())
+        Dim codigo = MientrasOtro("INSERT INTO COBRANZAS (CODCOBRANZA, MON_CODMONEDA, CODFORCOBRO, CODEMPRESA) VALUES (2, 1, 9, 1)", Function() Insertar())
+        Assert.Equal(3L, codigo)
     End Sub
 
     <Fact>
@@ -79,6 +125,28 @@ Public Class CobranzasTests
         Assert.Equal({100000D, 50000D}, Saldos())
         Assert.Equal(0, Rows("SELECT CODCOBRANZA FROM COBRANZAS").Rows.Count)
         Assert.Equal(0, Rows("SELECT CODCOBRANZA FROM CHEQUERECIBIDO").Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub C5_Eliminar_chosen_as_a_deadlock_victim_returns_false()
+        Insertar()
+        Dim pagadas = Tabla("Importe,CodPagare,Codventa,Cuota", {"100000", 0, 10, 1}, {"50000", 0, 10, 2})
+        Using cnn = New BD.ABD().Abrir(), tx = cnn.BeginTransaction()
+            Dim cmd As New SqlCommand("UPDATE COBRANZAS SET SALDOCOBRO = SALDOCOBRO WHERE CODCOBRANZA = 1", cnn, tx)
+            cmd.ExecuteNonQuery()
+            ' Eliminar holds the instalments and waits for the receipt; this user then waits for the instalments.
+            Dim otro As New Threading.Thread(Sub()
+                                                 Threading.Thread.Sleep(500)
+                                                 cmd.CommandText = "UPDATE FACTURACOBRAR SET SALDOCUOTA = SALDOCUOTA WHERE CODVENTA = 10"
+                                                 cmd.ExecuteNonQuery()
+                                                 tx.Rollback()
+                                             End Sub)
+            otro.Start()
+            Assert.False(New Cobranzas().Eliminar("1", pagadas))
+            otro.Join()
+        End Using
+        Assert.Equal({0D, 0D}, Saldos())
+        Assert.Equal(2, Rows("SELECT CODCOBRANZA FROM COBRANZAS").Rows.Count)
     End Sub
 
     <Fact>
@@ -250,8 +318,8 @@ Public Class CobranzasTests
         Exec("INSERT INTO TIPOTARJETA (CODTARJETA, NUMTIPOTARJE, DESTARJETA) VALUES (6, 'V', 'Visa')")
         Dim nota = CuotaPagare()
         Dim formas = Tabla("importe,CodMoneda,CodTipoCobro,cotizacion1,cotizacion2,importeMonedaPrincipal,DecimalMonedaPrincipal", {"80.000", 1, 1, "1", "1", 80000, 0})
-        Dim tarjetas = Tabla("codmoneda,codTipoFP,codTarjeta,importe,numeroTarjeta,cotizacion1,cotizacion2", {1, 1, 6, "10.000", "4111", "1", "1"})
-        Dim notas = Tabla("codmoneda,codTipoFP,codTipCom,importe,NroCredito,cotizacion1,cotizacion2", {1, 1, 1, "5.000", "NC-1", "1", "1"})
+        Dim tarjetas = Tabla("codmoneda,codTipoFP,codTarjeta,importe,numeroTarjeta,cotizacion1,cotizacion2", {1, 1, 6, "10.000", "4111", "7.000", "1"})
+        Dim notas = Tabla("codmoneda,codTipoFP,codTipCom,importe,NroCredito,cotizacion1,cotizacion2", {1, 1, 1, "5.000", "NC-1", "7.000,5", "1"})
         Dim definidos = Tabla("codmoneda,codTipoFP,importe,DesDefinido,cotizacion1,cotizacion2", {1, 1, "1.000", "Canje", "1", "1"})
         Dim c As New Cobranzas
         Dim codigo = c.Insertar(3, 1, 1, 2, "001-3", "1", "16/12/2026", 0, 1, "1", "1", 4, 7, formas, nota, Vacia(), tarjetas, notas, definidos, 0, 0, "16/12/2026")
@@ -262,6 +330,8 @@ Public Class CobranzasTests
         Assert.Equal("4111", c.DsCargarTarjeta(codigo, 1, 1, 1).Tables(0).Rows(0)("NUMTARJETA"))
         Assert.Equal("NC-1", c.DsCargarNCredito(codigo, 1, 1, 1).Tables(0).Rows(0)("NUMNOTACREDITO"))
         Assert.Equal("Canje", c.DsCargarDefinido(codigo, 1, 1, 1).Tables(0).Rows(0)("DESDEFINIDO"))
+        Assert.Equal(7000D, CDec(Rows("SELECT COTIZACION1 FROM TARJETA").Rows(0)(0)))
+        Assert.Equal(7000.5D, CDec(Rows("SELECT COTIZACION1 FROM NOTACREDITO").Rows(0)(0)))
         Dim aplicados As New DataTable
         aplicados.Load(c.ReciboAplicado_Pagare(codigo, 1))
         Assert.Equal(0, aplicados.Rows.Count)
