@@ -782,6 +782,7 @@ Public Class ChequeCaja
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
+            ser.Cerrar(cnn)
         End Try
 
         Return dtDetalle
@@ -926,6 +927,8 @@ Public Class ChequeCaja
         Dim cont As Long
         cnn = ser.Abrir
         sql = ""
+        ' The cheques, the detail, the header and the audit row go together or not at all.
+        myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "ConciliarDebitos")
         Try
             For Me.i = 0 To detalle.Rows.Count - 1
                 If detalle.Rows(i)("TIPO") = "CR" Then
@@ -941,7 +944,7 @@ Public Class ChequeCaja
                 cont = cont + 1
             Next
 
-            cmd = New SqlCommand(sql, cnn)
+            cmd = New SqlCommand(sql, cnn, myTrans)
             cmd.Parameters.AddWithValue("@NUMCAJA", If(numcaja, ""))
             cmd.Parameters.AddWithValue("@CODEMPRESA", codEmpresa)
             For j As Integer = 0 To detalle.Rows.Count - 1
@@ -953,20 +956,22 @@ Public Class ChequeCaja
             sql = ""
             sql = "DELETE CONFIRMARCHEQUEDETALLE " & _
                   "WHERE CODCONFIRMACION = @CODCONFIRMACION "
-            cmd = New SqlCommand(sql, cnn)
+            cmd = New SqlCommand(sql, cnn, myTrans)
             cmd.Parameters.AddWithValue("@CODCONFIRMACION", codconfirmacion)
             cmd.ExecuteNonQuery()
 
             sql = ""
             sql = "DELETE FROM CONFIRMARCHEQUE WHERE CODCONFIRMACION = @CODCONFIRMACION"
-            cmd = New SqlCommand(sql, cnn)
+            cmd = New SqlCommand(sql, cnn, myTrans)
             cmd.Parameters.AddWithValue("@CODCONFIRMACION", codconfirmacion)
             cmd.ExecuteNonQuery()
 
             cmd.Parameters.Clear()
             auditoria.InsertarMovimiento("Eliminar Confirmarcion Cheques", "", "Confirmacion = " & numero & " ", numero, "", "", "", fechaconfirmacion, Now.ToShortDateString, "", "", cont, 0, 0, 1, codusuario, codEmpresa, cmd)
+            myTrans.Commit()
 
         Catch ex As Exception
+            myTrans.Rollback("ConciliarDebitos")
             Return False
         Finally
             ser.Cerrar(cnn)
@@ -979,6 +984,8 @@ Public Class ChequeCaja
         Dim cont As Long
         cnn = ser.Abrir
         sql = ""
+        ' The cheques, the detail, the header and the audit row go together or not at all.
+        myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "ConciliarDebitos")
         Try
             For Me.i = 0 To detalle.Rows.Count - 1
                 If detalle.Rows(i)("TIPO") = "CR" Then
@@ -994,7 +1001,7 @@ Public Class ChequeCaja
                 cont = cont + 1
             Next
 
-            cmd = New SqlCommand(sql, cnn)
+            cmd = New SqlCommand(sql, cnn, myTrans)
             cmd.Parameters.AddWithValue("@NUMCAJA", If(numcaja, ""))
             cmd.Parameters.AddWithValue("@CODEMPRESA", codEmpresa)
             For j As Integer = 0 To detalle.Rows.Count - 1
@@ -1006,20 +1013,22 @@ Public Class ChequeCaja
             sql = ""
             sql = "DELETE TRANSFERENCIACHEQUEDETALLE " & _
                   "WHERE CODTRANSFERENCIA = @CODTRANSFERENCIA "
-            cmd = New SqlCommand(sql, cnn)
+            cmd = New SqlCommand(sql, cnn, myTrans)
             cmd.Parameters.AddWithValue("@CODTRANSFERENCIA", codtransferencia)
             cmd.ExecuteNonQuery()
 
             sql = ""
             sql = "DELETE FROM TRANSFERENCIACHEQUE WHERE CODTRANSFERENCIA = @CODTRANSFERENCIA"
-            cmd = New SqlCommand(sql, cnn)
+            cmd = New SqlCommand(sql, cnn, myTrans)
             cmd.Parameters.AddWithValue("@CODTRANSFERENCIA", codtransferencia)
             cmd.ExecuteNonQuery()
 
             cmd.Parameters.Clear()
             auditoria.InsertarMovimiento("Eliminar Transferencia Cheques", "", "Transferencia Cheque = " & numero & " ", numero, "", "", "", fechaconfirmacion, Now.ToShortDateString, "", "", cont, 0, 0, 1, codusuario, codEmpresa, cmd)
+            myTrans.Commit()
 
         Catch ex As Exception
+            myTrans.Rollback("ConciliarDebitos")
             Return False
         Finally
             ser.Cerrar(cnn)

@@ -30,8 +30,8 @@ Public Class CobroFacturas
         cnn = ser.Abrir()
 
         ' This value becomes the key of the receipt header and of every child row inserted below.
-        ' It is read on the connection before the transaction begins.
-        Dim codIngreso As Long = max.MaximoMas1("CODINGRESO", "CAJAINGRESOS", cnn)
+        ' It is read first thing in the Try, on the transaction, under a lock held until it ends.
+        Dim codIngreso As Long
 
         ' The rollback in the Catch block names this same transaction. The two strings must stay
         ' equal.
@@ -42,6 +42,8 @@ Public Class CobroFacturas
         cmd.Transaction = myTrans
 
         Try
+            cmd.CommandText = "SELECT ISNULL(MAX(CODINGRESO) + 1, 0) FROM CAJAINGRESOS WITH (UPDLOCK, HOLDLOCK)"
+            codIngreso = cmd.ExecuteScalar
 
             sql = ""
             ' TIPOINGRESO 0 is the value DsRecorrerCodigo filters on, so receipts saved here
@@ -130,10 +132,9 @@ Public Class CobroFacturas
                 End If
 
                 sql = ""
-                ' NUMCAJA is written as the constant 4, not taken from numCaja, and CONFIRMADO is
-                ' always 1. LIBRADOR holds the free-text name, and CODLIBRADOR holds the literal
+                ' NUMCAJA is the cash desk given in numCaja, and CONFIRMADO is always 1. LIBRADOR holds the free-text name, and CODLIBRADOR holds the literal
                 ' built above.
-                sql = "INSERT INTO CAJACHEQUESRECIBIDOS(CODFORMACOBRO, CODINGRESO, CODBANCO, NUMCHEQUE, CODMONEDA, CODSUCURSAL, CODESTADO, CODUSUARIO, CODEMPRESA, FECHAVCTO, IMPORTE, COTIZACION1, COTIZACION2, FECGRA, LIBRADOR, NUMCAJA, CONFIRMADO, CODLIBRADOR) VALUES(" & f & ", " & codIngreso & ", " & dtCheque.Rows(i).Item("CodBanco") & ", " & "@Numero, " & "" & drwCheque("CodMoneda") & ", " & codSucursal & ", " & dtCheque.Rows(i).Item("CodEstado") & ", " & "" & codUsuario & ", " & codEmpresa & ", @Vencimiento, @Importe, @Cotizacion1, @Cotizacion2, GETDATE(), " & "@Librador, 4, 1, " & strLibrador & ")"
+                sql = "INSERT INTO CAJACHEQUESRECIBIDOS(CODFORMACOBRO, CODINGRESO, CODBANCO, NUMCHEQUE, CODMONEDA, CODSUCURSAL, CODESTADO, CODUSUARIO, CODEMPRESA, FECHAVCTO, IMPORTE, COTIZACION1, COTIZACION2, FECGRA, LIBRADOR, NUMCAJA, CONFIRMADO, CODLIBRADOR) VALUES(" & f & ", " & codIngreso & ", " & dtCheque.Rows(i).Item("CodBanco") & ", " & "@Numero, " & "" & drwCheque("CodMoneda") & ", " & codSucursal & ", " & dtCheque.Rows(i).Item("CodEstado") & ", " & "" & codUsuario & ", " & codEmpresa & ", @Vencimiento, @Importe, @Cotizacion1, @Cotizacion2, GETDATE(), " & "@Librador, " & numCaja & ", 1, " & strLibrador & ")"
                 cmd.CommandText = sql
                 cmd.Parameters.Clear()
                 cmd.Parameters.AddWithValue("@Importe", "" & strImporte)
@@ -307,7 +308,7 @@ Public Class CobroFacturas
 
     ''' <summary>
     ''' Lists receipt keys of type 0 for one company and cash desk, in no set order. Errors from
-    ''' Fill reach the caller.
+    ''' Fill reach the caller after the connection is closed.
     ''' </summary>
     Public Function DsRecorrerCodigo(ByVal numcaja As Long, ByVal codEmpresa As Long) As System.Data.DataSet
         cnn = New SqlClient.SqlConnection
@@ -318,8 +319,11 @@ Public Class CobroFacturas
         da = New SqlDataAdapter(sql, cnn)
         ds = New DataSet
 
-        da.Fill(ds)
-        ser.Cerrar(cnn)
+        Try
+            da.Fill(ds)
+        Finally
+            ser.Cerrar(cnn)
+        End Try
         Return ds
     End Function
 
@@ -360,9 +364,10 @@ Public Class CobroFacturas
     Private b As Date
 
     ''' <summary>
-    ''' The connection stays open after return because the reader still needs it. Closing it is left
-    ''' to whoever holds the reader. On error, the message is shown and Nothing is returned. The
-    ''' same applies to the other reader methods below.
+    ''' The connection stays open after return because the reader still needs it; closing the
+    ''' reader, left to whoever holds it, closes the connection too. On error, the connection is
+    ''' closed, the message is shown and Nothing is returned. The same applies to the other reader
+    ''' methods below.
     ''' </summary>
     Public Function DsRecorrerFacturasCobradas(ByVal CodigoIngreso As Long) As system.data.sqlclient.sqlDataReader
 
@@ -381,11 +386,12 @@ Public Class CobroFacturas
             cmd.Connection = cnn
 
             cmd.CommandText = sql
-            drPedidos = cmd.ExecuteReader
+            drPedidos = cmd.ExecuteReader(CommandBehavior.CloseConnection)
 
             Return drPedidos
 
         Catch ex As Exception
+            ser.Cerrar(cnn)
             MsgBox(ex.ToString)
         Finally
         End Try
@@ -409,9 +415,10 @@ Public Class CobroFacturas
             cmd.Connection = cnn
 
             cmd.CommandText = sql
-            drPedidos = cmd.ExecuteReader
+            drPedidos = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return drPedidos
         Catch ex As Exception
+            ser.Cerrar(cnn)
             MsgBox(ex.ToString)
         Finally
         End Try
@@ -438,9 +445,10 @@ Public Class CobroFacturas
             cmd.Connection = cnn
 
             cmd.CommandText = sql
-            drPedidos = cmd.ExecuteReader
+            drPedidos = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return drPedidos
         Catch ex As Exception
+            ser.Cerrar(cnn)
             MsgBox(ex.ToString)
         Finally
         End Try
@@ -460,9 +468,10 @@ Public Class CobroFacturas
             cmd.Connection = cnn
 
             cmd.CommandText = sql
-            drPedidos = cmd.ExecuteReader
+            drPedidos = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return drPedidos
         Catch ex As Exception
+            ser.Cerrar(cnn)
             MsgBox(ex.ToString)
         Finally
         End Try
@@ -482,9 +491,10 @@ Public Class CobroFacturas
             cmd.Connection = cnn
 
             cmd.CommandText = sql
-            drPedidos = cmd.ExecuteReader
+            drPedidos = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return drPedidos
         Catch ex As Exception
+            ser.Cerrar(cnn)
             MsgBox(ex.ToString)
         Finally
         End Try
@@ -511,9 +521,10 @@ Public Class CobroFacturas
             cmd.Connection = cnn
 
             cmd.CommandText = sql
-            drPedidos = cmd.ExecuteReader
+            drPedidos = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return drPedidos
         Catch ex As Exception
+            ser.Cerrar(cnn)
             MsgBox(ex.ToString)
         Finally
         End Try

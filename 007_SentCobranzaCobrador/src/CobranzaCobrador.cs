@@ -59,11 +59,12 @@ namespace SentCobranzaCobrador
                 cmd.CommandText = sql;
                 cmd.Parameters.AddWithValue("@fecha", (object)fecha ?? "");
                 cmd.Parameters.AddWithValue("@fecha60", (object)_strfecha60 ?? "");
-                dr = cmd.ExecuteReader();
+                dr = cmd.ExecuteReader(System.Data.CommandBehavior.CloseConnection);
                 _retorno = dr;
             }
             catch (System.Exception ex1)
             {
+                ser.Cerrar(ref cnn);
                 
             }
             finally
@@ -75,7 +76,7 @@ namespace SentCobranzaCobrador
         /// <summary>
         /// This returns an open reader with one row per pending collection (no CODINGRESO yet)
         /// whose FECHAPROCESO lies between fecha60 and fecha inclusive. The caller must close the
-        /// reader, and the connection stays open. If the query fails, the result is null.
+        /// reader, which closes the connection too. If the query fails, the result is null.
         /// </summary>
         public System.Data.SqlClient.SqlDataReader RecorrerCobranzas(long codEmpresa, string condiciones, string fecha, string _strfecha60)
         {
@@ -113,11 +114,12 @@ namespace SentCobranzaCobrador
                 cmd.CommandText = sql;
                 cmd.Parameters.AddWithValue("@fecha", (object)fecha ?? "");
                 cmd.Parameters.AddWithValue("@fecha60", (object)_strfecha60 ?? "");
-                dr = cmd.ExecuteReader();
+                dr = cmd.ExecuteReader(System.Data.CommandBehavior.CloseConnection);
                 _retorno = dr;
             }
             catch (System.Exception ex1)
             {
+                ser.Cerrar(ref cnn);
 
             }
             finally
@@ -168,14 +170,16 @@ namespace SentCobranzaCobrador
 
             cnn = new System.Data.SqlClient.SqlConnection();
             cnn = ser.Abrir();
+            myTrans = cnn.BeginTransaction(System.Data.IsolationLevel.ReadCommitted, "InsertarIngreso");
             try
             {
-                // The first CODINGRESO is read before the transaction starts. Every confirmed row
-                // then takes the next consecutive value.
-                nuCodigoIngreso = max.MaximoMas1("CODINGRESO", "CAJAINGRESOS", cnn);
-                myTrans = cnn.BeginTransaction(System.Data.IsolationLevel.ReadCommitted, "InsertarIngreso");
                 cmd1.Connection = cnn;
                 cmd1.Transaction = myTrans;
+                // The first CODINGRESO is read on the transaction, under a lock held until it
+                // ends, so two runs at the same time get different numbers. Every confirmed row
+                // then takes the next consecutive value.
+                cmd1.CommandText = "SELECT ISNULL(MAX(CODINGRESO) + 1, 0) FROM CAJAINGRESOS WITH (UPDLOCK, HOLDLOCK)";
+                nuCodigoIngreso = System.Convert.ToInt64(cmd1.ExecuteScalar());
                 // Null dates are sent as empty strings and then cast to DATETIME in SQL.
                 cmd1.Parameters.AddWithValue("@fechaIngreso", (object)fechaIngreso ?? "");
                 cmd1.Parameters.AddWithValue("@fechaIngreso60", (object)fechaIngreso60 ?? "");
@@ -211,6 +215,7 @@ namespace SentCobranzaCobrador
                         strTotalCobrado = strTotalCobrado.Replace(",", ".");
                         strTotalCobrado = System.Decimal.Parse(strTotalCobrado, System.Globalization.CultureInfo.InvariantCulture).ToString(System.Globalization.CultureInfo.InvariantCulture);
 
+                        int inicioFila = sql.Length;
                         sql = sql + "INSERT INTO CAJAINGRESOS" + "(CODINGRESO, TIPOINGRESO, CODTIPOEGRESO, CODUSUARIO, CODEMPRESA, " + "NUMCAJA, CODMONEDA, COTIZACION1, COTIZACION2, IMPORTE, FECINGRESO, FECGRA, OBSERVACION) " + "VALUES(" + nuCodigoIngreso + ", 1, " + nuCodCobrador + ", " + codUsuario + ", " + codEmpresa + ", " + numCaja + ", " + nuCodMoneda + ", " + strCotizacion1 + ", " + strCotizacion2 + ", " + strTotalCobrado + ", @fechaIngreso, GETDATE(), '" + strobservacion + "')\r\n";
 
                         sql1 = "";
@@ -225,11 +230,10 @@ namespace SentCobranzaCobrador
                             cmd1.CommandText = sql1;
                             dr = cmd1.ExecuteReader();
 
-                            // A confirmed row whose lookup finds no pending collection empties the
-                            // whole batch built so far, including the INSERTs for this row and for
-                            // earlier rows.
+                            // A confirmed row whose lookup finds no pending collection drops its
+                            // own INSERT from the batch; earlier rows keep theirs.
                             if (dr.HasRows != true)
-                                sql = "";
+                                sql = sql.Substring(0, inicioFila);
 
                             while (dr.Read())
                             {
@@ -239,16 +243,17 @@ namespace SentCobranzaCobrador
                                 sql = sql + "UPDATE CAJAFACTURASCREDITO SET CODINGRESO = " + nuCodigoIngreso + " WHERE CODCOBRANZA = " + dr["CODCOBRANZA"] + "  " + "\r\n";
 
                                 // Only collections with CODFORCOBRO 2 also update their
-                                // CHEQUERECIBIDO rows.
+                                // CHEQUERECIBIDO rows, which move to this cash desk.
                                 if (System.Convert.ToInt32(dr["CODFORCOBRO"]) == 2)
-                                    sql = sql + "UPDATE CHEQUERECIBIDO SET NUMCAJA = 4 , CONFIRMADO = 1, FECHAVCTO = CONVERT(VARCHAR,FECHAVCTO,103)  WHERE CODCOBRANZA = " + dr["CODCOBRANZA"] + " " + "\r\n";
+                                    sql = sql + "UPDATE CHEQUERECIBIDO SET NUMCAJA = " + numCaja + " , CONFIRMADO = 1, FECHAVCTO = CONVERT(VARCHAR,FECHAVCTO,103)  WHERE CODCOBRANZA = " + dr["CODCOBRANZA"] + " " + "\r\n";
                             }
                         }
                         catch (System.Exception ex)
                         {
-                            // A failed lookup only shows a message box. The loop goes on and the
-                            // batch can still be committed.
+                            // A failed lookup shows a message box, then fails the whole run, so
+                            // nothing is committed without its collections.
                             Microsoft.VisualBasic.Interaction.MsgBox(ex.ToString(), Microsoft.VisualBasic.MsgBoxStyle.OkOnly, null);
+                            throw;
                         }
                         finally
                         {

@@ -43,25 +43,23 @@ namespace SentCiudad
 			cnn = new SqlConnection();
 			cnn = ser.Abrir();
 			
-			// The next code comes from the current maximum plus one, read before the insert and
-			// outside any transaction, so two callers running together can get the same code; the
-			// returned value is the one actually inserted.
-			codCiudad = Convert.ToInt32(max.MaximoMas1("CODCIUDAD", "CIUDAD", cnn));//obtiene el valor maximo de la columna mas 1 y lo acomoda en el id
-			// A result of zero is treated as an empty table, so the first city gets code 1.
-			if (codCiudad == 0)
-			{
-				codCiudad = 1;
-			}
-			
-			//Toma la fecha desde el S.O
-			b = DateTime.Parse(Convert.ToString(DateAndTime.Now), formato);
-			// The timestamp is written as text in the es-PY short date and long time pattern of
-			// the thread's current culture, not as a DateTime parameter, so the column's parsing
-			// depends on the server and client cultures agreeing.
-			strFecha = Convert.ToString(b);//Hace un casting a un dato de tipo string de la fecha del SO leido
-			
 			try
 			{
+				// The next code comes from the current maximum plus one, read before the insert and
+				// outside any transaction, so two callers running together can get the same code; the
+				// returned value is the one actually inserted.
+				codCiudad = Convert.ToInt32(max.MaximoMas1("CODCIUDAD", "CIUDAD", cnn));//obtiene el valor maximo de la columna mas 1 y lo acomoda en el id
+				// A result of zero is treated as an empty table, so the first city gets code 1.
+				if (codCiudad == 0)
+				{
+					codCiudad = 1;
+				}
+				
+				//Toma la fecha desde el S.O
+				// The timestamp is written as the day-first text that the server reads, whatever
+				// the thread's culture.
+				strFecha = max.fechahora();
+				
 				sql = "";
 			    sql = ("INSERT INTO CIUDAD(CODCIUDAD, CODUSUARIO, CODEMPRESA, NUMCIUDAD, DESCIUDAD, FECGRA, CODDEPARTAMENTO) " + "VALUES( @codCiudad, @codUsuario, @codEmpresa, @numCiudad, @desCiudad, @fecGra, @codDepartamento)");
 				cmd = new SqlCommand(sql, cnn);
@@ -117,16 +115,16 @@ namespace SentCiudad
 			cnn = ser.Abrir();
 			
 			//Toma la fecha desde el S.O
-			b = DateTime.Parse(Convert.ToString(DateAndTime.Now), formato);
-			strFecha = Convert.ToString(b);//Hace un casting a un dato de tipo string de la fecha del SO leido
+			strFecha = max.fechahora();
 			
 			try
 			{
 				sql = "";
-				sql = ("UPDATE CIUDAD SET CODUSUARIO = @codUsuario, DESCIUDAD = @desCiudad, FECGRA = @fecGra, " + ("CODDEPARTAMENTO = @codDepartamento") + (" WHERE CODCIUDAD=@codCiudad"));
+				sql = ("UPDATE CIUDAD SET CODUSUARIO = @codUsuario, NUMCIUDAD = @numCiudad, DESCIUDAD = @desCiudad, FECGRA = @fecGra, " + ("CODDEPARTAMENTO = @codDepartamento") + (" WHERE CODCIUDAD=@codCiudad"));
 				
 				cmd = new SqlCommand(sql, cnn);
 				cmd.Parameters.AddWithValue("@codUsuario", Convert.ToString(codUsuario));
+				cmd.Parameters.AddWithValue("@numCiudad", numCiudad ?? "");
 				cmd.Parameters.AddWithValue("@desCiudad", desCiudad ?? "");
 				cmd.Parameters.AddWithValue("@fecGra", strFecha ?? "");
 				cmd.Parameters.AddWithValue("@codDepartamento", codDepartamento ?? "");
@@ -160,9 +158,8 @@ namespace SentCiudad
 			da = new SqlDataAdapter(("SELECT CODCIUDAD FROM CIUDAD " + "WHERE CODEMPRESA = " + Convert.ToString(cod_empresa)) ?? "", cnn);
 			
 			ds = new DataSet();
-			da.Fill(ds);
-			
-			ser.Cerrar(ref cnn);
+			try { da.Fill(ds); }
+			finally { ser.Cerrar(ref cnn); }
 			return ds;
 		}
 		
@@ -184,9 +181,8 @@ namespace SentCiudad
 			da = new SqlDataAdapter(sql, cnn);
 			
 			ds = new DataSet();
-			da.Fill(ds);
-			
-			ser.Cerrar(ref cnn);
+			try { da.Fill(ds); }
+			finally { ser.Cerrar(ref cnn); }
 			return ds;
 		}
 
@@ -206,8 +202,8 @@ namespace SentCiudad
 			da.SelectCommand.Parameters.AddWithValue("@codDepartamento", coddepartamento ?? "");
 			da.SelectCommand.Parameters.AddWithValue("@codPais", codpais ?? "");
 			ds = new DataSet();
-			da.Fill(ds);		
-			ser.Cerrar(ref cnn); 
+			try { da.Fill(ds); }
+			finally { ser.Cerrar(ref cnn); }
 			return ds; } 
 
 	}

@@ -53,6 +53,7 @@ Public Class ColorPicker
         selectorColor.ShowDialog()
 
         Me.Color = _cbxColor.Color
+        selectorColor.Dispose()
         RaiseEvent ColorChanged(Me, Nothing)
     End Sub
 

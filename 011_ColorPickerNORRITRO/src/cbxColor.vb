@@ -46,9 +46,10 @@ Public Class cbxColor
         Dim mybrush As System.Drawing.Brush
         mybrush = New SolidBrush(Color.FromName(DirectCast(Me.Items(e.Index), String)))
 
-        e.Graphics.DrawRectangle(New Pen(Brushes.Black), e.Bounds.Left + 2, e.Bounds.Top + 2, 30, e.Bounds.Height - 5)
+        e.Graphics.DrawRectangle(Pens.Black, e.Bounds.Left + 2, e.Bounds.Top + 2, 30, e.Bounds.Height - 5)
         ' Fill is inset one pixel inside the 30-pixel border so the black outline stays visible.
         e.Graphics.FillRectangle(mybrush, e.Bounds.Left + 3, e.Bounds.Top + 3, 29, e.Bounds.Height - 6)
+        mybrush.Dispose()
         e.Graphics.DrawString(DirectCast(Me.Items(e.Index), String), Me.Font, Brushes.Black, 35, e.Bounds.Top + 2)
 
     End Sub
@@ -60,8 +61,9 @@ Public Class cbxColor
         Else
             Me.Color = Color.FromName(Me.Items(Me.SelectedIndex))
         End If
-        ' The closed box shows the choice as its background instead of its name.
-        Me.BackColor = Me.Color
+        ' The closed box shows the choice as its background instead of its name; a see-through
+        ' choice such as Transparent is shown opaque, as a combo box takes no transparent background.
+        Me.BackColor = If(Me.Color.A = 255, Me.Color, Color.FromArgb(255, Me.Color))
         Me.Text = ""
     End Sub
 End Class

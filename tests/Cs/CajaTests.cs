@@ -153,12 +153,57 @@ namespace Tests
             foreach (DataRow r in pendientes.Rows) { r["CONFIRMAR"] = "Si"; r["CODTIPOEGRESO"] = 3; }
             foreach (var c in new[] { "COTIZACION1", "COTIZACION2", "TOTALCOBRADO" })
                 foreach (DataRow r in pendientes.Rows) r[c] = ((decimal)r[c]).ToString("N2");
-            Assert.True(new CobranzaCobrador().InsertarCobranzasIngresos(1, 3, "16/12/2026", 1, pendientes, "17/10/2026"));
+            Assert.True(new CobranzaCobrador().InsertarCobranzasIngresos(1, 3, "16/12/2026", 2, pendientes, "17/10/2026"));
             var ingresos = Rows("SELECT CODINGRESO, IMPORTE, TIPOINGRESO FROM CAJAINGRESOS ORDER BY CODINGRESO");
             Assert.Equal(new object[] { 150000m, 90000m }, ingresos.Rows.Cast<DataRow>().Select(r => r["IMPORTE"]));
             Assert.Empty(Pendientes("").Rows);
             var cheque = Rows("SELECT NUMCAJA, CONFIRMADO, FECHAVCTO FROM CHEQUERECIBIDO").Rows[0];
-            Assert.Equal(new object[] { 4m, 1m, new DateTime(2026, 12, 20) }, cheque.ItemArray);
+            Assert.Equal(new object[] { 2m, 1m, new DateTime(2026, 12, 20) }, cheque.ItemArray);
+        }
+
+        static DataTable Confirmados()
+        {
+            var t = new DataTable();
+            foreach (var c in new[] { "CONFIRMAR", "CODTIPOEGRESO", "CODCOBRADOR", "CODMONEDA", "COTIZACION1", "COTIZACION2", "TOTALCOBRADO" }) t.Columns.Add(c);
+            t.Rows.Add("Si", 3, 7, 1, "1", "1", "150.000");
+            return t;
+        }
+
+        [Fact]
+        public void R2_a_collector_with_nothing_pending_leaves_the_others_collections_in()
+        {
+            Setup();
+            var filas = Confirmados();
+            filas.Rows.Add("Si", 3, 9, 1, "1", "1", "10.000");
+            Assert.True(new CobranzaCobrador().InsertarCobranzasIngresos(1, 3, "16/12/2026", 1, filas, "17/10/2026"));
+            Assert.Equal(150000m, Rows("SELECT IMPORTE FROM CAJAINGRESOS").Rows.Cast<DataRow>().Single()[0]);
+            Assert.Equal(new object[] { 8m }, Pendientes("").Rows.Cast<DataRow>().Select(r => r["CODCOBRADOR"]));
+        }
+
+        [Fact]
+        public void R2_a_failed_lookup_fails_the_whole_run()
+        {
+            Setup();
+            var filas = Confirmados();
+            filas.Rows.Add("Si", 3, "", 1, "1", "1", "10.000");
+            Assert.False(new CobranzaCobrador().InsertarCobranzasIngresos(1, 3, "16/12/2026", 1, filas, "17/10/2026"));
+            Assert.Empty(Rows("SELECT CODINGRESO FROM CAJAINGRESOS").Rows);
+        }
+
+        [Fact]
+        public void R2_two_runs_at_the_same_time_take_different_numbers()
+        {
+            Setup();
+            using (var cnn = new BD.ABD().Abrir())
+            using (var tx = cnn.BeginTransaction())
+            {
+                new System.Data.SqlClient.SqlCommand("INSERT INTO CAJAINGRESOS (CODINGRESO, TIPOINGRESO) VALUES (5, 1)", cnn, tx).ExecuteNonQuery();
+                var otro = new System.Threading.Thread(() => { System.Threading.Thread.Sleep(700); tx.Commit(); });
+                otro.Start();
+                Assert.True(new CobranzaCobrador().InsertarCobranzasIngresos(1, 3, "16/12/2026", 1, Confirmados(), "17/10/2026"));
+                otro.Join();
+            }
+            Assert.Equal(new object[] { 5m, 6m }, Rows("SELECT CODINGRESO FROM CAJAINGRESOS ORDER BY CODINGRESO").Rows.Cast<DataRow>().Select(r => r[0]));
         }
     }
 

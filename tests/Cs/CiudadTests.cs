@@ -22,6 +22,18 @@ namespace Tests
         }
 
         [Fact]
+        public void Z1_Z3_the_date_is_stamped_whatever_the_machines_culture()
+        {
+            EnUS();
+            var c = new Ciudad();
+            Assert.Equal(1, c.Insertar(0, 3, "1", "01", "Asunción", "7"));
+            Assert.Equal(System.DateTime.Today, ((System.DateTime)Rows("SELECT FECGRA FROM CIUDAD").Rows[0][0]).Date);
+            Exec("UPDATE CIUDAD SET FECGRA = NULL");
+            Assert.True(c.Modificar(1, 4, "01", "Asunción", "7"));
+            Assert.Equal(System.DateTime.Today, ((System.DateTime)Rows("SELECT FECGRA FROM CIUDAD").Rows[0][0]).Date);
+        }
+
+        [Fact]
         public void Z2_Eliminar_deletes_only_that_city()
         {
             var c = new Ciudad();
@@ -38,8 +50,9 @@ namespace Tests
         {
             var c = new Ciudad();
             c.Insertar(0, 3, "1", "01", "Asunción", "7");
-            Assert.True(c.Modificar(1, 4, "01", "Asunción Capital", "8"));
-            var row = Rows("SELECT DESCIUDAD, CODDEPARTAMENTO, CODUSUARIO FROM CIUDAD").Rows[0];
+            Assert.True(c.Modificar(1, 4, "11", "Asunción Capital", "8"));
+            var row = Rows("SELECT DESCIUDAD, CODDEPARTAMENTO, CODUSUARIO, NUMCIUDAD FROM CIUDAD").Rows[0];
+            Assert.Equal("11", row["NUMCIUDAD"]);
             Assert.Equal("Asunción Capital", row["DESCIUDAD"]);
             Assert.Equal(8m, row["CODDEPARTAMENTO"]);
             Assert.Equal(4m, row["CODUSUARIO"]);

@@ -101,6 +101,7 @@ Public Class ChequeCajaTests
         Assert.Equal(2, c.DsRecorrerDetalleTransferencia(1).Rows.Count)
         Assert.Equal(2, c.DsRecorrerAgregarCheque(1).Rows.Count)
         Assert.Equal(2, c.DsRecorrerDetalleTransferenciaCon(1).Rows.Count)
+        Assert.Equal(ConnectionState.Closed, Conexion(c).State)
         Assert.True(c.TransferirChequesCajaup("16/12/2026", Detalle(), "", "", "16/12/2026", 3, 1, "2", "1"))
         Assert.Equal({1D, 0D}, Cheque("CHEQUERECIBIDO", "A1"))
     End Sub

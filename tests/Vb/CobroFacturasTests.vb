@@ -28,7 +28,7 @@ Public Class CobroFacturasTests
         Dim cheques = Tabla("Linea,CodBanco,Numero,CodEstado,CodLibrador,Vencimiento,Librador", {2, 5, "CH-77", 0, 0, "30/12/2026", "Ana Díaz"})
         Dim tarjetas = Tabla("Linea,CodTarjeta,Numero", {3, 6, "4111"})
         Dim notas = Tabla("Linea,Numero")
-        Return New CobroFacturas().Insertar("16/12/2026", 1, "1", "1", "0", facturas, formas, cheques, tarjetas, notas, 1, 1, 3, 1)
+        Return New CobroFacturas().Insertar("16/12/2026", 1, "1", "1", "0", facturas, formas, cheques, tarjetas, notas, 2, 1, 3, 1)
     End Function
 
     Private Shared Function Leer(dr As SqlDataReader) As DataTable
@@ -41,7 +41,7 @@ Public Class CobroFacturasTests
     Public Sub F1_F3_a_cash_payment_of_two_invoices_is_read_back_through_each_reader()
         Assert.True(Cobrar())
         Dim c As New CobroFacturas
-        Dim ingreso = CLng(c.DsRecorrerCodigo(1, 1).Tables(0).Rows(0)("CODINGRESO"))
+        Dim ingreso = CLng(c.DsRecorrerCodigo(2, 1).Tables(0).Rows(0)("CODINGRESO"))
         Assert.Equal("16/12/2026", c.DsRecorrerDescripcion(ingreso, 1).Tables(0).Rows(0)("FECHAINGRESO"))
         Dim facturas = Leer(c.DsRecorrerFacturasCobradas(ingreso))
         Assert.Equal(2, facturas.Rows.Count)
@@ -52,8 +52,10 @@ Public Class CobroFacturasTests
         Assert.Equal("CH-77", cheque("NUMCHEQUE"))
         Assert.Equal("30/12/2026", cheque("VENCIMIENTO"))
         Assert.Equal(0D, cheque("CODLIBRADOR"))
+        Assert.Equal(2D, CDec(Rows("SELECT NUMCAJA FROM CAJACHEQUESRECIBIDOS").Rows(0)(0)))
         Assert.Equal("Visa", Leer(c.DsRecorrerTarjeta(ingreso)).Rows(0)("DESTARJETA"))
         Assert.Equal(0, Leer(c.DsRecorrerNotaCredito(ingreso)).Rows.Count)
+        Assert.Equal(ConnectionState.Closed, Conexion(c).State)
     End Sub
 
     <Fact>
@@ -67,7 +69,7 @@ Public Class CobroFacturasTests
     Public Sub F2_Eliminar_removes_the_payment_and_its_lines()
         Cobrar()
         Dim c As New CobroFacturas
-        Dim ingreso = CLng(c.DsRecorrerCodigo(1, 1).Tables(0).Rows(0)("CODINGRESO"))
+        Dim ingreso = CLng(c.DsRecorrerCodigo(2, 1).Tables(0).Rows(0)("CODINGRESO"))
         Assert.True(c.Eliminar(ingreso))
         For Each nombre In {"CAJAINGRESOS", "CAJAFACTURASCOBRADAS", "CAJAFORMACOBRO", "CAJACHEQUESRECIBIDOS", "CAJATARJETAS"}
             Assert.Equal(0, Rows("SELECT CODINGRESO FROM " & nombre).Rows.Count)

@@ -74,6 +74,8 @@ Public Class ColorPickerTests
             combo.SelectedIndex = indice
             Assert.Equal(Color.Yellow, combo.Color)
             Assert.Equal(Color.Yellow, combo.BackColor)
+            combo.SelectedItem = "Transparent"
+            Assert.Equal(Color.Transparent, combo.Color)
             combo.SelectedIndex = -1
             Assert.Equal(Color.White, combo.Color)
         End Using

@@ -48,6 +48,11 @@ Public MustInherit Class Db
         Return t
     End Function
 
+    ''' <summary>The connection that a part's last call left in its cnn field.</summary>
+    Protected Shared Function Conexion(parte As Object) As SqlConnection
+        Return CType(parte.GetType().GetField("cnn", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(parte), SqlConnection)
+    End Function
+
     Protected Shared Function Rows(sql As String, ParamArray valores() As Object) As DataTable
         Using cnn = New BD.ABD().Abrir(), da As New SqlDataAdapter(sql, cnn)
             For i = 0 To valores.Length - 1
