@@ -38,29 +38,29 @@ namespace SentTipoEgreso
 			cmdAux.Connection = cnn;
 			cmdAux.Transaction = myTrans;
 
-			// The new key is the current maximum plus one, read outside this transaction, so two
-			// concurrent inserts can compute the same value; the zero check covers a lookup that
-			// yields minus one.
-			CodTipoEgreso = Convert.ToInt64(sentFuncion.Maximo("CODTIPOEGRESO", "TIPOEGRESO") + 1);
-			if (CodTipoEgreso == 0)
-				CodTipoEgreso = 1;
-			// Conversion.Val reads leading digits only, so an empty, blank or non-numeric account
-			// code becomes zero and is stored as a database NULL rather than as an account link.
-			if (Conversion.Val(codPlanCuenta) == 0)
-				codPlanCuenta = "NULL";
-
-			if (Conversions.ToDouble(prioridad) == 1)
-			{
-				// Marking this type preferred first clears the existing preferred one of the
-				// company; that call uses its own work, so it is not undone if the insert below
-				// rolls back.
-				if (sentFuncion.ExistePrioridad("TIPOEGRESO", "CODTIPOEGRESO", Convert.ToInt32(CodigoEmpresa), "codempresa", "prioridad") == true)
-				{
-					sentFuncion.EstablerPrioridad("TIPOEGRESO", Convert.ToInt32(CodigoUsuario), Convert.ToInt32(CodigoEmpresa), "CODUSUARIO", "FECGRA", "codempresa", "prioridad");
-				}
-			}
-
 			try {
+				// The new key is the current maximum plus one, read outside this transaction, so two
+				// concurrent inserts can compute the same value; the zero check covers a lookup that
+				// yields minus one.
+				CodTipoEgreso = Convert.ToInt64(sentFuncion.Maximo("CODTIPOEGRESO", "TIPOEGRESO") + 1);
+				if (CodTipoEgreso == 0)
+					CodTipoEgreso = 1;
+				// Conversion.Val reads leading digits only, so an empty, blank or non-numeric account
+				// code becomes zero and is stored as a database NULL rather than as an account link.
+				if (Conversion.Val(codPlanCuenta) == 0)
+					codPlanCuenta = "NULL";
+
+				if (Conversions.ToDouble(prioridad) == 1)
+				{
+					// Marking this type preferred first clears the existing preferred one of the
+					// company; that call uses its own work, so it is not undone if the insert below
+					// rolls back.
+					if (sentFuncion.ExistePrioridad("TIPOEGRESO", "CODTIPOEGRESO", Convert.ToInt32(CodigoEmpresa), "codempresa", "prioridad") == true)
+					{
+						sentFuncion.EstablerPrioridad("TIPOEGRESO", Convert.ToInt32(CodigoUsuario), Convert.ToInt32(CodigoEmpresa), "CODUSUARIO", "FECGRA", "codempresa", "prioridad");
+					}
+				}
+
 				sql = "";
 				// Key, user and company are numeric and concatenated directly; the user-entered
 				// text fields go through parameters.
@@ -82,7 +82,7 @@ namespace SentTipoEgreso
 					// while the connection is still attached, false is returned and the finally
 					// block still closes the connection.
 					myTrans.Rollback("InsertarTipoEgreso");
-				} catch (SqlException exSQL) {
+				} catch (Exception exSQL) {
 					if (myTrans.Connection != null) {
 						Insertar = false;
 						return Insertar;
@@ -121,7 +121,7 @@ namespace SentTipoEgreso
 			} catch (Exception excep) {
 				try {
 					myTrans.Rollback("EliminarTipoEgreso");
-				} catch (SqlException exSQL) {
+				} catch (Exception exSQL) {
 					if (myTrans.Connection != null) {
 						Eliminar = false;
 						return Eliminar;
@@ -150,19 +150,19 @@ namespace SentTipoEgreso
 			cmdAux.Connection = cnn;
 			cmdAux.Transaction = myTrans;
 
-			if (Conversion.Val(codPlanCuenta) == 0)
-				codPlanCuenta = "NULL";
-			// Same ordering as in Insertar: the previous preferred type is cleared before the
-			// update and outside its transaction.
-			if (Conversions.ToDouble(prioridad) == 1)
-			{
-				if (sentFuncion.ExistePrioridad("TIPOEGRESO", "CODTIPOEGRESO", Convert.ToInt32(CodigoEmpresa), "codempresa", "prioridad") == true)
-				{
-					sentFuncion.EstablerPrioridad("TIPOEGRESO", Convert.ToInt32(CodigoUsuario), Convert.ToInt32(CodigoEmpresa), "CODUSUARIO", "FECGRA", "codempresa", "prioridad");
-				}
-			}
-
 			try {
+				if (Conversion.Val(codPlanCuenta) == 0)
+					codPlanCuenta = "NULL";
+				// Same ordering as in Insertar: the previous preferred type is cleared before the
+				// update and outside its transaction.
+				if (Conversions.ToDouble(prioridad) == 1)
+				{
+					if (sentFuncion.ExistePrioridad("TIPOEGRESO", "CODTIPOEGRESO", Convert.ToInt32(CodigoEmpresa), "codempresa", "prioridad") == true)
+					{
+						sentFuncion.EstablerPrioridad("TIPOEGRESO", Convert.ToInt32(CodigoUsuario), Convert.ToInt32(CodigoEmpresa), "CODUSUARIO", "FECGRA", "codempresa", "prioridad");
+					}
+				}
+
 				sql = "";
 				// Rows are matched by the type number within the given company, not by its
 				// generated key.
@@ -180,7 +180,7 @@ namespace SentTipoEgreso
 			} catch (Exception excep) {
 				try {
 					myTrans.Rollback("ModificarTipoEgreso");
-				} catch (SqlException exSQL) {
+				} catch (Exception exSQL) {
 					if (myTrans.Connection != null) {
 						Modificar = false;
 						return Modificar;

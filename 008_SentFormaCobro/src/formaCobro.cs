@@ -41,12 +41,6 @@ namespace SentFormaCobro
             SqlCommand mcomando = cnn.CreateCommand();
 
             long CodForCobro;
-            // Maximo is read as a long and incremented; the check below only matters if it
-            // returned -1.
-            CodForCobro = (long)sentfuncion.Maximo("codForCobro", "TipoFormaCobro") + 1;
-
-            if (CodForCobro == 0)
-                CodForCobro = 1;
 
             // An empty or null account code and a payment-type code of "0" become the marker
             // "NULL", which the parameters below turn into DBNull, so the column is stored empty
@@ -57,30 +51,32 @@ namespace SentFormaCobro
             if(codtpset == "0")
                 codtpset = "NULL";
 
-            // Local time is formatted and reparsed with the es-PY culture; the INSERT uses
-            // GETDATE() instead, so strFecha is not written here.
-            b = System.DateTime.Parse(DateAndTime.Now.ToString(), formato);
-            strFecha = b.ToString();
+            // Local time as the day-first text that the server reads; the INSERT uses GETDATE()
+            // instead, so strFecha is not written here.
+            strFecha = max.fechahora();
 
             myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "TipoFormaCobroInsertar");
 
             mcomando.Connection = cnn;
             mcomando.Transaction = myTrans;
-            //VERIFICAR 
-            //SI EXISTE LA PRIORIDAD EN LA COLUMNA
-
-            if (Convert.ToDouble(prioridad) == 1)
-                if (sentfuncion.ExistePrioridad("TipoFormaCobro", "CODFORCOBRO", codempresa, "codempresa", "prioridad") == true)
-                    sentfuncion.EstablerPrioridad("TipoFormaCobro", usugra, codempresa, "CODUSUARIO", "FECGRA", "codempresa", "prioridad");
 
             //----- Inicio Bloque Try -----
 
             try
             {
+                //VERIFICAR 
+                //SI EXISTE LA PRIORIDAD EN LA COLUMNA
+
+                if (Convert.ToDouble(prioridad) == 1)
+                    if (sentfuncion.ExistePrioridad("TipoFormaCobro", "CODFORCOBRO", codempresa, "codempresa", "prioridad") == true)
+                        sentfuncion.EstablerPrioridad("TipoFormaCobro", usugra, codempresa, "CODUSUARIO", "FECGRA", "codempresa", "prioridad");
+
+                // The new code is the current maximum plus one, read on this transaction under a
+                // lock held until it ends, so two inserts running together get two codes.
+                mcomando.CommandText = "SELECT ISNULL(MAX(CODFORCOBRO), 0) + 1 FROM TIPOFORMACOBRO WITH (UPDLOCK, HOLDLOCK)";
+                CodForCobro = Convert.ToInt64(mcomando.ExecuteScalar());
 
                 sql = "";
-                // The new code is the current maximum plus one, read before and outside this
-                // transaction, so two inserts running together can compute the same value.
                 sql = "INSERT INTO TIPOFORMACOBRO (CODFORCOBRO, NUMFORCOBRO, DESFORCOBRO,COBRANZAS,CAJA,CODUSUARIO, CODEMPRESA, PRIORIDAD, FECGRA, CODPLANCUENTA, CODTIPOPAGODE)  VALUES (" + CodForCobro + ", @numforcobro, @desforcobro, " + cobranzas + ", " + caja + ", " + usugra + "," + codempresa + ",@prioridad, GETDATE (), @codplancuenta, @codtpset)";
                 mcomando.CommandText = sql;
                 mcomando.Parameters.AddWithValue("@numforcobro", NUMForCobro ?? "");
@@ -105,7 +101,7 @@ namespace SentFormaCobro
                 {
                     myTrans.Rollback("TipoFormaCobroInsertar");
                 }
-                catch (SqlException)
+                catch (Exception)
                 {
                 }
                 retorno = 0;
@@ -132,8 +128,7 @@ namespace SentFormaCobro
             cnn = csabd.Abrir();
             SqlCommand mcomando = cnn.CreateCommand();
 
-            b = System.DateTime.Parse(DateAndTime.Now.ToString(), formato);
-            strFecha = b.ToString();
+            strFecha = max.fechahora();
 
             myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "FormaCobroEliminar");
             mcomando.Connection = cnn;
@@ -160,7 +155,7 @@ namespace SentFormaCobro
                 {
                     myTrans.Rollback("FormaCobroEliminar");
                 }
-                catch (SqlException)
+                catch (Exception)
                 {
                 }
                 // Any error, including a foreign-key conflict from rows that still use this entry,
@@ -188,35 +183,32 @@ namespace SentFormaCobro
             SqlCommand mcomando = cnn.CreateCommand();
 
 
-            b = System.DateTime.Parse(DateAndTime.Now.ToString(), formato);
-            strFecha = b.ToString();
+            strFecha = max.fechahora();
 
             myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "FormaCobroModificar");
             mcomando.Connection = cnn;
             mcomando.Transaction = myTrans;
 
-            //VERIFICAR 
-            //SI EXISTE LA PRIORIDAD EN LA COLUMNA
-
-            if (Convert.ToDouble(prioridad) == 1)
-                if (sentfuncion.ExistePrioridad("TipoFormaCobro", "CODFORCOBRO", codempresa, "codempresa", "prioridad") == true)
-                    sentfuncion.EstablerPrioridad("TipoFormaCobro", usugra, codempresa, "CODUSUARIO", "FECGRA", "codempresa", "prioridad");
-
-            //Verificar si el plancuenta es 0, poner NULL
-            if (codplancuenta == "0")
-                codplancuenta = "NULL";
-
-            if (codtpset == "0")
-                codtpset = "NULL";
-
             //----- Inicio Bloque Try -----
             try
             {
+                //VERIFICAR 
+                //SI EXISTE LA PRIORIDAD EN LA COLUMNA
+
+                if (Convert.ToDouble(prioridad) == 1)
+                    if (sentfuncion.ExistePrioridad("TipoFormaCobro", "CODFORCOBRO", codempresa, "codempresa", "prioridad") == true)
+                        sentfuncion.EstablerPrioridad("TipoFormaCobro", usugra, codempresa, "CODUSUARIO", "FECGRA", "codempresa", "prioridad");
+
+                //Verificar si el plancuenta es 0, poner NULL
+                if (codplancuenta == "0")
+                    codplancuenta = "NULL";
+
+                if (codtpset == "0")
+                    codtpset = "NULL";
+
                 sql = "";
-                // NUMFORCOBRO is not updated, so the visible number of an entry stays as it was
-                // inserted.
                 sql = "UPDATE TIPOFORMACOBRO SET " +
-                "DESFORCOBRO = @desforcobro" +
+                "NUMFORCOBRO = @numforcobro, DESFORCOBRO = @desforcobro" +
                 ", CODUSUARIO= " + usugra + ", CODEMPRESA= " + codempresa +
                 ", CODPLANCUENTA = @codplancuenta" +
                 " , PRIORIDAD = @prioridad, COBRANZAS = @cobranzas, CAJA = @caja" +
@@ -224,6 +216,7 @@ namespace SentFormaCobro
                 " WHERE CODFORCOBRO = " + codforcobro;
 
                 mcomando.CommandText = sql;
+                mcomando.Parameters.AddWithValue("@numforcobro", numforcobro ?? "");
                 mcomando.Parameters.AddWithValue("@desforcobro", desforcobro ?? "");
                 mcomando.Parameters.AddWithValue("@codplancuenta", codplancuenta == "NULL" ? (object)DBNull.Value : codplancuenta);
                 mcomando.Parameters.AddWithValue("@prioridad", prioridad);
@@ -242,7 +235,7 @@ namespace SentFormaCobro
                 {
                     myTrans.Rollback("FormaCobroModificar");
                 }
-                catch (SqlException)
+                catch (Exception)
                 {
                 }
                 retorno = false;
@@ -328,8 +321,7 @@ namespace SentFormaCobro
             cnn = csabd.Abrir();
 
 
-            b = System.DateTime.Parse(DateAndTime.Now.ToString(), formato);
-            strFecha = b.ToString();
+            strFecha = max.fechahora();
 
             string prioridad0, prioridad1;
             prioridad0 = "0";

@@ -52,13 +52,12 @@ namespace SentSucursal
             this.myTrans = this.cnn.BeginTransaction(IsolationLevel.ReadCommitted, "InsertarSucursal");
             command.Connection = this.cnn;
             command.Transaction = this.myTrans;
-            // The next code is read outside the transaction from a separate helper, so two
-            // concurrent inserts can compute the same value; checked makes a maximum of
-            // long.MaxValue throw OverflowException here, before the try, so the method throws
-            // instead of returning false and the connection is left open.
-            this.CodSucursal = checked(this.sentFuncion.Maximo("CODSUCURSAL", "SUCURSAL") + 1L);
             try
             {
+                // The next code is read on this transaction under a lock held until it ends, so
+                // two concurrent inserts get two codes; a failure here rolls back and yields false.
+                command.CommandText = "SELECT ISNULL(MAX(CODSUCURSAL), 0) + 1 FROM SUCURSAL WITH (UPDLOCK, HOLDLOCK)";
+                this.CodSucursal = Convert.ToInt64(command.ExecuteScalar());
                 this.sql = "";
                 this.sql = "INSERT INTO SUCURSAL(CODSUCURSAL, CODUSUARIO, CODEMPRESA, NUMSUCURSAL, DESSUCURSAL,FECGRA, DIRECCION, TELEFONO, CODZONA) VALUES(" +
                     "@CODSUCURSAL, @CODUSUARIO, @CODEMPRESA, @NUMSUCURSAL, @DESSUCURSAL, GETDATE (), @DIRECCION, @TELEFONO, @CODZONA)";
@@ -89,10 +88,10 @@ namespace SentSucursal
                     // make the rollback itself fail.
                     this.myTrans.Rollback("InsertarSucursal");
                 }
-                catch (SqlException exception4)
+                catch (Exception exception4)
                 {
                     ProjectData.SetProjectError(exception4);
-                    SqlException exception2 = exception4;
+                    Exception exception2 = exception4;
                     // When rollback fails while the transaction still has a connection, the method
                     // returns false right away; otherwise it falls through to the final return
                     // false. Either way the caller only sees false and the exception detail is
@@ -143,10 +142,10 @@ namespace SentSucursal
                 {
                     this.myTrans.Rollback("EliminarSucursal");
                 }
-                catch (SqlException exception4)
+                catch (Exception exception4)
                 {
                     ProjectData.SetProjectError(exception4);
-                    SqlException exception2 = exception4;
+                    Exception exception2 = exception4;
                     if (this.myTrans.Connection != null)
                     {
                         ProjectData.ClearProjectError();
@@ -204,10 +203,10 @@ namespace SentSucursal
                 {
                     this.myTrans.Rollback("ModificarSucursal");
                 }
-                catch (SqlException exception4)
+                catch (Exception exception4)
                 {
                     ProjectData.SetProjectError(exception4);
-                    SqlException exception2 = exception4;
+                    Exception exception2 = exception4;
                     if (this.myTrans.Connection != null)
                     {
                         ProjectData.ClearProjectError();
@@ -237,11 +236,10 @@ namespace SentSucursal
             this.sql = "";
             this.da = new SqlDataAdapter("SELECT CODSUCURSAL FROM SUCURSAL WHERE CODEMPRESA = " + Conversions.ToString(cod_empresa), this.cnn);
             this.ds = new DataSet();
-            this.da.Fill(this.ds);
             // Fill opens and closes a closed connection by itself, but here the connection comes
-            // already open, so it stays open until Cerrar; an exception from Fill skips this
-            // close.
-            this.ser.Cerrar(ref this.cnn);
+            // already open, so it stays open until Cerrar, which also runs when Fill throws.
+            try { this.da.Fill(this.ds); }
+            finally { this.ser.Cerrar(ref this.cnn); }
             return this.ds;
         }
 
@@ -261,8 +259,8 @@ namespace SentSucursal
                        "ON S.CODZONA = Z.CODZONA WHERE S.CODSUCURSAL = " + Conversions.ToString(codigo_de_busqueda) + " AND S.CODEMPRESA = " + Conversions.ToString(codigo_empresa);
             this.da = new SqlDataAdapter(this.sql, this.cnn);
             this.ds = new DataSet();
-            this.da.Fill(this.ds);
-            this.ser.Cerrar(ref this.cnn);
+            try { this.da.Fill(this.ds); }
+            finally { this.ser.Cerrar(ref this.cnn); }
             return this.ds;
         }
     }

@@ -54,10 +54,9 @@ namespace SentLibrador
             else Tel = Telefono;
 
 
-            // The current time is turned into text and parsed back with the es-PY culture. The
-            // resulting string is what FECGRA receives.
-            b = DateTime.Parse(Convert.ToString(Microsoft.VisualBasic.DateAndTime.Now), formato);
-            strFecha = Convert.ToString(b);
+            // FECGRA receives the current time as the day-first text that the server reads,
+            // whatever the thread's culture.
+            strFecha = max.fechahora();
 
             try
             {
@@ -115,8 +114,8 @@ namespace SentLibrador
         }
 
         /// <summary>
-        /// Only the user, description, date and phone are updated. numLibrador is accepted but
-        /// never written. No company filter is applied, so the code alone picks the row.
+        /// The user, number, description, date and phone are updated. No company filter is
+        /// applied, so the code alone picks the row.
         /// </summary>
         public bool Modificar(int codLibrador, int codUsuario, string numLibrador, string desLibrador, string telefono)
         {
@@ -124,8 +123,7 @@ namespace SentLibrador
             cnn = ser.Abrir();
 
 
-            b = DateTime.Parse(Convert.ToString(Microsoft.VisualBasic.DateAndTime.Now), formato);
-            strFecha = Convert.ToString(b);
+            strFecha = max.fechahora();
 
             String Telf;
             // Uses the same "NULL" marker rule as Insertar, so an edited drawer with no phone
@@ -136,9 +134,10 @@ namespace SentLibrador
             try
             {
                 sql = "";
-                sql = "UPDATE LIBRADOR SET CODUSUARIO = @codUsuario, DESLIBRADOR = @desLibrador, FECGRA = @fecgra, TELEFONO  = @telefono  WHERE CODLIBRADOR = @codLibrador";
+                sql = "UPDATE LIBRADOR SET CODUSUARIO = @codUsuario, NUMLIBRADOR = @numLibrador, DESLIBRADOR = @desLibrador, FECGRA = @fecgra, TELEFONO  = @telefono  WHERE CODLIBRADOR = @codLibrador";
                 cmd = new SqlCommand(sql, cnn);
                 cmd.Parameters.AddWithValue("@codUsuario", Convert.ToString(codUsuario));
+                cmd.Parameters.AddWithValue("@numLibrador", numLibrador ?? "");
                 cmd.Parameters.AddWithValue("@desLibrador", desLibrador ?? "");
                 cmd.Parameters.AddWithValue("@fecgra", strFecha);
                 cmd.Parameters.AddWithValue("@telefono", Telf == "NULL" ? (object)DBNull.Value : Telf);

@@ -88,13 +88,26 @@ namespace Tests
         }
 
         [Fact]
+        public void P4_the_preferred_method_is_cleared_whatever_the_machines_culture()
+        {
+            var f = new formaCobro();
+            f.Insertar("01", "Efectivo", "", "1", 1, 1, 3, 1, "0");
+            Exec("UPDATE TIPOFORMACOBRO SET FECGRA = NULL");
+            EnUS();
+            Assert.True(f.Modificarpriori(4, 1));
+            Assert.Equal(0m, Read(1)["PRIORIDAD"]);
+            Assert.Equal(DateTime.Today, ((DateTime)Read(1)["FECGRA"]).Date);
+        }
+
+        [Fact]
         public void P2_P3_Modificar_Eliminar_and_models()
         {
             var f = new formaCobro();
             Exec("INSERT INTO MODELO (CODMODELO, DESMODELO) VALUES (1, 'Recibo')");
             f.Insertar("01", "Efectivo", "", "0", 1, 1, 3, 1, "0");
-            Assert.True(f.Modificar(1, 4, 1, "01", "Efectivo Gs", "0", "0", "0", "1", "0"));
+            Assert.True(f.Modificar(1, 4, 1, "11", "Efectivo Gs", "0", "0", "0", "1", "0"));
             Assert.Equal("Efectivo Gs", Read(1)["desforcobro"]);
+            Assert.Equal("11", Read(1)["numforcobro"]);
             Assert.Equal("Recibo", f.ComBoBoxModelo().Tables[0].Rows[0]["DESMODELO"]);
             Assert.True(f.Eliminar("1"));
             Assert.Empty(f.DsRecorrerCodigo(1).Tables[0].Rows);
@@ -137,12 +150,25 @@ namespace Tests
             Assert.Equal(2, l.Insertar(0, 3, "1", "02", "Ana Díaz", ""));
             Assert.Equal(2, l.DsRecorrerCodigo(1).Tables[0].Rows.Count);
             Assert.Equal("", l.DsRecorrerDescripcion(2, 1).Tables[0].Rows[0]["TELEFONO"]);
-            Assert.True(l.Modificar(1, 3, "01", "Juan P. Pérez", ""));
+            Assert.True(l.Modificar(1, 3, "11", "Juan P. Pérez", ""));
             var row = l.DsRecorrerDescripcion(1, 1).Tables[0].Rows[0];
             Assert.Equal("Juan P. Pérez", row["DESLIBRADOR"]);
+            Assert.Equal("11", row["NUMLIBRADOR"]);
             Assert.Equal("", row["TELEFONO"]);
             Assert.True(l.Eliminar("2"));
             Assert.Single(l.DsRecorrerCodigo(1).Tables[0].Rows);
+        }
+
+        [Fact]
+        public void L1_L3_the_date_is_stamped_whatever_the_machines_culture()
+        {
+            EnUS();
+            var l = new Librador();
+            Assert.Equal(1, l.Insertar(0, 3, "1", "01", "Juan Pérez", ""));
+            Assert.Equal(DateTime.Today, ((DateTime)Rows("SELECT FECGRA FROM LIBRADOR").Rows[0][0]).Date);
+            Exec("UPDATE LIBRADOR SET FECGRA = NULL");
+            Assert.True(l.Modificar(1, 3, "01", "Juan Pérez", ""));
+            Assert.Equal(DateTime.Today, ((DateTime)Rows("SELECT FECGRA FROM LIBRADOR").Rows[0][0]).Date);
         }
     }
 
