@@ -1,7 +1,7 @@
 // The one place where T-SQL becomes what PostgreSQL runs. A batch is tokenized and parsed into
 // statements; DECLARE, SET, SELECT @v = ..., IF, WHILE and BEGIN...END are run here, and every
-// other statement is translated (names, types, functions, CONVERT styles, TOP, values of
-// variables written in as literals) and sent to PostgreSQL. Conversions that SQL Server makes
+// other statement is translated (names, types, functions, CONVERT styles, TOP, table hints,
+// values of variables written in as literals) and sent to PostgreSQL. Conversions that SQL Server makes
 // implicitly (text into numbers and dates, text + text) are given to PostgreSQL in Prepare.
 using System.Globalization;
 using System.Text;
