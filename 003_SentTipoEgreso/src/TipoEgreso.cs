@@ -53,11 +53,10 @@ namespace SentTipoEgreso
 				if (Conversions.ToDouble(prioridad) == 1)
 				{
 					// Marking this type preferred first clears the existing preferred one of the
-					// company; that call uses its own work, so it is not undone if the insert below
-					// rolls back.
+					// company, on this transaction, so it is undone if the insert below rolls back.
 					if (sentFuncion.ExistePrioridad("TIPOEGRESO", "CODTIPOEGRESO", Convert.ToInt32(CodigoEmpresa), "codempresa", "prioridad") == true)
 					{
-						sentFuncion.EstablerPrioridad("TIPOEGRESO", Convert.ToInt32(CodigoUsuario), Convert.ToInt32(CodigoEmpresa), "CODUSUARIO", "FECGRA", "codempresa", "prioridad");
+						sentFuncion.EstablerPrioridad("TIPOEGRESO", Convert.ToInt32(CodigoUsuario), Convert.ToInt32(CodigoEmpresa), "CODUSUARIO", "FECGRA", "codempresa", "prioridad", cmdAux);
 					}
 				}
 
@@ -154,12 +153,12 @@ namespace SentTipoEgreso
 				if (Conversion.Val(codPlanCuenta) == 0)
 					codPlanCuenta = "NULL";
 				// Same ordering as in Insertar: the previous preferred type is cleared before the
-				// update and outside its transaction.
+				// update, on its transaction.
 				if (Conversions.ToDouble(prioridad) == 1)
 				{
 					if (sentFuncion.ExistePrioridad("TIPOEGRESO", "CODTIPOEGRESO", Convert.ToInt32(CodigoEmpresa), "codempresa", "prioridad") == true)
 					{
-						sentFuncion.EstablerPrioridad("TIPOEGRESO", Convert.ToInt32(CodigoUsuario), Convert.ToInt32(CodigoEmpresa), "CODUSUARIO", "FECGRA", "codempresa", "prioridad");
+						sentFuncion.EstablerPrioridad("TIPOEGRESO", Convert.ToInt32(CodigoUsuario), Convert.ToInt32(CodigoEmpresa), "CODUSUARIO", "FECGRA", "codempresa", "prioridad", cmdAux);
 					}
 				}
 

@@ -69,7 +69,7 @@ namespace SentFormaCobro
 
                 if (Convert.ToDouble(prioridad) == 1)
                     if (sentfuncion.ExistePrioridad("TipoFormaCobro", "CODFORCOBRO", codempresa, "codempresa", "prioridad") == true)
-                        sentfuncion.EstablerPrioridad("TipoFormaCobro", usugra, codempresa, "CODUSUARIO", "FECGRA", "codempresa", "prioridad");
+                        sentfuncion.EstablerPrioridad("TipoFormaCobro", usugra, codempresa, "CODUSUARIO", "FECGRA", "codempresa", "prioridad", mcomando);
 
                 // The new code is the current maximum plus one, read on this transaction under a
                 // lock held until it ends, so two inserts running together get two codes.
@@ -197,7 +197,7 @@ namespace SentFormaCobro
 
                 if (Convert.ToDouble(prioridad) == 1)
                     if (sentfuncion.ExistePrioridad("TipoFormaCobro", "CODFORCOBRO", codempresa, "codempresa", "prioridad") == true)
-                        sentfuncion.EstablerPrioridad("TipoFormaCobro", usugra, codempresa, "CODUSUARIO", "FECGRA", "codempresa", "prioridad");
+                        sentfuncion.EstablerPrioridad("TipoFormaCobro", usugra, codempresa, "CODUSUARIO", "FECGRA", "codempresa", "prioridad", mcomando);
 
                 //Verificar si el plancuenta es 0, poner NULL
                 if (codplancuenta == "0")
@@ -331,8 +331,8 @@ namespace SentFormaCobro
             {
                 sql = "";
                 // Clears every top-priority entry of the company in one statement with no
-                // transaction, and stamps FECGRA with the es-PY formatted local time as text
-                // rather than GETDATE().
+                // transaction, and stamps FECGRA with the local time as day-first text rather
+                // than GETDATE().
                 sql = "UPDATE TIPOFORMACOBRO SET CODUSUARIO = '" + cod_Usuario + "', FECGRA = '" + strFecha + "', PRIORIDAD = '" + prioridad0 + "' WHERE PRIORIDAD = '" + prioridad1 + "' AND CODEMPRESA = " + cod_empresa + " ";
                 cmd = new SqlCommand(sql, cnn);
                 cmd.ExecuteNonQuery();

@@ -62,9 +62,17 @@ Public Class Funcion
         Return CLng(r) > 0
     End Function
 
-    ''' <summary>Clears the company's preferred row, so that another can take its place.</summary>
-    Public Sub EstablerPrioridad(ByVal tabla As String, ByVal codUsuario As Integer, ByVal codEmpresa As Integer, ByVal colUsuario As String, ByVal colFecha As String, ByVal colEmpresa As String, ByVal colPrioridad As String)
-        Consultar("UPDATE " & tabla & " SET " & colPrioridad & " = 0, " & colUsuario & " = @p0, " & colFecha & " = GETDATE() WHERE " & colEmpresa & " = @p1 AND " & colPrioridad & " = 1", codUsuario, codEmpresa)
+    ''' <summary>
+    ''' Clears the company's preferred row, so that another can take its place; on the caller's
+    ''' command's connection and transaction, so it is undone with the caller's work.
+    ''' </summary>
+    Public Sub EstablerPrioridad(ByVal tabla As String, ByVal codUsuario As Integer, ByVal codEmpresa As Integer, ByVal colUsuario As String, ByVal colFecha As String, ByVal colEmpresa As String, ByVal colPrioridad As String, ByVal cmd As SqlCommand)
+        Dim com As SqlCommand = cmd.Connection.CreateCommand
+        com.Transaction = cmd.Transaction
+        com.CommandText = "UPDATE " & tabla & " SET " & colPrioridad & " = 0, " & colUsuario & " = @p0, " & colFecha & " = GETDATE() WHERE " & colEmpresa & " = @p1 AND " & colPrioridad & " = 1"
+        com.Parameters.AddWithValue("@p0", codUsuario)
+        com.Parameters.AddWithValue("@p1", codEmpresa)
+        com.ExecuteNonQuery()
     End Sub
 
     ''' <summary>Now as day-first text, as the server reads dates.</summary>
