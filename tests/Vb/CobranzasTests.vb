@@ -136,7 +136,7 @@ Public Class CobranzasTests
             cmd.ExecuteNonQuery()
             ' Eliminar holds the instalments and waits for the receipt; this user then waits for the instalments.
             Dim otro As New Threading.Thread(Sub()
-                                                 Threading.Thread.Sleep(500)
+                                                 Threading.Thread.Sleep(800)
                                                  cmd.CommandText = "UPDATE FACTURACOBRAR SET SALDOCUOTA = SALDOCUOTA WHERE CODVENTA = 10"
                                                  cmd.ExecuteNonQuery()
                                                  tx.Rollback()
