@@ -31,9 +31,6 @@ Partial Public Class Cobranzas
             ' get two numbers. Receipt numbers start at 1.
             cmd.CommandText = "SELECT ISNULL(MAX(CODCOBRANZA), 0) + 1 FROM COBRANZAS WITH (UPDLOCK, HOLDLOCK)"
             MaxCodigo = cmd.ExecuteScalar
-            If MaxCodigo = 0 Then
-                MaxCodigo = 1
-            End If
             Dim ImporteMonFact, SaldoMonFactAfect, SaldoMonFact, ImporteMonFactMonedaPrincipal, cotizacionSaldo, CotizacionFactDia As Decimal
             Dim CodMonFact As Long
             Dim ImporteMon2Mr As Decimal

@@ -50,7 +50,6 @@ Partial Public Class Cobranzas
             ' at the same time get two codes.
             comando.CommandText = "SELECT ISNULL(MAX(CODAPLICACION), 0) + 1 FROM APLICACIONRECIBO WITH (UPDLOCK, HOLDLOCK)"
             CodAplicacion = comando.ExecuteScalar
-            If CodAplicacion = 0 Then CodAplicacion = 1
 
 #Region "Recibos"
 #End Region

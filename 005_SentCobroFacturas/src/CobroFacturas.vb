@@ -9,7 +9,6 @@ Imports System.Data.SqlClient
 Public Class CobroFacturas
 
     Dim ser As New BD.ABD
-    Dim max As New Funcion.Funcion
     Private sql As String
     Dim myTrans As SqlTransaction
 

@@ -9,14 +9,12 @@ namespace SentCobranzaCobrador
         System.Data.DataSet ds;
         System.Data.SqlClient.SqlDataReader dr;
         System.Data.SqlClient.SqlDataAdapter da;
-        Funcion.Funcion max;
         System.Data.SqlClient.SqlTransaction myTrans;
         string sql, sql1;
 
         public CobranzaCobrador()
         {
             ser = new BD.ABD();
-            max = new Funcion.Funcion();
         }
 
         /// <summary>

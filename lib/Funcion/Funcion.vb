@@ -6,8 +6,9 @@ Public Class Funcion
 
     Private ser As New BD.ABD
 
-    Private Function Valor(ByVal sql As String, ByVal cnn As SqlConnection, ParamArray valores() As Object) As Object
+    Private Function Valor(ByVal sql As String, ByVal cnn As SqlConnection, ByVal tran As SqlTransaction, ParamArray valores() As Object) As Object
         Dim cmd As SqlCommand = cnn.CreateCommand
+        cmd.Transaction = tran
         cmd.CommandText = sql
         For i As Integer = 0 To valores.Length - 1
             cmd.Parameters.AddWithValue("@p" & i, valores(i))
@@ -18,7 +19,7 @@ Public Class Funcion
     Private Function Consultar(ByVal sql As String, ParamArray valores() As Object) As Object
         Dim cnn As SqlConnection = ser.Abrir
         Try
-            Return Valor(sql, cnn, valores)
+            Return Valor(sql, cnn, Nothing, valores)
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -37,7 +38,7 @@ Public Class Funcion
 
     ''' <summary>The column's maximum plus one on the caller's connection; 0 for an empty table.</summary>
     Public Function MaximoMas1(ByVal columna As String, ByVal tabla As String, ByVal cnn As SqlConnection) As Long
-        Dim r As Object = Valor("SELECT MAX(" & columna & ") FROM " & tabla, cnn)
+        Dim r As Object = Valor("SELECT MAX(" & columna & ") FROM " & tabla, cnn, Nothing)
         If IsDBNull(r) Then Return 0
         Return CLng(r) + 1
     End Function
@@ -67,12 +68,8 @@ Public Class Funcion
     ''' command's connection and transaction, so it is undone with the caller's work.
     ''' </summary>
     Public Sub EstablerPrioridad(ByVal tabla As String, ByVal codUsuario As Integer, ByVal codEmpresa As Integer, ByVal colUsuario As String, ByVal colFecha As String, ByVal colEmpresa As String, ByVal colPrioridad As String, ByVal cmd As SqlCommand)
-        Dim com As SqlCommand = cmd.Connection.CreateCommand
-        com.Transaction = cmd.Transaction
-        com.CommandText = "UPDATE " & tabla & " SET " & colPrioridad & " = 0, " & colUsuario & " = @p0, " & colFecha & " = GETDATE() WHERE " & colEmpresa & " = @p1 AND " & colPrioridad & " = 1"
-        com.Parameters.AddWithValue("@p0", codUsuario)
-        com.Parameters.AddWithValue("@p1", codEmpresa)
-        com.ExecuteNonQuery()
+        Valor("UPDATE " & tabla & " SET " & colPrioridad & " = 0, " & colUsuario & " = @p0, " & colFecha & " = GETDATE() WHERE " & colEmpresa & " = @p1 AND " & colPrioridad & " = 1",
+              cmd.Connection, cmd.Transaction, codUsuario, codEmpresa)
     End Sub
 
     ''' <summary>Now as day-first text, as the server reads dates.</summary>

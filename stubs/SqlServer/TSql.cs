@@ -1,8 +1,8 @@
 // The one place where T-SQL becomes what PostgreSQL runs. A batch is tokenized and parsed into
 // statements; DECLARE, SET, SELECT @v = ..., IF, WHILE and BEGIN...END are run here, and every
 // other statement is translated (names, types, functions, CONVERT styles, TOP, table hints,
-// values of variables written in as literals) and sent to PostgreSQL. Conversions that SQL Server makes
-// implicitly (text into numbers and dates, text + text) are given to PostgreSQL in Prepare.
+// values of variables written in as literals) and sent to PostgreSQL. Conversions that SQL Server
+// makes implicitly (text into numbers and dates, text + text) are given to PostgreSQL in Prepare.
 using System.Globalization;
 using System.Text;
 using System.Text.RegularExpressions;
@@ -232,8 +232,8 @@ public sealed class Engine
         if (guarded) Command("SAVEPOINT statement");
         try
         {
-            foreach (var table in locks.Distinct())
-                if (guarded) Command($"LOCK TABLE {table} IN SHARE ROW EXCLUSIVE MODE");
+            if (guarded)
+                foreach (var table in locks.Distinct()) Command($"LOCK TABLE {table} IN SHARE ROW EXCLUSIVE MODE");
             locks.Clear();
             using var cmd = new NpgsqlCommand(sql, cnn);
             using var reader = cmd.ExecuteReader();
@@ -369,9 +369,10 @@ public sealed class Engine
                 {
                     // A table hint: UPDLOCK, HOLDLOCK, TABLOCKX or XLOCK lock the table until the
                     // transaction ends, as SQL Server's range locks keep others from writing it.
-                    for (int h = i + 2; h < Close(t, i + 1); h++)
-                        if (t[h].Text.ToUpperInvariant() is "UPDLOCK" or "HOLDLOCK" or "TABLOCKX" or "XLOCK") locks.Add(t[i - 1].Text);
-                    i = Close(t, i + 1);
+                    int close = Close(t, i + 1);
+                    if (t.GetRange(i + 2, close - i - 2).Any(h => h.Text.ToUpperInvariant() is "UPDLOCK" or "HOLDLOCK" or "TABLOCKX" or "XLOCK"))
+                        locks.Add(t[i - 1].Text);
+                    i = close;
                     continue;
                 }
                 else if (w == "TOP" && i + 1 < t.Count)
