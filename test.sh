@@ -41,9 +41,13 @@ status=0
 if [ $# -gt 0 ]; then
     "$@" || status=1
 else
+# Each project looks for its X display from a number of its own, so it never takes the one that
+# the previous project's Xvfb is still giving up (its exit removes that display's socket).
+display=99
 for project in tests/*/*.??proj; do
     [ -e "$project" ] || continue
-    timeout 900 xvfb-run -a dotnet test "$project" --nologo 2>&1 | tee -a "$work/tests.log" || status=1
+    timeout 900 xvfb-run -a -n $display dotnet test "$project" --nologo 2>&1 | tee -a "$work/tests.log" || status=1
+    display=$((display + 1))
     [ "${PIPESTATUS[0]}" = 0 ] || status=1
 done
 passed=$(grep -o 'Passed: *[0-9]*' "$work/tests.log" | awk '{s+=$2} END {print s+0}')
