@@ -47,8 +47,8 @@ display=99
 for project in tests/*/*.??proj; do
     [ -e "$project" ] || continue
     timeout 900 xvfb-run -a -n $display dotnet test "$project" --nologo 2>&1 | tee -a "$work/tests.log" || status=1
-    display=$((display + 1))
     [ "${PIPESTATUS[0]}" = 0 ] || status=1
+    display=$((display + 1))
 done
 passed=$(grep -o 'Passed: *[0-9]*' "$work/tests.log" | awk '{s+=$2} END {print s+0}')
 failed=$(grep -o 'Failed: *[0-9]*' "$work/tests.log" | awk '{s+=$2} END {print s+0}')
