@@ -19,6 +19,7 @@ as_pg() { if [ "$(id -u)" = 0 ]; then runuser -u postgres -- "$@"; else "$@"; fi
 [ "$(id -u)" = 0 ] && chown postgres "$work"
 stop() {
     [ -n "${standin:-}" ] && kill "$standin" 2>/dev/null || true
+    [ -n "${xvfb:-}" ] && kill "$xvfb" 2>/dev/null || true
     as_pg "$pgbin/pg_ctl" -D "$work/db" -m fast stop >/dev/null 2>&1 || true
     rm -rf "$work"
 }
@@ -41,18 +42,24 @@ status=0
 if [ $# -gt 0 ]; then
     "$@" || status=1
 else
-# Each project looks for its X display from a number of its own, so it never takes the one that
-# the previous project's Xvfb is still giving up (its exit removes that display's socket).
-display=99
+# One Xvfb serves both projects: it picks a free display itself and writes its number once it
+# takes connections (-displayfd), and it stays up between the projects (-noreset).
+Xvfb -displayfd 3 -nolisten tcp -noreset -ac -screen 0 1024x768x24 3>"$work/display" 2>"$work/xvfb.log" &
+xvfb=$!
+for _ in $(seq 100); do
+    [ -s "$work/display" ] && break
+    kill -0 "$xvfb" 2>/dev/null || { cat "$work/xvfb.log"; exit 1; }
+    sleep 0.1
+done
+export DISPLAY=:$(cat "$work/display")
 for project in tests/*/*.??proj; do
     [ -e "$project" ] || continue
-    timeout 900 xvfb-run -a -n $display dotnet test "$project" --nologo 2>&1 | tee -a "$work/tests.log" || status=1
+    timeout 900 dotnet test "$project" --nologo 2>&1 | tee -a "$work/tests.log" || status=1
     [ "${PIPESTATUS[0]}" = 0 ] || status=1
-    display=$((display + 1))
 done
 passed=$(grep -o 'Passed: *[0-9]*' "$work/tests.log" | awk '{s+=$2} END {print s+0}')
 failed=$(grep -o 'Failed: *[0-9]*' "$work/tests.log" | awk '{s+=$2} END {print s+0}')
 echo "tests: $passed passed, $failed failed"
 fi
-[ $status = 0 ] || { echo "--- stand-in log (last lines)"; tail -40 "$work/standin.log"; }
+[ $status = 0 ] || { echo "--- stand-in log (last lines)"; tail -40 "$work/standin.log"; cat "$work/xvfb.log" 2>/dev/null; }
 exit $status
