@@ -329,6 +329,7 @@ Public Class CobroFacturas
     ''' <summary>
     ''' Dates come back as dd/mm/yyyy text (style 103). The outer joins keep the receipt when its
     ''' cash desk or collector is missing. A receipt whose currency is not found returns no row.
+    ''' On error, the message is shown and Nothing is returned.
     ''' </summary>
     Public Function DsRecorrerDescripcion(ByVal CodigoIngreso As Long, ByVal codEmpresa As Long) As System.Data.dataset
         Dim sql As String
@@ -349,6 +350,7 @@ Public Class CobroFacturas
             da.Fill(ds)
         Catch ex As Exception
             MsgBox(ex.ToString)
+            Return Nothing
         Finally
             ser.Cerrar(cnn)
         End Try

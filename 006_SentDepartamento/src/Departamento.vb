@@ -26,10 +26,11 @@ Public Class Departamento
 
         cnn = New SqlConnection
         cnn = ser.Abrir
+        Dim tran As SqlTransaction = cnn.BeginTransaction
         Try
             ' The caller's codDepartamento is always replaced here; the stored and returned code comes
-            ' from max.MaximoMas1, read on the same connection just before the insert.
-            codDepartamento = max.MaximoMas1("CODDEPARTAMENTO", "DEPARTAMENTO", cnn)
+            ' from max.MaximoMas1, read in the insert's transaction, which keeps the table locked.
+            codDepartamento = max.MaximoMas1("CODDEPARTAMENTO", "DEPARTAMENTO", cnn, tran)
             ' A result of 0 still yields code 1.
             If codDepartamento = 0 Then
                 codDepartamento = 1
@@ -39,7 +40,7 @@ Public Class Departamento
             strFecha = max.fechahora()
 
             ' There is no Catch, so insert errors reach the caller after Finally closes the
-            ' connection.
+            ' connection, which rolls the transaction back.
             sql = ""
             sql = "INSERT INTO DEPARTAMENTO(CODDEPARTAMENTO, " & _
                                             "CODUSUARIO, " & _
@@ -55,13 +56,14 @@ Public Class Departamento
                                     ",@DESDEPARTAMENTO" & _
                                     ",'" & strFecha & _
                                     "',@CODPAIS)"
-            cmd = New SqlCommand(sql, cnn)
+            cmd = New SqlCommand(sql, cnn, tran)
             ' Appending "" turns Nothing into an empty string, so every parameter carries a value.
             cmd.Parameters.AddWithValue("@CODEMPRESA", codEmpresa & "")
             cmd.Parameters.AddWithValue("@NUMDEPARTAMENTO", numDepartamento & "")
             cmd.Parameters.AddWithValue("@DESDEPARTAMENTO", desDepartamento & "")
             cmd.Parameters.AddWithValue("@CODPAIS", codPais & "")
             cmd.ExecuteNonQuery()
+            tran.Commit()
         Finally
             ser.Cerrar(cnn)
         End Try

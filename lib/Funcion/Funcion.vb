@@ -36,9 +36,12 @@ Public Class Funcion
         End Try
     End Function
 
-    ''' <summary>The column's maximum plus one on the caller's connection; 0 for an empty table.</summary>
-    Public Function MaximoMas1(ByVal columna As String, ByVal tabla As String, ByVal cnn As SqlConnection) As Long
-        Dim r As Object = Valor("SELECT MAX(" & columna & ") FROM " & tabla, cnn, Nothing)
+    ''' <summary>
+    ''' The column's maximum plus one on the caller's connection; 0 for an empty table. On the
+    ''' caller's transaction, the table stays locked until it ends.
+    ''' </summary>
+    Public Function MaximoMas1(ByVal columna As String, ByVal tabla As String, ByVal cnn As SqlConnection, Optional ByVal tran As SqlTransaction = Nothing) As Long
+        Dim r As Object = Valor("SELECT MAX(" & columna & ") FROM " & tabla & " WITH (UPDLOCK, HOLDLOCK)", cnn, tran)
         If IsDBNull(r) Then Return 0
         Return CLng(r) + 1
     End Function
