@@ -586,6 +586,7 @@ Public Class CobroFacturas
 
         Catch ex As Exception
             MsgBox(ex.ToString)
+            Return Nothing
         Finally
             cnn.Close()
             ser.Cerrar(cnn)
@@ -654,6 +655,7 @@ Public Class CobroFacturas
 
         Catch ex As Exception
             MsgBox(ex.ToString)
+            Return Nothing
         Finally
             cnn.Close()
             ser.Cerrar(cnn)
