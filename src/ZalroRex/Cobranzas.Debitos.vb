@@ -1,14 +1,9 @@
 Imports BD
-Imports Funcion.Funciones
 Imports System.Data.SqlClient
 Imports SentAuditoria.Auditoria
 
 
 Partial Public Class Cobranzas
-
-#Region "Variables"
-
-#End Region
 
     Public Function Ventas_Debitos(ByVal CodVenta As Long, ByVal CodigoEmpresa As Integer) As DataSet
 

@@ -1,13 +1,9 @@
 Imports System.Data
 Imports System.Data.SqlClient
 Imports BD.ABD
-Imports Funcion.ABD
 
 
 Partial Public Class Cobranzas
-
-
-    'Declaracion de Variables
 
 
     ''' <summary>

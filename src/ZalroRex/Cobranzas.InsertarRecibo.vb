@@ -1,12 +1,9 @@
 Option Strict Off
 Option Explicit On
 
-Imports BaseDato.BaseDatos
-Imports SentAuditoria.Auditorias
 Imports System.Data.SqlClient
 Imports Funcion
 Imports System.Security.Cryptography
-Imports BaseDato
 
 
 Partial Public Class Cobranzas

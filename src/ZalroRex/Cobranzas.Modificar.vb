@@ -51,9 +51,6 @@ Partial Public Class Cobranzas
             comando.CommandText = "SELECT ISNULL(MAX(CODAPLICACION), 0) + 1 FROM APLICACIONRECIBO WITH (UPDLOCK, HOLDLOCK)"
             CodAplicacion = comando.ExecuteScalar
 
-#Region "Recibos"
-#End Region
-
 #Region "Cuota Recibo"
 
             Dim sw1 As Integer = 0

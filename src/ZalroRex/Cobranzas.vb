@@ -1,6 +1,5 @@
 Imports System.Data
 Imports System.Data.SqlClient
-Imports Funcion.ConsultasADO
 Imports System.Data.OleDb
 Imports BD
 Imports System.Math
