@@ -16,8 +16,8 @@ Public Class ColorPicker
         Dim selectorColor As New Form
         selectorColor.StartPosition = FormStartPosition.CenterParent
         Dim screen_size As Size = Screen.PrimaryScreen.Bounds.Size
-        Dim actualTop As Integer = selectorColor.Left
-        Dim actualLeft As Integer = selectorColor.Top
+        Dim actualLeft As Integer = selectorColor.Left
+        Dim actualTop As Integer = selectorColor.Top
         selectorColor.Size = New Size(100, 60)
 
         Dim _cbxColor As New cbxColor

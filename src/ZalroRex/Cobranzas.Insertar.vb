@@ -18,13 +18,13 @@ Partial Public Class Cobranzas
         Dim MaxCodigo, MaxCodAfectada, MaxCodigoDefinido As Long
         Dim importe As String
         Dim estado As Integer
-        Dim cmd1 As SqlTransaction
+        Dim transaccion As SqlTransaction
         Dim cmd As SqlCommand
         cmd = cnn.CreateCommand
         ' The transaction name must match the one passed to Rollback in the Catch block.
-        cmd1 = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "GeneraCobro")
+        transaccion = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "GeneraCobro")
         cmd.Connection = cnn
-        cmd.Transaction = cmd1
+        cmd.Transaction = transaccion
         Try
             ' The next receipt number is read inside the transaction, and the lock it takes on
             ' COBRANZAS is held until the transaction ends, so two receipts saved at the same time
@@ -500,7 +500,7 @@ Partial Public Class Cobranzas
 
 
             '///////////////////////////////////////////////
-            cmd1.Commit()
+            transaccion.Commit()
             ' The receipt number is returned only after the commit succeeds.
             Insertar = MaxCodigo
 
@@ -509,9 +509,9 @@ Partial Public Class Cobranzas
                 ' If the rollback itself fails while the transaction still has a connection, only
                 ' that error is shown and the function returns 0. Otherwise, as when the server has
                 ' already ended the transaction, the original error is shown below.
-                cmd1.Rollback("GeneraCobro")
+                transaccion.Rollback("GeneraCobro")
             Catch ex2 As Exception
-                If cmd1.Connection IsNot Nothing Then
+                If transaccion.Connection IsNot Nothing Then
                     MsgBox("Error" & vbCrLf & ex2.Message)
                     Insertar = 0
                     Exit Function

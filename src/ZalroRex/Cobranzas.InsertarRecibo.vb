@@ -176,11 +176,11 @@ Partial Public Class Cobranzas
                             entro = 0
                             codMonedaCuota = DetFactura.Rows(contF)("CODMONEDA")
                             Dim CotizacionVenta As Decimal
-                            Dim SaldoucSaldo As Decimal
+                            Dim SaldoMonedaPrincipal As Decimal
                             Dim ImporteEntrada As Decimal
                             CotizacionVenta = DetFactura.Rows(contF)("COTIZACIONDEBITO")
                             ImporteEntrada = DetFactura.Rows(contF)("Importe")
-                            SaldoucSaldo = DetFactura.Rows(contF)("SALDOMONEDAPRINCIPAL")
+                            SaldoMonedaPrincipal = DetFactura.Rows(contF)("SALDOMONEDAPRINCIPAL")
                             Dim CuotaCuota As Long
                             Dim CotizacionDia As Decimal
                             Dim CantidadDecimales As Integer

@@ -47,7 +47,7 @@ Partial Public Class Cobranzas
         Dim ImporteCuota As Decimal
         Dim ImporteCuotaMonCobro As Decimal
         Dim CodMoneda As Integer
-        Dim funcion3 As Integer
+        Dim CantDecimales As Integer
         Dim Cotizacion As Decimal
         Dim CodTipoCobro As Long
         Dim Cotizacion1 As Decimal
@@ -95,13 +95,13 @@ Partial Public Class Cobranzas
             If detFormaCobro.Rows.Count > 0 Then
 
                 For y = 0 To detFormaCobro.Rows.Count - 1
-                    Dim ImportexForeaCobro As String
-                    ImportexForeaCobro = detFormaCobro.Rows(y)("importe")
+                    Dim ImportexFormaCobro As String
+                    ImportexFormaCobro = detFormaCobro.Rows(y)("importe")
                     CodMoneda = detFormaCobro.Rows(y)("CodMoneda")
                     ' Assumes the text uses '.' for grouping and ',' for decimals, e.g. "1.500,75"
                     ' becomes "1500.75".
-                    ImportexForeaCobro = ImportexForeaCobro.Replace(".", "")
-                    ImportexForeaCobro = ImportexForeaCobro.Replace(",", ".")
+                    ImportexFormaCobro = ImportexFormaCobro.Replace(".", "")
+                    ImportexFormaCobro = ImportexFormaCobro.Replace(",", ".")
                     CodTipoCobro = detFormaCobro.Rows(y)("CodTipoCobro")
                     Cotizacion1 = detFormaCobro.Rows(y)("cotizacion1")
                     Cotizacion2 = detFormaCobro.Rows(y)("cotizacion2")
@@ -125,7 +125,7 @@ Partial Public Class Cobranzas
                     'SE ACTUALIZA EL SALDO AL DISMINUIR EL TOTAL IMPORTE 
                     If DetFactura.Rows.Count > 0 Then
                         Saldo = detFormaCobro.Rows(y)("SaldoFC")
-                        funcion3 = detFormaCobro.Rows(y)("DecimalMonedaPrincipal")
+                        CantDecimales = detFormaCobro.Rows(y)("DecimalMonedaPrincipal")
                         ' The previous form ran out of balance at row Filafactura. Stepping back
                         ' one row lets this form continue with what is still owed on the last
                         ' instalment the previous form paid.
