@@ -1,5 +1,4 @@
 using Microsoft.VisualBasic;
-using Microsoft.VisualBasic.CompilerServices;
 using System;
 using System.Data;
 using System.Data.SqlClient;
@@ -214,7 +213,7 @@ namespace LanteBex
         /// </summary>
         public bool VerificarCierre(long numCaja, long codEmpresa, string fechaCierre, string forma)
         {
-            SqlDataReader dr = default(SqlDataReader);
+            SqlDataReader dr = null;
             bool result = false;
             SqlCommand cmd = new SqlCommand();
             sql = "";
@@ -264,8 +263,8 @@ namespace LanteBex
         /// </summary>
         public SqlDataReader RecorrerCotizacion(int codigo_empresa)
         {
-            SqlDataReader dr = default(SqlDataReader);
-            SqlDataReader result = default(SqlDataReader);
+            SqlDataReader dr = null;
+            SqlDataReader result = null;
             SqlCommand cmd = new SqlCommand();
             sql = "";
             // Lists each currency of the company with the rates from its most recent COTIZACION
@@ -301,8 +300,8 @@ namespace LanteBex
             // Returns true when credit collections for that date and branch are still unassigned,
             // which shows as CODINGRESO being null. It returns false when there are none or when
             // the query fails.
-            bool result = default(bool);
-            SqlDataReader dr = default(SqlDataReader);
+            bool result = false;
+            SqlDataReader dr = null;
             SqlCommand cmd = new SqlCommand();
             sql = "";
             sql = "SELECT COUNT(*) AS CANTIDAD FROM CAJAFACTURASCREDITO C INNER JOIN COBRANZAS CO ON" +
@@ -321,7 +320,7 @@ namespace LanteBex
                 while (dr.Read())
                 {
 
-                    if (Operators.ConditionalCompareObjectGreater(dr["CANTIDAD"], 0, false))
+                    if (Convert.ToInt64(dr["CANTIDAD"]) > 0)
                     {
                         result = true;
                     }
@@ -350,8 +349,8 @@ namespace LanteBex
         //COBRO DE FACTURAS
         public bool ValidarCobroFacturas(string fecha, long codEmpresa, long codSucursal)
         {
-            bool result = default(bool);
-            SqlDataReader dr = default(SqlDataReader);
+            bool result = false;
+            SqlDataReader dr = null;
             SqlCommand cmd = new SqlCommand();
             sql = "";
             // Counts sales of that date with MODALIDADPAGO 0 and ESTADO 0 that have no row in
@@ -371,7 +370,7 @@ namespace LanteBex
                 while (dr.Read())
                 {
 
-                    if (Operators.ConditionalCompareObjectGreater(dr["CANTIDAD"], 0, false))
+                    if (Convert.ToInt64(dr["CANTIDAD"]) > 0)
                     { result = true; }
 
                     else
@@ -402,7 +401,7 @@ namespace LanteBex
         /// </summary>
         public bool VerificarCierreFecha(long numCaja, long codEmpresa, string fechaCierre, string forma)
         {
-            SqlDataReader dr = default(SqlDataReader);
+            SqlDataReader dr = null;
             bool result = false;
             SqlCommand cmd = new SqlCommand();
             sql = "";

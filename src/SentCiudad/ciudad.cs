@@ -155,7 +155,7 @@ namespace SentCiudad
 			
 			// The company code is concatenated into the text; it is a long, so the text holds only
 			// digits and an optional minus sign.
-			da = new SqlDataAdapter(("SELECT CODCIUDAD FROM CIUDAD " + "WHERE CODEMPRESA = " + Convert.ToString(cod_empresa)) ?? "", cnn);
+			da = new SqlDataAdapter("SELECT CODCIUDAD FROM CIUDAD " + "WHERE CODEMPRESA = " + Convert.ToString(cod_empresa), cnn);
 			
 			ds = new DataSet();
 			try { da.Fill(ds); }

@@ -55,8 +55,8 @@ namespace SentCobranzaCobrador
             {
                 cmd.Connection = cnn;
                 cmd.CommandText = sql;
-                cmd.Parameters.AddWithValue("@fecha", (object)fecha ?? "");
-                cmd.Parameters.AddWithValue("@fecha60", (object)_strfecha60 ?? "");
+                cmd.Parameters.AddWithValue("@fecha", fecha ?? "");
+                cmd.Parameters.AddWithValue("@fecha60", _strfecha60 ?? "");
                 dr = cmd.ExecuteReader(System.Data.CommandBehavior.CloseConnection);
                 _retorno = dr;
             }
@@ -64,10 +64,6 @@ namespace SentCobranzaCobrador
             {
                 ser.Cerrar(ref cnn);
                 
-            }
-            finally
-            { 
-
             }
             return _retorno;
         }
@@ -110,18 +106,14 @@ namespace SentCobranzaCobrador
             {
                 cmd.Connection = cnn;
                 cmd.CommandText = sql;
-                cmd.Parameters.AddWithValue("@fecha", (object)fecha ?? "");
-                cmd.Parameters.AddWithValue("@fecha60", (object)_strfecha60 ?? "");
+                cmd.Parameters.AddWithValue("@fecha", fecha ?? "");
+                cmd.Parameters.AddWithValue("@fecha60", _strfecha60 ?? "");
                 dr = cmd.ExecuteReader(System.Data.CommandBehavior.CloseConnection);
                 _retorno = dr;
             }
             catch (System.Exception ex1)
             {
                 ser.Cerrar(ref cnn);
-
-            }
-            finally
-            {
 
             }
             return _retorno;
@@ -179,8 +171,8 @@ namespace SentCobranzaCobrador
                 cmd1.CommandText = "SELECT ISNULL(MAX(CODINGRESO) + 1, 0) FROM CAJAINGRESOS WITH (UPDLOCK, HOLDLOCK)";
                 nuCodigoIngreso = System.Convert.ToInt64(cmd1.ExecuteScalar());
                 // Null dates are sent as empty strings and then cast to DATETIME in SQL.
-                cmd1.Parameters.AddWithValue("@fechaIngreso", (object)fechaIngreso ?? "");
-                cmd1.Parameters.AddWithValue("@fechaIngreso60", (object)fechaIngreso60 ?? "");
+                cmd1.Parameters.AddWithValue("@fechaIngreso", fechaIngreso ?? "");
+                cmd1.Parameters.AddWithValue("@fechaIngreso60", fechaIngreso60 ?? "");
                 cmd1.Parameters.AddWithValue("@codCobrador", System.DBNull.Value);
                 cmd1.Parameters.AddWithValue("@codMoneda", System.DBNull.Value);
 
@@ -266,7 +258,7 @@ namespace SentCobranzaCobrador
                 }
                 // The inserts and updates run as one batch on the transaction's command, so they
                 // commit or roll back together. An empty batch runs nothing but still commits.
-                if (Microsoft.VisualBasic.CompilerServices.Operators.CompareString(sql, "", false) != 0)
+                if (sql != "")
                 {
                     cmd1.CommandText = sql;
                     cmd1.ExecuteNonQuery();

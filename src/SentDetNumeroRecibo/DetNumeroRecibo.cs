@@ -2,7 +2,6 @@ using System;
 using System.Data;
 using System.Data.SqlClient;
 using Microsoft.VisualBasic;
-using Microsoft.VisualBasic.CompilerServices;
 using BD;
 
 namespace SentDetNumeroRecibo
@@ -105,41 +104,35 @@ namespace SentDetNumeroRecibo
 		/// </summary>
 		public bool ExisteDetRec(long Codigo_cob, long Codigo_Empresa, long Codigo_Comprobante)
 		{
-			bool funcionRetorno = default;
+			bool funcionRetorno = false;
 			ser = new ABD();
 			cnn = ser.Abrir();
 			sql = "";
 			// The count is evaluated twice with identical filters; both must stay in step so
 			// exactly one branch yields a value.
 			sql = "select case when (SELECT count(*) as cantidad FROM NUMERORECIBO where codempresa = " + Convert.ToString(Codigo_Empresa) + " and CODCOBRADOR = " + Convert.ToString(Codigo_cob) + " and CODCOMPROBANTE = " + Convert.ToString(Codigo_Comprobante) + ") <= 0  then 'False'" + " when (SELECT count(*) as cantidad FROM NUMERORECIBO where codempresa = " + Convert.ToString(Codigo_Empresa) + " and CODCOBRADOR = " + Convert.ToString(Codigo_cob) + " and CODCOMPROBANTE = " + Convert.ToString(Codigo_Comprobante) + ") > 0  then 'True'" + " end as Existe ";
+			cmd = new SqlCommand(sql, cnn);
+			dr = cmd.ExecuteReader();
 			try
 			{
-				cmd = new SqlCommand(sql, cnn);
-				dr = cmd.ExecuteReader();
-				try
+				dr.Read();
+				// The CASE yields the text 'True' or 'False', so the check compares against
+				// the string "True"; any other value, or a read failure swallowed below,
+				// leaves the result false.
+				if (!"True".Equals(dr["Existe"]))
 				{
-					dr.Read();
-					// The CASE yields the text 'True' or 'False', so the check compares against
-					// the string "True"; any other value, or a read failure swallowed below,
-					// leaves the result false.
-					if (!Operators.ConditionalCompareObjectEqual(dr["Existe"], "True", false))
-					{
-						funcionRetorno = false;
-						return funcionRetorno;
-					}
-					funcionRetorno = true;
+					funcionRetorno = false;
+					return funcionRetorno;
 				}
-				catch (Exception ex)
-				{
-				}
-				finally
-				{
-					dr.Close();
-					cnn.Close();
-				}
+				funcionRetorno = true;
+			}
+			catch (Exception ex)
+			{
 			}
 			finally
 			{
+				dr.Close();
+				cnn.Close();
 			}
 			return funcionRetorno;
 		}

@@ -2,7 +2,6 @@ namespace SentSucursal
 {
     using BD;
     using Microsoft.VisualBasic;
-    using Microsoft.VisualBasic.CompilerServices;
     using System;
     using System.Data;
     using System.Data.SqlClient;
@@ -15,7 +14,6 @@ namespace SentSucursal
     /// </summary>
     public class Sucursal
     {
-        // Fields
         private SqlCommand cmd;
         private SqlConnection cnn;
         private long CodSucursal;
@@ -29,7 +27,6 @@ namespace SentSucursal
         private string strFecha;
         private SqlTransaction myTrans;
 
-        // Methods
         public Sucursal()
         {
             this.ser = new ABD();
@@ -78,32 +75,25 @@ namespace SentSucursal
                 this.myTrans.Commit();
                 return true;
             }
-            catch (Exception exception1)
+            catch (Exception)
             {
-                ProjectData.SetProjectError(exception1);
-                Exception exception = exception1;
                 try
                 {
                     // Rolls back to the name given in BeginTransaction; a mismatched name would
                     // make the rollback itself fail.
                     this.myTrans.Rollback("InsertarSucursal");
                 }
-                catch (Exception exception4)
+                catch (Exception)
                 {
-                    ProjectData.SetProjectError(exception4);
-                    Exception exception2 = exception4;
                     // When rollback fails while the transaction still has a connection, the method
                     // returns false right away; otherwise it falls through to the final return
                     // false. Either way the caller only sees false and the exception detail is
                     // discarded.
                     if (this.myTrans.Connection != null)
                     {
-                        ProjectData.ClearProjectError();
                         return false;
                     }
-                    ProjectData.ClearProjectError();
                 }
-                ProjectData.ClearProjectError();
             }
             finally
             {
@@ -134,26 +124,19 @@ namespace SentSucursal
                 this.myTrans.Commit();
                 return true;
             }
-            catch (Exception exception1)
+            catch (Exception)
             {
-                ProjectData.SetProjectError(exception1);
-                Exception exception = exception1;
                 try
                 {
                     this.myTrans.Rollback("EliminarSucursal");
                 }
-                catch (Exception exception4)
+                catch (Exception)
                 {
-                    ProjectData.SetProjectError(exception4);
-                    Exception exception2 = exception4;
                     if (this.myTrans.Connection != null)
                     {
-                        ProjectData.ClearProjectError();
                         return false;
                     }
-                    ProjectData.ClearProjectError();
                 }
-                ProjectData.ClearProjectError();
             }
             finally
             {
@@ -195,26 +178,19 @@ namespace SentSucursal
                 this.myTrans.Commit();
                 return true;
             }
-            catch (Exception exception1)
+            catch (Exception)
             {
-                ProjectData.SetProjectError(exception1);
-                Exception exception = exception1;
                 try
                 {
                     this.myTrans.Rollback("ModificarSucursal");
                 }
-                catch (Exception exception4)
+                catch (Exception)
                 {
-                    ProjectData.SetProjectError(exception4);
-                    Exception exception2 = exception4;
                     if (this.myTrans.Connection != null)
                     {
-                        ProjectData.ClearProjectError();
                         return false;
                     }
-                    ProjectData.ClearProjectError();
                 }
-                ProjectData.ClearProjectError();
             }
             finally
             {
@@ -234,7 +210,7 @@ namespace SentSucursal
             this.cnn = this.ser.Abrir();
             this.da = new SqlDataAdapter();
             this.sql = "";
-            this.da = new SqlDataAdapter("SELECT CODSUCURSAL FROM SUCURSAL WHERE CODEMPRESA = " + Conversions.ToString(cod_empresa), this.cnn);
+            this.da = new SqlDataAdapter("SELECT CODSUCURSAL FROM SUCURSAL WHERE CODEMPRESA = " + cod_empresa, this.cnn);
             this.ds = new DataSet();
             // Fill opens and closes a closed connection by itself, but here the connection comes
             // already open, so it stays open until Cerrar, which also runs when Fill throws.
@@ -256,7 +232,7 @@ namespace SentSucursal
             this.sql = "";
             this.sql = "SELECT ISNULL(S.CODZONA, 0) AS CODZONA, ISNULL(RTRIM(Z.NUMZONA), '') AS NUMZONA, ISNULL(RTRIM(Z.DESZONA), '') AS DESZONA, RTRIM(S.NUMSUCURSAL) AS NUMSUCURSAL, " +
                        "RTRIM(S.DESSUCURSAL) AS DESSUCURSAL, S.CODSUCURSAL, RTRIM(S.DIRECCION) AS DIRECCION, RTRIM(S.TELEFONO) AS TELEFONO FROM SUCURSAL S LEFT OUTER JOIN ZONA Z " +
-                       "ON S.CODZONA = Z.CODZONA WHERE S.CODSUCURSAL = " + Conversions.ToString(codigo_de_busqueda) + " AND S.CODEMPRESA = " + Conversions.ToString(codigo_empresa);
+                       "ON S.CODZONA = Z.CODZONA WHERE S.CODSUCURSAL = " + codigo_de_busqueda + " AND S.CODEMPRESA = " + codigo_empresa;
             this.da = new SqlDataAdapter(this.sql, this.cnn);
             this.ds = new DataSet();
             try { this.da.Fill(this.ds); }

@@ -31,7 +31,7 @@ namespace SentTipoEgreso
 		{
 			cnn = new SqlConnection();
 			cnn = ser.Abrir();
-			bool Insertar = default(bool);
+			bool Insertar = false;
 			SqlCommand cmdAux = cnn.CreateCommand();
 
 			myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "InsertarTipoEgreso");
@@ -63,7 +63,7 @@ namespace SentTipoEgreso
 				sql = "";
 				// Key, user and company are numeric and concatenated directly; the user-entered
 				// text fields go through parameters.
-				sql = "INSERT INTO TIPOEGRESO (CODTIPOEGRESO, NUMTIPOEGRESO,DESTIPOEGRESO, CODPLANCUENTA, PRIORIDAD, CODUSUARIO,CODEMPRESA, FECGRA) VALUES ( " + Conversions.ToString(CodTipoEgreso) + " , @NumTipoEgreso , @DesTipoEgreso , @CodPlanCuenta , @Prioridad , " + Conversions.ToString(CodigoUsuario) + "," + Conversions.ToString(CodigoEmpresa) + ", GETDATE())";
+				sql = "INSERT INTO TIPOEGRESO (CODTIPOEGRESO, NUMTIPOEGRESO,DESTIPOEGRESO, CODPLANCUENTA, PRIORIDAD, CODUSUARIO,CODEMPRESA, FECGRA) VALUES ( " + CodTipoEgreso + " , @NumTipoEgreso , @DesTipoEgreso , @CodPlanCuenta , @Prioridad , " + CodigoUsuario + "," + CodigoEmpresa + ", GETDATE())";
 				cmdAux.CommandText = sql;
 				cmdAux.Parameters.AddWithValue("@NumTipoEgreso", (object)NumTipoEgreso ?? DBNull.Value);
 				cmdAux.Parameters.AddWithValue("@DesTipoEgreso", (object)DesTipoEgreso ?? DBNull.Value);
@@ -99,7 +99,7 @@ namespace SentTipoEgreso
 		}
 		public bool Eliminar(long CODTIPOEGRESO)
 		{
-			bool Eliminar = default(bool);
+			bool Eliminar = false;
 			SqlCommand cmdAux = new SqlCommand();
 
 			cnn = new SqlConnection();
@@ -111,7 +111,7 @@ namespace SentTipoEgreso
 
 			try {
 				sql = "";
-				sql = "DELETE FROM TIPOEGRESO WHERE CODTIPOEGRESO = " + Conversions.ToString(CODTIPOEGRESO) + " ";
+				sql = "DELETE FROM TIPOEGRESO WHERE CODTIPOEGRESO = " + CODTIPOEGRESO + " ";
 				cmdAux.CommandText = sql;
 				cmdAux.ExecuteNonQuery();
 				myTrans.Commit();
@@ -139,7 +139,7 @@ namespace SentTipoEgreso
 		}
 		public bool Modificar(string NumTipoEgreso, string DesTipoEgreso, string codPlanCuenta, string prioridad, long CodigoEmpresa, long CodigoUsuario)
 		{
-			bool Modificar = default(bool);
+			bool Modificar = false;
 			SqlCommand cmdAux = new SqlCommand();
 
 			cnn = new SqlConnection();
@@ -206,7 +206,7 @@ namespace SentTipoEgreso
 			da = new SqlDataAdapter();
 
 			sql = "";
-			sql = "SELECT CODTIPOEGRESO FROM TIPOEGRESO WHERE CODEMPRESA = " + Conversions.ToString(Codigo_De_Empresa) + " ORDER BY CODTIPOEGRESO";
+			sql = "SELECT CODTIPOEGRESO FROM TIPOEGRESO WHERE CODEMPRESA = " + Codigo_De_Empresa + " ORDER BY CODTIPOEGRESO";
 			da = new SqlDataAdapter(sql, cnn);
 
 			ds = new DataSet();
@@ -224,7 +224,7 @@ namespace SentTipoEgreso
 			sql = "";
 			// The account number and description come from subqueries limited to the same company,
 			// and a missing account yields zero and empty strings rather than NULL.
-			sql = "SELECT RTRIM(T.NUMTIPOEGRESO) AS NUMTIPOEGRESO, RTRIM(T.DESTIPOEGRESO) AS DESTIPOEGRESO, ISNULL(T.CODPLANCUENTA, 0) AS CODPLANCUENTA, ISNULL(RTRIM(CAST((SELECT PLA.NUMPLANCUENTA FROM PLANCUENTAS PLA WHERE PLA.CODEMPRESA = " + Conversions.ToString(CODEMPRESA) + " AND T.CODPLANCUENTA = PLA.CODPLANCUENTA) AS VARCHAR(40))),'')  AS NUMPLANCUENTA, ISNULL(RTRIM(CAST((SELECT PLA.DESPLANCUENTA FROM PLANCUENTAS PLA WHERE PLA.CODEMPRESA = " + Conversions.ToString(CODEMPRESA) + " AND T.CODPLANCUENTA = PLA.CODPLANCUENTA) AS VARCHAR(40))),'')  AS DESPLANCUENTA, RTRIM (T.PRIORIDAD) AS PRIORIDAD FROM TIPOEGRESO T WHERE  T.CODTIPOEGRESO = " + Conversions.ToString(CodigoTipoEgreso) + " ";
+			sql = "SELECT RTRIM(T.NUMTIPOEGRESO) AS NUMTIPOEGRESO, RTRIM(T.DESTIPOEGRESO) AS DESTIPOEGRESO, ISNULL(T.CODPLANCUENTA, 0) AS CODPLANCUENTA, ISNULL(RTRIM(CAST((SELECT PLA.NUMPLANCUENTA FROM PLANCUENTAS PLA WHERE PLA.CODEMPRESA = " + CODEMPRESA + " AND T.CODPLANCUENTA = PLA.CODPLANCUENTA) AS VARCHAR(40))),'')  AS NUMPLANCUENTA, ISNULL(RTRIM(CAST((SELECT PLA.DESPLANCUENTA FROM PLANCUENTAS PLA WHERE PLA.CODEMPRESA = " + CODEMPRESA + " AND T.CODPLANCUENTA = PLA.CODPLANCUENTA) AS VARCHAR(40))),'')  AS DESPLANCUENTA, RTRIM (T.PRIORIDAD) AS PRIORIDAD FROM TIPOEGRESO T WHERE  T.CODTIPOEGRESO = " + CodigoTipoEgreso + " ";
 			da = new SqlDataAdapter(sql, cnn);
 
 			ds = new DataSet();
