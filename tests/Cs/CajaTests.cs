@@ -26,7 +26,7 @@ namespace Tests
         }
 
         [Fact]
-        public void K1_second_close_opens_with_the_previous_balances_and_carries_forward()
+        public void second_close_opens_with_the_previous_balances_and_carries_forward()
         {
             var c = new CierreCaja();
             Assert.True(c.RealizarCierre(1, 7, 3, 1, "15/12/2026", Saldos((1, "1.500.000"), (2, "120,50"))));
@@ -40,7 +40,7 @@ namespace Tests
         }
 
         [Fact]
-        public void K1_two_desks_closing_in_turn_carry_forward_only_their_own_missing_currencies()
+        public void two_desks_closing_in_turn_carry_forward_only_their_own_missing_currencies()
         {
             var c = new CierreCaja();
             c.RealizarCierre(1, 7, 3, 1, "14/12/2026", Saldos((1, "100"), (2, "50")));
@@ -51,14 +51,14 @@ namespace Tests
         }
 
         [Fact]
-        public void K1_a_bad_amount_rolls_the_close_back_and_returns_false()
+        public void a_bad_amount_rolls_the_close_back_and_returns_false()
         {
             Assert.False(new CierreCaja().RealizarCierre(1, 7, 3, 1, "15/12/2026", Saldos((1, "mil"))));
             Assert.Empty(Rows("SELECT NUMCIERRE FROM CAJACIERRE").Rows);
         }
 
         [Fact]
-        public void K2_dates_are_checked_against_the_desks_closes()
+        public void dates_are_checked_against_the_desks_closes()
         {
             var c = new CierreCaja();
             Assert.False(c.VerificarCierre(1, 1, "16/12/2026", "<="));
@@ -70,7 +70,7 @@ namespace Tests
         }
 
         [Fact]
-        public void K3_latest_rate_per_currency()
+        public void latest_rate_per_currency()
         {
             Exec("INSERT INTO MONEDA (CODMONEDA, CODEMPRESA, NUMMONEDA, DESMONEDA) VALUES (2, 1, 'US$', 'Dólar')");
             Exec("INSERT INTO COTIZACION (CODMONEDA, FACTORCOBRO, FACTORVENTA, FECHAMOVIMIENTO) VALUES (2, 7300, 7400, '14/12/2026')");
@@ -88,7 +88,7 @@ namespace Tests
         }
 
         [Fact]
-        public void K4_pending_collections_and_unpaid_cash_sales_block_the_close()
+        public void pending_collections_and_unpaid_cash_sales_block_the_close()
         {
             var c = new CierreCaja();
             Assert.False(c.ValidarRendicionCobranza("16/12/2026", 1, 1));
@@ -131,7 +131,7 @@ namespace Tests
         }
 
         [Fact]
-        public void R1_pending_collections_per_collector_with_exclusions()
+        public void pending_collections_per_collector_with_exclusions()
         {
             Setup();
             Assert.Equal(new object[] { 7m, 8m }, Pendientes("").Rows.Cast<DataRow>().Select(r => r["CODCOBRADOR"]));
@@ -144,7 +144,7 @@ namespace Tests
         }
 
         [Fact]
-        public void R2_confirmed_collections_become_cash_income()
+        public void confirmed_collections_become_cash_income()
         {
             Setup();
             var pendientes = Pendientes("");
@@ -170,7 +170,7 @@ namespace Tests
         }
 
         [Fact]
-        public void R2_a_collector_with_nothing_pending_leaves_the_others_collections_in()
+        public void a_collector_with_nothing_pending_leaves_the_others_collections_in()
         {
             Setup();
             var filas = Confirmados();
@@ -181,7 +181,7 @@ namespace Tests
         }
 
         [Fact]
-        public void R2_a_failed_lookup_fails_the_whole_run()
+        public void a_failed_lookup_fails_the_whole_run()
         {
             Setup();
             var filas = Confirmados();
@@ -191,7 +191,7 @@ namespace Tests
         }
 
         [Fact]
-        public void R2_two_runs_at_the_same_time_take_different_numbers()
+        public void two_runs_at_the_same_time_take_different_numbers()
         {
             Setup();
             using (var cnn = new BD.ABD().Abrir())

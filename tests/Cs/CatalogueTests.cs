@@ -16,7 +16,7 @@ namespace Tests
         static DataRow Read(long code) => new TipoEgreso().DsRecorrerDescripcion(code, 1).Tables[0].Rows[0];
 
         [Fact]
-        public void T1_T4_Insertar_then_step_through()
+        public void Insertar_then_step_through()
         {
             var t = new TipoEgreso();
             Exec("INSERT INTO PLANCUENTAS (CODPLANCUENTA, CODEMPRESA, NUMPLANCUENTA, DESPLANCUENTA) VALUES (9, 1, '1.1', 'Caja')");
@@ -31,7 +31,7 @@ namespace Tests
         }
 
         [Fact]
-        public void T1_only_one_preferred_type_per_company()
+        public void only_one_preferred_type_per_company()
         {
             var t = new TipoEgreso();
             t.Insertar("E1", "Luz", "0", "1", 3, 1);
@@ -41,7 +41,7 @@ namespace Tests
         }
 
         [Fact]
-        public void T2_T3_Modificar_by_number_within_the_company_and_Eliminar()
+        public void Modificar_by_number_within_the_company_and_Eliminar()
         {
             var t = new TipoEgreso();
             t.Insertar("E1", "Luz", "0", "0", 3, 1);
@@ -63,7 +63,7 @@ namespace Tests
         static DataRow Read(long code) => new formaCobro().DsRecorrerDescripcion(code, 1).Tables[0].Rows[0];
 
         [Fact]
-        public void P1_P5_Insertar_returns_minus_one_and_steps_through()
+        public void Insertar_returns_minus_one_and_steps_through()
         {
             var f = new formaCobro();
             Exec("INSERT INTO TIPOPAGODE (CODTIPOPAGODE, DESTIPOPAGODE) VALUES (2, 'Contado')");
@@ -76,7 +76,7 @@ namespace Tests
         }
 
         [Fact]
-        public void P1_P4_preferred_method_is_moved_and_cleared()
+        public void preferred_method_is_moved_and_cleared()
         {
             var f = new formaCobro();
             f.Insertar("01", "Efectivo", "", "1", 1, 1, 3, 1, "0");
@@ -88,7 +88,7 @@ namespace Tests
         }
 
         [Fact]
-        public void P4_the_preferred_method_is_cleared_whatever_the_machines_culture()
+        public void the_preferred_method_is_cleared_whatever_the_machines_culture()
         {
             var f = new formaCobro();
             f.Insertar("01", "Efectivo", "", "1", 1, 1, 3, 1, "0");
@@ -100,7 +100,7 @@ namespace Tests
         }
 
         [Fact]
-        public void P2_P3_Modificar_Eliminar_and_models()
+        public void Modificar_Eliminar_and_models()
         {
             var f = new formaCobro();
             Exec("INSERT INTO MODELO (CODMODELO, DESMODELO) VALUES (1, 'Recibo')");
@@ -119,7 +119,7 @@ namespace Tests
         public SucursalTests() : base("SUCURSAL") { }
 
         [Fact]
-        public void S1_S4_Insertar_Modificar_step_through_Eliminar()
+        public void Insertar_Modificar_step_through_Eliminar()
         {
             var s = new Sucursal();
             Assert.True(s.Insertar("01", "Central", "Palma 123", "1", "021 555", 3, "1"));
@@ -132,7 +132,7 @@ namespace Tests
         }
 
         [Fact]
-        public void S1_a_null_zone_fails_the_insert()
+        public void a_null_zone_fails_the_insert()
         {
             Assert.False(new Sucursal().Insertar("01", "Central", "Palma", null, "", 3, "1"));
         }
@@ -143,7 +143,7 @@ namespace Tests
         public LibradorTests() : base("LIBRADOR") { }
 
         [Fact]
-        public void L1_L4_Insertar_Modificar_step_through_Eliminar()
+        public void Insertar_Modificar_step_through_Eliminar()
         {
             var l = new Librador();
             Assert.Equal(1, l.Insertar(0, 3, "1", "01", "Juan Pérez", "0981 123"));
@@ -160,7 +160,7 @@ namespace Tests
         }
 
         [Fact]
-        public void L1_L3_the_date_is_stamped_whatever_the_machines_culture()
+        public void the_date_is_stamped_whatever_the_machines_culture()
         {
             EnUS();
             var l = new Librador();
@@ -193,7 +193,7 @@ namespace Tests
         public DetNumeroReciboTests() : base("NUMERORECIBO", "TIPOCOMPROBANTE", "COBRADOR") { }
 
         [Fact]
-        public void N1_N5_ranges_added_found_modified_listed_deleted()
+        public void ranges_added_found_modified_listed_deleted()
         {
             Exec("INSERT INTO TIPOCOMPROBANTE (CODCOMPROBANTE, CODEMPRESA, NUMTIPOCOMPRO, DESCOMPROBANTE) VALUES (4, 1, 'REC', 'Recibo')");
             Exec("INSERT INTO COBRADOR (CODCOBRADOR, CODEMPRESA, NUMCOBRADOR, DESCOBRADOR) VALUES (7, 1, '07', 'Carlos')");

@@ -11,7 +11,7 @@ namespace Tests
         }
 
         [Fact]
-        public void Z1_Insertar_numbers_from_one_and_stores_the_date_text()
+        public void Insertar_numbers_from_one_and_stores_the_date_text()
         {
             var c = new Ciudad();
             Assert.Equal(1, c.Insertar(0, 3, "1", "01", "Asunción", "7"));
@@ -22,7 +22,7 @@ namespace Tests
         }
 
         [Fact]
-        public void Z1_Z3_the_date_is_stamped_whatever_the_machines_culture()
+        public void the_date_is_stamped_whatever_the_machines_culture()
         {
             EnUS();
             var c = new Ciudad();
@@ -34,7 +34,7 @@ namespace Tests
         }
 
         [Fact]
-        public void Z2_Eliminar_deletes_only_that_city()
+        public void Eliminar_deletes_only_that_city()
         {
             var c = new Ciudad();
             c.Insertar(0, 3, "1", "01", "Asunción", "7");
@@ -46,7 +46,7 @@ namespace Tests
         }
 
         [Fact]
-        public void Z3_Modificar_changes_name_and_department()
+        public void Modificar_changes_name_and_department()
         {
             var c = new Ciudad();
             c.Insertar(0, 3, "1", "01", "Asunción", "7");
@@ -59,7 +59,7 @@ namespace Tests
         }
 
         [Fact]
-        public void Z4_step_through_a_company_cities_with_their_department()
+        public void step_through_a_company_cities_with_their_department()
         {
             var c = new Ciudad();
             c.Insertar(0, 3, "1", "01", "Asunción", "7");
@@ -73,7 +73,7 @@ namespace Tests
         }
 
         [Fact]
-        public void Z5_CargarCiudad_lists_only_that_department_cities()
+        public void CargarCiudad_lists_only_that_department_cities()
         {
             var c = new Ciudad();
             Exec("INSERT INTO DEPARTAMENTO (CODDEPARTAMENTO, CODEMPRESA, CODPAIS, NUMDEPARTAMENTO, DESDEPARTAMENTO) VALUES (8, 1, 1, '08', 'Cordillera')");

@@ -47,7 +47,7 @@ Public Class ChequeCajaTests
     End Function
 
     <Fact>
-    Public Sub Q1_Q7_confirming_numbers_from_DETPC_skipping_used_numbers_and_marks_the_cheques()
+    Public Sub confirming_numbers_from_DETPC_skipping_used_numbers_and_marks_the_cheques()
         Exec("INSERT INTO CONFIRMARCHEQUE (CODCONFIRMACION, CODEMPRESA, CODSUCURSAL, CODCOMPROBANTE, NUMCONFIRMACION, FECHACONFIRMACION) VALUES (9, 1, 1, 4, 1, '01/12/2026')")
         Assert.True(Confirmar())
         Dim c As New ChequeCaja
@@ -67,7 +67,7 @@ Public Class ChequeCajaTests
     End Sub
 
     <Fact>
-    Public Sub Q1_an_unconfirmed_row_is_left_out_and_a_bad_amount_rolls_back()
+    Public Sub an_unconfirmed_row_is_left_out_and_a_bad_amount_rolls_back()
         Assert.True(Confirmar(Detalle(confirmarB2:=False)))
         Assert.Equal({0D, 0D}, Cheque("CAJACHEQUESRECIBIDOS", "B2"))
         Assert.Equal(1, Rows("SELECT NUMCHEQUE FROM CONFIRMARCHEQUEDETALLE").Rows.Count)
@@ -76,7 +76,7 @@ Public Class ChequeCajaTests
     End Sub
 
     <Fact>
-    Public Sub Q3_Q5_modifying_and_deleting_a_confirmation_puts_cheques_back()
+    Public Sub modifying_and_deleting_a_confirmation_puts_cheques_back()
         Confirmar()
         Dim c As New ChequeCaja
         Assert.True(c.ModificarConfirmacionChequesCaja("1", Detalle(confirmarB2:=False), "16/12/2026", 3, 1, "1", "1", "PC-CAJA", "4", "1", "16/12/2026"))
@@ -89,7 +89,7 @@ Public Class ChequeCajaTests
     End Sub
 
     <Fact>
-    Public Sub Q2_Q8_a_transfer_moves_the_cheques_and_is_stepped_through()
+    Public Sub a_transfer_moves_the_cheques_and_is_stepped_through()
         Confirmar()
         Assert.True(Transferir())
         Assert.Equal({2D, 0D}, Cheque("CHEQUERECIBIDO", "A1"))
@@ -107,7 +107,7 @@ Public Class ChequeCajaTests
     End Sub
 
     <Fact>
-    Public Sub Q8_a_cheque_confirmed_into_a_desk_is_found_by_number()
+    Public Sub a_cheque_confirmed_into_a_desk_is_found_by_number()
         Exec("INSERT INTO CAJAINGRESOS (CODINGRESO, NUMCAJA) VALUES (3, 1)")
         Exec("INSERT INTO CAJAFACTURASCOBRADAS (CODINGRESO, CODVENTA) VALUES (3, 1)")
         Confirmar()
@@ -122,7 +122,7 @@ Public Class ChequeCajaTests
     End Sub
 
     <Fact>
-    Public Sub Q4_Q6_modifying_a_transfer_keeps_its_cheques_at_the_destination_and_deleting_returns_them()
+    Public Sub modifying_a_transfer_keeps_its_cheques_at_the_destination_and_deleting_returns_them()
         Confirmar()
         Transferir()
         Dim c As New ChequeCaja

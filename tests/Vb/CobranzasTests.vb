@@ -69,7 +69,7 @@ Public Class CobranzasTests
     End Function
 
     <Fact>
-    Public Sub C1_a_receipt_with_two_payment_lines_pays_two_instalments()
+    Public Sub a_receipt_with_two_payment_lines_pays_two_instalments()
         Assert.Equal(1L, Insertar())
         Assert.Equal({0D, 0D}, Saldos())
         Dim lineas = Rows("SELECT CODFORCOBRO, IMPORTECOBRO FROM COBRANZAS WHERE CODCOBRANZA = 1 ORDER BY CODFORCOBRO")
@@ -81,14 +81,14 @@ Public Class CobranzasTests
     End Sub
 
     <Fact>
-    Public Sub C1_a_discount_and_change_with_cents_are_saved()
+    Public Sub a_discount_and_change_with_cents_are_saved()
         Assert.Equal(1L, Insertar(descuento:=1500.5D, vuelto:=0.25D))
         Dim recibo = Rows("SELECT TOTALDESCUENTO, VUELTOMR FROM COBRANZAS WHERE CODCOBRANZA = 1").Rows(0)
         Assert.Equal({1500.5D, 0.25D}, recibo.ItemArray.Select(Function(v) CDec(v)).ToArray())
     End Sub
 
     <Fact>
-    Public Sub C1_an_instalment_is_converted_to_the_main_currency_with_the_main_currencys_decimals()
+    Public Sub an_instalment_is_converted_to_the_main_currency_with_the_main_currencys_decimals()
         ' 10 + 10 in a currency of no decimals at 1,05: the first takes 10,50 of the 20,00 paid, so 9,50 pays 9 of the second.
         Dim formas = Tabla("importe,CodMoneda,CodTipoCobro,cotizacion1,cotizacion2,importeMonedaPrincipal,DecimalMonedaPrincipal", {"20", 1, 1, "1", "1", 20D, 2})
         Dim detalle = Cuotas()
@@ -100,7 +100,7 @@ Public Class CobranzasTests
     End Sub
 
     <Fact>
-    Public Sub C1_receipts_saved_at_the_same_time_get_their_own_numbers()
+    Public Sub receipts_saved_at_the_same_time_get_their_own_numbers()
         MientrasOtro("INSERT INTO FACTURAAFECTADA (CODAFECTADA, CODCOBRANZA) VALUES (1, 99)", Function() Insertar())
         Dim afectadas = Rows("SELECT CODAFECTADA FROM FACTURAAFECTADA").Rows.Cast(Of DataRow).Select(Function(r) CDec(r(0))).ToArray()
         Assert.Equal({1D, 2D, 3D, 4D}, afectadas.OrderBy(Function(a) a).ToArray())
@@ -109,7 +109,7 @@ Public Class CobranzasTests
     End Sub
 
     <Fact>
-    Public Sub C1_an_error_rolls_back_and_returns_zero()
+    Public Sub an_error_rolls_back_and_returns_zero()
         Dim formas = CobranzasTests.Formas()
         formas.Rows(1)("importe") = "noventa mil"
         Assert.Equal(0L, Insertar(formas))
@@ -118,7 +118,7 @@ Public Class CobranzasTests
     End Sub
 
     <Fact>
-    Public Sub C5_Eliminar_gives_the_amounts_back()
+    Public Sub Eliminar_gives_the_amounts_back()
         Insertar()
         Dim pagadas = Tabla("Importe,CodPagare,Codventa,Cuota", {"100000", 0, 10, 1}, {"50000", 0, 10, 2})
         Assert.True(New Cobranzas().Eliminar("1", pagadas))
@@ -128,7 +128,7 @@ Public Class CobranzasTests
     End Sub
 
     <Fact>
-    Public Sub C5_Eliminar_chosen_as_a_deadlock_victim_returns_false()
+    Public Sub Eliminar_chosen_as_a_deadlock_victim_returns_false()
         Insertar()
         Dim pagadas = Tabla("Importe,CodPagare,Codventa,Cuota", {"100000", 0, 10, 1}, {"50000", 0, 10, 2})
         Using cnn = New BD.ABD().Abrir(), tx = cnn.BeginTransaction()
@@ -150,7 +150,7 @@ Public Class CobranzasTests
     End Sub
 
     <Fact>
-    Public Sub C10_C12_receipts_are_stepped_through_with_what_they_paid()
+    Public Sub receipts_are_stepped_through_with_what_they_paid()
         Insertar()
         Exec("INSERT INTO CAJAFACTURASCREDITO (CODCOBRANZA, MON_CODMONEDA, CODFORCOBRO) VALUES (1, 1, 1)")
         Dim c As New Cobranzas
@@ -222,7 +222,7 @@ Public Class CobranzasTests
     End Function
 
     <Fact>
-    Public Sub C2_Insertar_Recibo_records_a_numbered_receipt_and_moves_the_range()
+    Public Sub Insertar_Recibo_records_a_numbered_receipt_and_moves_the_range()
         Exec("DELETE FROM NUMERORECIBO")
         Exec("INSERT INTO NUMERORECIBO (CODCOBRADOR, CODEMPRESA, CODCOMPROBANTE, RANGO1, RANGO2, ULTIMO) VALUES (7, 1, 2, 1, 500, 14)")
         Dim codigo = New Cobranzas().Insertar_Recibo(3, 1, 1, 2, "15", "15", "0", "16/12/2026", 0, 1, "1", "1", 4, 7,
@@ -237,7 +237,7 @@ Public Class CobranzasTests
     End Sub
 
     <Fact>
-    Public Sub C3_C6_Modificar_applies_an_advance_and_EliminarAplicacionRecibo_undoes_it()
+    Public Sub Modificar_applies_an_advance_and_EliminarAplicacionRecibo_undoes_it()
         Dim codigo = Anticipo()
         Dim c As New Cobranzas
         Assert.True(Modificar(codigo, Cuotas()))
@@ -255,7 +255,7 @@ Public Class CobranzasTests
     End Sub
 
     <Fact>
-    Public Sub C4_Modificar_Recibo_applies_a_numbered_receipt()
+    Public Sub Modificar_Recibo_applies_a_numbered_receipt()
         Dim codigo = Anticipo()
         Assert.True(ModificarRecibo(codigo, Aplicar()))
         Assert.Equal({0D, 0D}, Saldos())
@@ -263,7 +263,7 @@ Public Class CobranzasTests
     End Sub
 
     <Fact>
-    Public Sub C3_Modificar_applies_an_advance_to_a_note_with_a_code_of_100_or_more()
+    Public Sub Modificar_applies_an_advance_to_a_note_with_a_code_of_100_or_more()
         Dim codigo = Anticipo()
         InsertarPagare()
         Assert.True(Modificar(codigo, CuotaPagare()))
@@ -273,22 +273,22 @@ Public Class CobranzasTests
     End Sub
 
     <Fact>
-    Public Sub C4_a_second_payment_form_pays_what_the_first_left_of_the_last_instalment()
+    Public Sub a_second_payment_form_pays_what_the_first_left_of_the_last_instalment()
         Assert.Equal({0D, 0D}, SaldosCobro(350000, 250000, 245, 300000, 300000))
     End Sub
 
     <Fact>
-    Public Sub C4_a_resuming_payment_form_is_charged_only_what_the_instalment_still_owes()
+    Public Sub a_resuming_payment_form_is_charged_only_what_the_instalment_still_owes()
         Assert.Equal({0D, 50000D}, SaldosCobro(350000, 400000, 0, 300000, 300000, 100000))
     End Sub
 
     <Fact>
-    Public Sub C4_a_second_payment_form_does_not_pay_the_last_instalment_again()
+    Public Sub a_second_payment_form_does_not_pay_the_last_instalment_again()
         Assert.Equal({10000D, 90000D}, SaldosCobro(160000, 90000, 0, 100000, 50000))
     End Sub
 
     <Fact>
-    Public Sub C7_C8_a_receipt_is_voided_and_linked_with_its_audit_row()
+    Public Sub a_receipt_is_voided_and_linked_with_its_audit_row()
         Dim codigo = Insertar()
         Dim c As New Cobranzas
         Dim recibo = c.dtCobranzasAnular(codigo).Rows(0)
@@ -304,7 +304,7 @@ Public Class CobranzasTests
     End Sub
 
     <Fact>
-    Public Sub C9_anular_voids_the_sale_returns_stock_and_drops_its_instalments()
+    Public Sub anular_voids_the_sale_returns_stock_and_drops_its_instalments()
         Exec("INSERT INTO PRODUCTOSUCURSAL (CODSUCURSAL, CODPRODUCTO, CANTIDAD) VALUES (1, 8, 3)")
         Assert.True(New Cobranzas().anular(10, 1, Tabla("Codproducto,cantidad", {8, "2,5"}), Tabla("x", {1})))
         Assert.Equal(5.5D, CDec(Rows("SELECT CANTIDAD FROM PRODUCTOSUCURSAL").Rows(0)(0)))
@@ -313,7 +313,7 @@ Public Class CobranzasTests
     End Sub
 
     <Fact>
-    Public Sub C11_C12_a_promissory_note_payment_and_the_other_methods_are_read_back()
+    Public Sub a_promissory_note_payment_and_the_other_methods_are_read_back()
         InsertarPagare()
         Exec("INSERT INTO TIPOTARJETA (CODTARJETA, NUMTIPOTARJE, DESTARJETA) VALUES (6, 'V', 'Visa')")
         Dim nota = CuotaPagare()
@@ -338,7 +338,7 @@ Public Class CobranzasTests
     End Sub
 
     <Fact>
-    Public Sub C13_a_receipts_retentions()
+    Public Sub a_receipts_retentions()
         Exec("INSERT INTO COBRORETENCION (CODCOMPRARETEN, CODEMPRESA, NUMCOMPRARETEN, FECHA, IMPORTE, RUCCI, RESPONSABLE, CONCEPTO, BASE, MONTO) " &
              "VALUES (30, 1, 'R-30', '16/12/2026', 9000, '80012345-6', 'Gómez', 'IVA', 90000, 9000)")
         Exec("INSERT INTO COBROTIPORETEN (CODCOMPRARETEN, CODEMPRESA, CODTIPORETEN, PORCENTAJE, IMPORTE) VALUES (30, 1, 1, 10, 9000)")
@@ -356,7 +356,7 @@ Public Class CobranzasTests
     End Sub
 
     <Fact>
-    Public Sub C14_what_a_customer_owes()
+    Public Sub what_a_customer_owes()
         Dim c As New Cobranzas
         Assert.Equal(1, c.Ventas_Debitos(10, 1).Tables(0).Rows.Count)
         Assert.Equal(2, c.Ventas_Debitos_Cuotas("FC.CODVENTA = 10", 1).Tables(0).Rows.Count)

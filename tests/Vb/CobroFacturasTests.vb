@@ -38,7 +38,7 @@ Public Class CobroFacturasTests
     End Function
 
     <Fact>
-    Public Sub F1_F3_a_cash_payment_of_two_invoices_is_read_back_through_each_reader()
+    Public Sub a_cash_payment_of_two_invoices_is_read_back_through_each_reader()
         Assert.True(Cobrar())
         Dim c As New CobroFacturas
         Dim ingreso = CLng(c.DsRecorrerCodigo(2, 1).Tables(0).Rows(0)("CODINGRESO"))
@@ -59,14 +59,14 @@ Public Class CobroFacturasTests
     End Sub
 
     <Fact>
-    Public Sub F1_a_bad_amount_rolls_back_everything_and_returns_False()
+    Public Sub a_bad_amount_rolls_back_everything_and_returns_False()
         Assert.False(Cobrar("cincuenta"))
         Assert.Equal(0, Rows("SELECT CODINGRESO FROM CAJAINGRESOS").Rows.Count)
         Assert.Equal(0, Rows("SELECT CODVENTA FROM CAJAFACTURASCOBRADAS").Rows.Count)
     End Sub
 
     <Fact>
-    Public Sub F2_Eliminar_removes_the_payment_and_its_lines()
+    Public Sub Eliminar_removes_the_payment_and_its_lines()
         Cobrar()
         Dim c As New CobroFacturas
         Dim ingreso = CLng(c.DsRecorrerCodigo(2, 1).Tables(0).Rows(0)("CODINGRESO"))
@@ -77,7 +77,7 @@ Public Class CobroFacturasTests
     End Sub
 
     <Fact>
-    Public Sub F4_latest_exchange_rates()
+    Public Sub latest_exchange_rates()
         Exec("INSERT INTO COTIZACION (CODMONEDA, FACTORCOBRO, FACTORVENTA, FECHAMOVIMIENTO) VALUES (1, 1, 1, '15/12/2026')")
         Dim t = Leer(New CobroFacturas().RecorrerCotizacion(1))
         Assert.Equal("Guaraníes", t.Rows(0)("DESMONEDA"))
@@ -85,7 +85,7 @@ Public Class CobroFacturasTests
     End Sub
 
     <Fact>
-    Public Sub F5_invoice_print_data()
+    Public Sub invoice_print_data()
         Exec("INSERT INTO ZONA (CODZONA, CODCIUDAD, DESZONA) VALUES (1, 1, 'Centro')")
         Exec("INSERT INTO CIUDAD (CODCIUDAD, DESCIUDAD) VALUES (1, 'Asunción')")
         Exec("INSERT INTO VENDEDOR (CODVENDEDOR, NUMVENDEDOR) VALUES (2, 'V2')")

@@ -29,7 +29,7 @@ Public Class ColorPickerTests
     End Function
 
     <Fact>
-    Public Sub W1_a_click_opens_the_popup_and_the_choice_becomes_Color()
+    Public Sub a_click_opens_the_popup_and_the_choice_becomes_Color()
         Using host As New Form, picker As New ColorPicker
             host.Controls.Add(picker)
             host.Show()
@@ -43,7 +43,7 @@ Public Class ColorPickerTests
     End Sub
 
     <Fact>
-    Public Sub W1_no_choice_keeps_the_colour_and_an_empty_colour_becomes_White()
+    Public Sub no_choice_keeps_the_colour_and_an_empty_colour_becomes_White()
         Using host As New Form, picker As New ColorPicker
             host.Controls.Add(picker)
             host.Show()
@@ -58,7 +58,7 @@ Public Class ColorPickerTests
     End Sub
 
     <Fact>
-    Public Sub W2_the_list_holds_the_colour_names_draws_a_swatch_and_a_choice_sets_the_colour()
+    Public Sub the_list_holds_the_colour_names_draws_a_swatch_and_a_choice_sets_the_colour()
         Using host As New Form, combo As New Dibujable
             host.Controls.Add(combo)
             host.Show()

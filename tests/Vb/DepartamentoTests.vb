@@ -8,7 +8,7 @@ Public Class DepartamentoTests
     End Sub
 
     <Fact>
-    Public Sub D1_D5_Insertar_step_through_and_list_by_country()
+    Public Sub Insertar_step_through_and_list_by_country()
         Exec("INSERT INTO PAIS (CODPAIS, NUMPAIS) VALUES (1, 'PY')")
         Dim d As New Departamento
         Assert.Equal(1, d.Insertar(0, 3, "1", "01", "Central", "1"))
@@ -23,7 +23,7 @@ Public Class DepartamentoTests
     End Sub
 
     <Fact>
-    Public Sub D2_D3_Modificar_and_Eliminar()
+    Public Sub Modificar_and_Eliminar()
         Dim d As New Departamento
         d.Insertar(0, 3, "1", "01", "Central", "1")
         Exec("INSERT INTO PAIS (CODPAIS, NUMPAIS) VALUES (1, 'PY')")
@@ -35,7 +35,7 @@ Public Class DepartamentoTests
     End Sub
 
     <Fact>
-    Public Sub D1_D3_the_date_is_stamped_whatever_the_machines_culture()
+    Public Sub the_date_is_stamped_whatever_the_machines_culture()
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
         Dim d As New Departamento
         d.Insertar(0, 3, "1", "01", "Central", "1")
